@@ -255,7 +255,7 @@ namespace eiTimers
     [ClassInterfaceAttribute(ClassInterfaceType.None)]
     [ComSourceInterfacesAttribute("eiTimers.__eiCountdown\0\0")]
     [TypeLibTypeAttribute((short)2)]
-    public class eiCountdownClass : _eiCountdown, eiCountdown, __eiCountdown_Event
+    public partial class eiCountdownClass : _eiCountdown, eiCountdown, __eiCountdown_Event
     {
         [DispIdAttribute(1745027074)]
         [MethodImplAttribute(MethodImplOptions.InternalCall)]
@@ -455,7 +455,7 @@ namespace eiTimers
     [ClassInterfaceAttribute(ClassInterfaceType.None)]
     [ComSourceInterfacesAttribute("eiTimers.__eiTimer\0\0")]
     [TypeLibTypeAttribute((short)2)]
-    public class eiTimerClass : _eiTimer, eiTimer, __eiTimer_Event
+    public partial class eiTimerClass : _eiTimer, eiTimer, __eiTimer_Event
     {
         [DispIdAttribute(1745027073)]
         [MethodImplAttribute(MethodImplOptions.InternalCall)]

@@ -135,7 +135,7 @@ namespace MultiNetATLLib
     [ClassInterface(ClassInterfaceType.None)]
     [ComSourceInterfaces("MultiNetATLLib._IPublicNetworkConnectionEvents\0\0")]
     [ComImport()]
-    public class PublicNetworkConnectionClass : IPublicNetworkConnection, PublicNetworkConnection, _IPublicNetworkConnectionEvents_Event
+    public partial class PublicNetworkConnectionClass : IPublicNetworkConnection, PublicNetworkConnection, _IPublicNetworkConnectionEvents_Event
     {
         /// <summary>
         /// Each extern member here repeats the interface's DispId and parameter marshaling. A

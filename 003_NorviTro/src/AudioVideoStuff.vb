@@ -80,7 +80,7 @@ Module AudioVideoStuff
         Return System.BitConverter.ToInt32(bytes, 0) And &H7FFFFFFF
     End Function
 
-    Public Function GenerarVoiceChatUrl(ByRef app As IMApp, ByRef MyChatId As String, ByRef HisChatId As String, ByVal MyName As String, ByVal HisName As String, ByRef roomName As String, ByRef IncludeColors As Boolean) As String
+    Public Function GenerarVoiceChatUrl(ByRef app As IMApp, ByRef MyChatId As String, ByRef HisChatId As String, ByVal MyName As String, ByVal HisName As String, ByRef roomName As String, Optional ByRef IncludeColors As Boolean = False) As String
         Dim mode As Short = 1
         Dim Ntwrk As String
         Ntwrk = app.GetNtwrk
@@ -112,7 +112,7 @@ Module AudioVideoStuff
         Return url.ToString
     End Function
 
-    Public Function GenerarVideoChatUrl(ByRef app As IMApp, ByRef MyChatId As String, ByRef HisChatId As String, ByVal MyName As String, ByVal HisName As String, ByRef roomName As String, ByRef IncludeColors As Boolean) As String
+    Public Function GenerarVideoChatUrl(ByRef app As IMApp, ByRef MyChatId As String, ByRef HisChatId As String, ByVal MyName As String, ByVal HisName As String, ByRef roomName As String, Optional ByRef IncludeColors As Boolean = False) As String
         Dim mode As Short = 1
         Dim Ntwrk As String
         Ntwrk = app.GetNtwrk

@@ -60,7 +60,7 @@ Module CRC32
 		End Try
 	End Function
 
-	Public Function AddCrc32(ByVal Item As String, ByVal Crc32 As Integer) As Integer
+	Public Function AddCrc32(ByVal Item As String, Optional ByVal Crc32 As Integer = -1) As Integer
 		Try
 			Dim Count As Integer
             Dim Index As Byte

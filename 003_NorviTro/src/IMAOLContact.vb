@@ -47,7 +47,7 @@ Friend Class IMAOLContact
         AoL.AddContact(mUsername, GroupName)
     End Sub
 
-    Public Property DisplayName() As String
+    Public Property DisplayName() As String Implements _IMContactInterface.DisplayName
         Get
             ' An empty rename counts as "not renamed" and falls back to the network display name.
             If sRenamed = "" Then
@@ -67,13 +67,13 @@ Friend Class IMAOLContact
         End Set
     End Property
 
-    Public ReadOnly Property Email() As String
+    Public ReadOnly Property Email() As String Implements _IMContactInterface.Email
         Get
             Return ""
         End Get
     End Property
 
-    Public ReadOnly Property FirstName() As String
+    Public ReadOnly Property FirstName() As String Implements _IMContactInterface.FirstName
         Get
             Return ""
         End Get
@@ -83,7 +83,7 @@ Friend Class IMAOLContact
         Return mParent.GetIMC(Me)
     End Function
 
-    Public ReadOnly Property id() As Integer
+    Public ReadOnly Property id() As Integer Implements _IMContactInterface.id
         Get
             ' The same username always hashes to the same id, and InGroup looks up membership by
             ' this id. Changing the prefix or the seed changes every contact's id.
@@ -91,7 +91,7 @@ Friend Class IMAOLContact
         End Get
     End Property
 
-    Public ReadOnly Property InAllContacts() As Boolean
+    Public ReadOnly Property InAllContacts() As Boolean Implements _IMContactInterface.InAllContacts
         Get
             Return mParent.MyApp.AllContacts.Exists(mUsername, IMNetworkType.IMNetworkTypeAOLICQ)
         End Get
@@ -101,7 +101,7 @@ Friend Class IMAOLContact
         Return mParent.MyApp.IsUserInGroup(IMNetworkType.IMNetworkTypeAOLICQ, id, GroupName)
     End Function
 
-    Public ReadOnly Property InHisContacts() As Boolean
+    Public ReadOnly Property InHisContacts() As Boolean Implements _IMContactInterface.InHisContacts
         Get
             Return True
         End Get
@@ -115,13 +115,13 @@ Friend Class IMAOLContact
 
     End Sub
 
-    Public ReadOnly Property InMyContacts() As Boolean
+    Public ReadOnly Property InMyContacts() As Boolean Implements _IMContactInterface.InMyContacts
         Get
             Return mParent.MyApp.MyContacts.Exists(mUsername, IMNetworkType.IMNetworkTypeAOLICQ)
         End Get
     End Property
 
-    Public ReadOnly Property IsAutomaticContact() As Boolean
+    Public ReadOnly Property IsAutomaticContact() As Boolean Implements _IMContactInterface.IsAutomaticContact
         Get
             Return False
         End Get
@@ -133,7 +133,7 @@ Friend Class IMAOLContact
         Return typingTimer IsNot Nothing AndAlso typingTimer.Enabled
     End Function
 
-    Public ReadOnly Property LastName() As String
+    Public ReadOnly Property LastName() As String Implements _IMContactInterface.LastName
         Get
             Return ""
         End Get
@@ -188,13 +188,13 @@ Friend Class IMAOLContact
         Return strMultiChat
     End Function
 
-    Public ReadOnly Property NetworkType() As IMNetworkType
+    Public ReadOnly Property NetworkType() As IMNetworkType Implements _IMContactInterface.NetworkType
         Get
             Return IMNetworkType.IMNetworkTypeAOLICQ
         End Get
     End Property
 
-    Public ReadOnly Property ParentApp() As IMApp
+    Public ReadOnly Property ParentApp() As IMApp Implements _IMContactInterface.ParentApp
         Get
             Return mParent.MyApp
         End Get
@@ -204,7 +204,7 @@ Friend Class IMAOLContact
 
     End Function
 
-    Public ReadOnly Property PendingAuthorization() As Boolean
+    Public ReadOnly Property PendingAuthorization() As Boolean Implements _IMContactInterface.PendingAuthorization
         Get
             Return False
         End Get
@@ -262,7 +262,7 @@ Friend Class IMAOLContact
 
     End Sub
 
-    Public Property Status() As IMContactStatus
+    Public Property Status() As IMContactStatus Implements _IMContactInterface.Status
         Get
             Return mStatus
         End Get
@@ -275,7 +275,7 @@ Friend Class IMAOLContact
 
     End Sub
 
-    Public ReadOnly Property Username() As String
+    Public ReadOnly Property Username() As String Implements _IMContactInterface.Username
         Get
             Return mUsername
         End Get

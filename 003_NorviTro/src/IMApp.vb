@@ -982,7 +982,7 @@ Public Class IMApp
     ''' <summary>
     ''' Layout: the status, a zero Short and the first local IP, then one byte-array block. The
     ''' block holds the status text length in characters, the text when it is not empty, the string
-    ''' "00000000" and the picture type (0 none, 1 default, 2 custom). Any other DisplayPictureType
+    ''' "00000000" and the picture type (0 none, 1 photo, 2 webcam). Any other DisplayPictureType
     ''' adds no picture field.
     ''' </summary>
     Friend Sub pSetStatus(ByVal NewStatus As Short, Optional ByVal statusMes As String = "")
@@ -998,11 +998,11 @@ Public Class IMApp
         If statusMes <> "" Then p2.addString(statusMes)
         p2.addString("00000000")
         Select Case iConnectedUser.DisplayPictureType
-            Case DisplayPictureType.DisplayPictureTypeNone
+            Case DisplayPictureType.None
                 p2.addInt(0)
-            Case DisplayPictureType.DisplayPictureTypeDefault
+            Case DisplayPictureType.Photo
                 p2.addInt(1)
-            Case DisplayPictureType.DisplayPictureTypeCustom
+            Case DisplayPictureType.Webcam
                 p2.addInt(2)
         End Select
         ReDim Preserve extra(p2.getCursor - 1)

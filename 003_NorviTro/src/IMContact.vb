@@ -556,7 +556,7 @@ Public Class IMContact
 
         Select Case NetworkType
 
-            Case IMNetworkType.IMNetworkTypeAim
+            Case IMNetworkType.IMNetworkTypeAOLICQ
                 If Not ParentApp.AimListCompleted Then
                     Throw New InvalidOperationException("You cannot perform this action before the contact list is completed")
                 End If
@@ -581,7 +581,7 @@ Public Class IMContact
                     Throw New InvalidOperationException("You cannot perform this action before the contact list is completed")
                 End If
 
-            Case IMNetworkType.IMNetworkTypeYahooMessenger
+            Case IMNetworkType.IMNetworkTypeYHO
                 If Not ParentApp.YhoListCompleted Then
                     Throw New InvalidOperationException("You cannot perform this action before the contact list is completed")
                 End If

@@ -181,7 +181,7 @@ Friend Class IMFedContact
 
 #Region "Properties"
 
-    Property DisplayName() As String
+    Property DisplayName() As String Implements _IMContactInterface.DisplayName
         Get
             Return iNick
         End Get
@@ -215,19 +215,19 @@ Friend Class IMFedContact
         End Set
     End Property
 
-    ReadOnly Property Email() As String
+    ReadOnly Property Email() As String Implements _IMContactInterface.Email
         Get
             Return ""
         End Get
     End Property
 
-    ReadOnly Property FirstName() As String
+    ReadOnly Property FirstName() As String Implements _IMContactInterface.FirstName
         Get
             Return ""
         End Get
     End Property
 
-    ReadOnly Property id() As Integer
+    ReadOnly Property id() As Integer Implements _IMContactInterface.id
         Get
             Return iID
         End Get
@@ -235,7 +235,7 @@ Friend Class IMFedContact
     End Property
 
 
-    ReadOnly Property InAllContacts() As Boolean
+    ReadOnly Property InAllContacts() As Boolean Implements _IMContactInterface.InAllContacts
         Get
             ' Checks under the Private type, which is the same type AddToAllContacts uses to add
             ' the contact.
@@ -243,7 +243,7 @@ Friend Class IMFedContact
         End Get
     End Property
 
-    Public ReadOnly Property InHisContacts() As Boolean
+    Public ReadOnly Property InHisContacts() As Boolean Implements _IMContactInterface.InHisContacts
         Get
             If Not iParent.isConnected Then
                 iParent.ErrorNotConnected()
@@ -253,7 +253,7 @@ Friend Class IMFedContact
             Return iReverseList
         End Get
     End Property
-    Public ReadOnly Property InMyContacts() As Boolean
+    Public ReadOnly Property InMyContacts() As Boolean Implements _IMContactInterface.InMyContacts
         Get
             If Not iParent.isConnected Then
                 iParent.ErrorNotConnected()
@@ -267,7 +267,7 @@ Friend Class IMFedContact
             End If
         End Get
     End Property
-    Public ReadOnly Property IsAutomaticContact() As Boolean
+    Public ReadOnly Property IsAutomaticContact() As Boolean Implements _IMContactInterface.IsAutomaticContact
         Get
             Return False
         End Get
@@ -275,19 +275,19 @@ Friend Class IMFedContact
     Public Function IsItTyping() As Boolean Implements _IMContactInterface.IsItTyping
         Return False
     End Function
-    Public ReadOnly Property LastName() As String
+    Public ReadOnly Property LastName() As String Implements _IMContactInterface.LastName
         Get
             Return ""
         End Get
     End Property
-    Public ReadOnly Property NetworkType() As IMNetworkType
+    Public ReadOnly Property NetworkType() As IMNetworkType Implements _IMContactInterface.NetworkType
         Get
             Return IMNetworkType.IMNetworkTypeFederate
         End Get
     End Property
 
 
-    Public ReadOnly Property ParentApp() As IMApp
+    Public ReadOnly Property ParentApp() As IMApp Implements _IMContactInterface.ParentApp
         Get
             Return iParent
         End Get
@@ -297,7 +297,7 @@ Friend Class IMFedContact
         Return iParent.UserGroupsLocal(GetIMC)
     End Function
 
-    Public ReadOnly Property PendingAuthorization() As Boolean
+    Public ReadOnly Property PendingAuthorization() As Boolean Implements _IMContactInterface.PendingAuthorization
         Get
             Return False
         End Get
@@ -363,7 +363,7 @@ Friend Class IMFedContact
     ''' <summary>
     ''' The setter ignores the value it is given.
     ''' </summary>
-    Property Status() As IMContactStatus
+    Property Status() As IMContactStatus Implements _IMContactInterface.Status
         Get
             Return IMContactStatus.IMContactStatusOnline
         End Get
@@ -375,7 +375,7 @@ Friend Class IMFedContact
     Public Sub UpdateContactInfo() Implements _IMContactInterface.UpdateContactInfo
 
     End Sub
-    ReadOnly Property Username() As String
+    ReadOnly Property Username() As String Implements _IMContactInterface.Username
         Get
             Return iUsername
         End Get

@@ -7,7 +7,6 @@ Imports NewMultiFT
 ''' COM-visible wrapper for one transfer. FT stays Nothing until StartSend or StartReceive runs, so
 ''' the members that use it depend on one of those having run first.
 ''' </summary>
-<System.Runtime.InteropServices.ClassInterface(System.Runtime.InteropServices.ClassInterfaceType.None)>
 <System.Runtime.InteropServices.ComVisible(True)>
 <ComClass()>
 <System.Runtime.InteropServices.ProgId("IMFileTransfer_NET.IMFileTransfer")>

@@ -52,7 +52,7 @@ Friend Class IMITContact
     Friend Sub SetStatusText(ByVal st As String)
         Me.GetIMC.SetStatusText(st)
     End Sub
-    Public ReadOnly Property PendingAuthorization() As Boolean
+    Public ReadOnly Property PendingAuthorization() As Boolean Implements _IMContactInterface.PendingAuthorization
         Get
             Return Me.mPendingAut
         End Get
@@ -181,7 +181,7 @@ Friend Class IMITContact
         End Try
     End Function
 
-    Private ReadOnly Property IsAutomaticContact() As Boolean
+    Private ReadOnly Property IsAutomaticContact() As Boolean Implements _IMContactInterface.IsAutomaticContact
         Get
             Try
                 IsAutomaticContact = iFlags = 55
@@ -199,7 +199,7 @@ Friend Class IMITContact
             End Try
         End Set
     End Property
-    Public ReadOnly Property ParentApp() As IMApp
+    Public ReadOnly Property ParentApp() As IMApp Implements _IMContactInterface.ParentApp
         Get
             Try
                 ParentApp = iParent
@@ -208,7 +208,7 @@ Friend Class IMITContact
             End Try
         End Get
     End Property
-    Public ReadOnly Property Username() As String
+    Public ReadOnly Property Username() As String Implements _IMContactInterface.Username
         Get
             Try
                 Username = Me.iUsername
@@ -217,7 +217,7 @@ Friend Class IMITContact
             End Try
         End Get
     End Property
-    Public ReadOnly Property id() As Integer
+    Public ReadOnly Property id() As Integer Implements _IMContactInterface.id
         Get
             Try
                 id = iID
@@ -226,7 +226,7 @@ Friend Class IMITContact
             End Try
         End Get
     End Property
-    Public ReadOnly Property FirstName() As String
+    Public ReadOnly Property FirstName() As String Implements _IMContactInterface.FirstName
         Get
             Try
                 FirstName = iNombre
@@ -236,7 +236,7 @@ Friend Class IMITContact
         End Get
     End Property
 
-    Public ReadOnly Property LastName() As String
+    Public ReadOnly Property LastName() As String Implements _IMContactInterface.LastName
         Get
             Try
                 LastName = iApellido
@@ -245,7 +245,7 @@ Friend Class IMITContact
             End Try
         End Get
     End Property
-    Public Property DisplayName() As String
+    Public Property DisplayName() As String Implements _IMContactInterface.DisplayName
         Get
             Try
                 DisplayName = iNick
@@ -288,7 +288,7 @@ Friend Class IMITContact
         End Set
 
     End Property
-    Public ReadOnly Property Email() As String
+    Public ReadOnly Property Email() As String Implements _IMContactInterface.Email
         Get
             Try
                 Email = iEmail
@@ -298,7 +298,7 @@ Friend Class IMITContact
         End Get
     End Property
 
-    Private Property IMContactInterface_Status() As IMContactStatus
+    Private Property IMContactInterface_Status() As IMContactStatus Implements _IMContactInterface.Status
         Get
             Try
                 ' Only contacts with flag 11, 55 or 21 report a real status; every other flag
@@ -321,7 +321,7 @@ Friend Class IMITContact
 
         End Set
     End Property
-    Private ReadOnly Property IMContactInterface_InHisContacts() As Boolean
+    Private ReadOnly Property IMContactInterface_InHisContacts() As Boolean Implements _IMContactInterface.InHisContacts
         Get
             Try
                 If iParent.isConnected = False Then
@@ -336,7 +336,7 @@ Friend Class IMITContact
         End Get
     End Property
 
-    Public ReadOnly Property InMyContacts() As Boolean
+    Public ReadOnly Property InMyContacts() As Boolean Implements _IMContactInterface.InMyContacts
         Get
             Try
                 If iParent.isConnected = False Then
@@ -357,7 +357,7 @@ Friend Class IMITContact
         End Get
     End Property
 
-    Public ReadOnly Property InAllContacts() As Boolean
+    Public ReadOnly Property InAllContacts() As Boolean Implements _IMContactInterface.InAllContacts
         Get
             Try
                 InAllContacts = Not (iParent.AllContacts.Item2(iUsername, IMNetworkType.IMNetworkTypePrivate) Is Nothing)
@@ -367,7 +367,7 @@ Friend Class IMITContact
         End Get
     End Property
 
-    Public ReadOnly Property NetworkType() As IMNetworkType
+    Public ReadOnly Property NetworkType() As IMNetworkType Implements _IMContactInterface.NetworkType
         Get
             Try
                 NetworkType = IMNetworkType.IMNetworkTypePrivate

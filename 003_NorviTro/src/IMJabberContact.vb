@@ -36,7 +36,7 @@ Friend Class IMJabberContact
         mParent.JAB.AddContact(mUsername, GroupName)
     End Sub
 
-    Public Property DisplayName() As String
+    Public Property DisplayName() As String Implements _IMContactInterface.DisplayName
         Get
             ' A local rename wins over the network display name. An empty rename falls back to the
             ' network name.
@@ -55,13 +55,13 @@ Friend Class IMJabberContact
         End Set
     End Property
 
-    Public ReadOnly Property Email() As String
+    Public ReadOnly Property Email() As String Implements _IMContactInterface.Email
         Get
             Return ""
         End Get
     End Property
 
-    Public ReadOnly Property FirstName() As String
+    Public ReadOnly Property FirstName() As String Implements _IMContactInterface.FirstName
         Get
             Return ""
         End Get
@@ -71,7 +71,7 @@ Friend Class IMJabberContact
         Return mParent.GetIMC(Me)
     End Function
 
-    Public ReadOnly Property id() As Integer
+    Public ReadOnly Property id() As Integer Implements _IMContactInterface.id
         Get
             ' The "JAB_" prefix makes the same username hash differently from an MSN contact.
             ' Changing the prefix or the username changes the id that InGroup looks up.
@@ -79,7 +79,7 @@ Friend Class IMJabberContact
         End Get
     End Property
 
-    Public ReadOnly Property InAllContacts() As Boolean
+    Public ReadOnly Property InAllContacts() As Boolean Implements _IMContactInterface.InAllContacts
         Get
             Return (mParent.MyApp.AllContacts.Exists(mUsername, IMNetworkType.IMNetworkTypeJabber))
         End Get
@@ -89,7 +89,7 @@ Friend Class IMJabberContact
         Return (mParent.MyApp.IsUserInGroup(IMNetworkType.IMNetworkTypeJabber, id, GroupName))
     End Function
 
-    Public ReadOnly Property InHisContacts() As Boolean
+    Public ReadOnly Property InHisContacts() As Boolean Implements _IMContactInterface.InHisContacts
         Get
             Return True
         End Get
@@ -101,13 +101,13 @@ Friend Class IMJabberContact
     Public Sub InitContactFromSearch(ByRef id As Integer, ByRef Username As String, ByRef Nick As String, ByRef Nombre As String, ByRef Apellido As String, ByRef Email As String, ByRef Sexo As String, ByRef Pais As Short, ByRef Edad As Byte, ByRef Flag As Byte) Implements _IMContactInterface.InitContactFromSearch
     End Sub
 
-    Public ReadOnly Property InMyContacts() As Boolean
+    Public ReadOnly Property InMyContacts() As Boolean Implements _IMContactInterface.InMyContacts
         Get
             Return mParent.MyApp.MyContacts.Exists(mUsername, IMNetworkType.IMNetworkTypeJabber)
         End Get
     End Property
 
-    Public ReadOnly Property IsAutomaticContact() As Boolean
+    Public ReadOnly Property IsAutomaticContact() As Boolean Implements _IMContactInterface.IsAutomaticContact
         Get
             Return False
         End Get
@@ -117,7 +117,7 @@ Friend Class IMJabberContact
         Return typingTimer IsNot Nothing AndAlso typingTimer.Enabled
     End Function
 
-    Public ReadOnly Property LastName() As String
+    Public ReadOnly Property LastName() As String Implements _IMContactInterface.LastName
         Get
             Return ""
         End Get
@@ -160,13 +160,13 @@ Friend Class IMJabberContact
         Return sUrl
     End Function
 
-    Public ReadOnly Property NetworkType() As IMNetworkType
+    Public ReadOnly Property NetworkType() As IMNetworkType Implements _IMContactInterface.NetworkType
         Get
             Return IMNetworkType.IMNetworkTypeJabber
         End Get
     End Property
 
-    Public ReadOnly Property ParentApp() As IMApp
+    Public ReadOnly Property ParentApp() As IMApp Implements _IMContactInterface.ParentApp
         Get
             Return mParent.MyApp
         End Get
@@ -175,7 +175,7 @@ Friend Class IMJabberContact
     Public Function ParentGroups() As IMGroups Implements _IMContactInterface.ParentGroups
     End Function
 
-    Public ReadOnly Property PendingAuthorization() As Boolean
+    Public ReadOnly Property PendingAuthorization() As Boolean Implements _IMContactInterface.PendingAuthorization
         Get
             Return False
         End Get
@@ -223,7 +223,7 @@ Friend Class IMJabberContact
     Public Sub SetTyping(ByRef IsTyping As Boolean) Implements _IMContactInterface.SetTyping
     End Sub
 
-    Public Property Status() As IMContactStatus
+    Public Property Status() As IMContactStatus Implements _IMContactInterface.Status
         Get
             Return mStatus
         End Get
@@ -235,7 +235,7 @@ Friend Class IMJabberContact
     Public Sub UpdateContactInfo() Implements _IMContactInterface.UpdateContactInfo
     End Sub
 
-    Public ReadOnly Property Username() As String
+    Public ReadOnly Property Username() As String Implements _IMContactInterface.Username
         Get
             Return mUsername
         End Get

@@ -30,7 +30,7 @@ Friend Class IMMSNContact
         mParent.MSN.AddContact(mUsername, GroupName)
     End Sub
 
-    Public Property DisplayName() As String
+    Public Property DisplayName() As String Implements _IMContactInterface.DisplayName
         Get
             ' A non-empty local rename overrides the network display name.
             If sRenamed = "" Then
@@ -48,14 +48,14 @@ Friend Class IMMSNContact
         End Set
     End Property
 
-    Public ReadOnly Property Email() As String
+    Public ReadOnly Property Email() As String Implements _IMContactInterface.Email
         Get
             ' On this network the username is returned as the email.
             Return mUsername
         End Get
     End Property
 
-    Public ReadOnly Property FirstName() As String
+    Public ReadOnly Property FirstName() As String Implements _IMContactInterface.FirstName
         Get
             Return ""
         End Get
@@ -65,7 +65,7 @@ Friend Class IMMSNContact
         Return mParent.GetIMC(Me)
     End Function
 
-    Public ReadOnly Property id() As Integer
+    Public ReadOnly Property id() As Integer Implements _IMContactInterface.id
         Get
             ' The "MSN_" prefix keeps ids apart from Jabber contacts with the same username.
             ' InGroup depends on this id.
@@ -73,7 +73,7 @@ Friend Class IMMSNContact
         End Get
     End Property
 
-    Public ReadOnly Property InAllContacts() As Boolean
+    Public ReadOnly Property InAllContacts() As Boolean Implements _IMContactInterface.InAllContacts
         Get
             Return mParent.MyApp.AllContacts.Exists(mUsername, IMNetworkType.IMNetworkTypeMSN)
         End Get
@@ -83,7 +83,7 @@ Friend Class IMMSNContact
         Return mParent.MyApp.IsUserInGroup(IMNetworkType.IMNetworkTypeMSN, id, GroupName)
     End Function
 
-    Public ReadOnly Property InHisContacts() As Boolean
+    Public ReadOnly Property InHisContacts() As Boolean Implements _IMContactInterface.InHisContacts
         Get
             Return True
         End Get
@@ -95,13 +95,13 @@ Friend Class IMMSNContact
     Public Sub InitContactFromSearch(ByRef id As Integer, ByRef Username As String, ByRef Nick As String, ByRef Nombre As String, ByRef Apellido As String, ByRef Email As String, ByRef Sexo As String, ByRef Pais As Short, ByRef Edad As Byte, ByRef Flag As Byte) Implements _IMContactInterface.InitContactFromSearch
     End Sub
 
-    Public ReadOnly Property InMyContacts() As Boolean
+    Public ReadOnly Property InMyContacts() As Boolean Implements _IMContactInterface.InMyContacts
         Get
             Return mParent.MyApp.MyContacts.Exists(mUsername, IMNetworkType.IMNetworkTypeMSN)
         End Get
     End Property
 
-    Public ReadOnly Property IsAutomaticContact() As Boolean
+    Public ReadOnly Property IsAutomaticContact() As Boolean Implements _IMContactInterface.IsAutomaticContact
         Get
             Return False
         End Get
@@ -111,7 +111,7 @@ Friend Class IMMSNContact
         Return typingTimer IsNot Nothing AndAlso typingTimer.Enabled
     End Function
 
-    Public ReadOnly Property LastName() As String
+    Public ReadOnly Property LastName() As String Implements _IMContactInterface.LastName
         Get
             Return ""
         End Get
@@ -151,13 +151,13 @@ Friend Class IMMSNContact
         Return sUrl
     End Function
 
-    Public ReadOnly Property NetworkType() As IMNetworkType
+    Public ReadOnly Property NetworkType() As IMNetworkType Implements _IMContactInterface.NetworkType
         Get
             Return IMNetworkType.IMNetworkTypeMSN
         End Get
     End Property
 
-    Public ReadOnly Property ParentApp() As IMApp
+    Public ReadOnly Property ParentApp() As IMApp Implements _IMContactInterface.ParentApp
         Get
             Return mParent.MyApp
         End Get
@@ -166,7 +166,7 @@ Friend Class IMMSNContact
     Public Function ParentGroups() As IMGroups Implements _IMContactInterface.ParentGroups
     End Function
 
-    Public ReadOnly Property PendingAuthorization() As Boolean
+    Public ReadOnly Property PendingAuthorization() As Boolean Implements _IMContactInterface.PendingAuthorization
         Get
             Return False
         End Get
@@ -210,7 +210,7 @@ Friend Class IMMSNContact
     Public Sub SetTyping(ByRef IsTyping As Boolean) Implements _IMContactInterface.SetTyping
     End Sub
 
-    Public Property Status() As IMContactStatus
+    Public Property Status() As IMContactStatus Implements _IMContactInterface.Status
         Get
             Return mStatus
         End Get
@@ -222,7 +222,7 @@ Friend Class IMMSNContact
     Public Sub UpdateContactInfo() Implements _IMContactInterface.UpdateContactInfo
     End Sub
 
-    Public ReadOnly Property Username() As String
+    Public ReadOnly Property Username() As String Implements _IMContactInterface.Username
         Get
             Return mUsername
         End Get

@@ -49,13 +49,13 @@ Friend Class IMMSPContact
 
     End Sub
 	
-    Public ReadOnly Property PendingAuthorization() As Boolean
+    Public ReadOnly Property PendingAuthorization() As Boolean Implements _IMContactInterface.PendingAuthorization
         Get
             PendingAuthorization = False
         End Get
     End Property
 
-    Public Property DisplayName() As String
+    Public Property DisplayName() As String Implements _IMContactInterface.DisplayName
         Get
             Try
                 ' A rename takes precedence. Nothing also compares equal to "" here, so an unset
@@ -81,7 +81,7 @@ Friend Class IMMSPContact
         End Set
     End Property
 
-    Private ReadOnly Property IMContactInterface_Email() As String
+    Private ReadOnly Property IMContactInterface_Email() As String Implements _IMContactInterface.Email
         Get
             Try
                 IMContactInterface_Email = Email
@@ -91,7 +91,7 @@ Friend Class IMMSPContact
         End Get
     End Property
 
-    Public ReadOnly Property FirstName() As String
+    Public ReadOnly Property FirstName() As String Implements _IMContactInterface.FirstName
         Get
             Dim vec() As String
             Try
@@ -107,7 +107,7 @@ Friend Class IMMSPContact
         End Get
     End Property
 
-    Public ReadOnly Property id() As Integer
+    Public ReadOnly Property id() As Integer Implements _IMContactInterface.id
         Get
             Try
                 ' This is recomputed on every read from the same "MSP_" prefix that the Username
@@ -120,7 +120,7 @@ Friend Class IMMSPContact
         End Get
     End Property
 
-    Public ReadOnly Property InAllContacts() As Boolean
+    Public ReadOnly Property InAllContacts() As Boolean Implements _IMContactInterface.InAllContacts
         Get
             Try
                 ' Item2 returns Nothing when no entry matches this username on this network. On an
@@ -132,7 +132,7 @@ Friend Class IMMSPContact
         End Get
     End Property
 
-    Public ReadOnly Property InHisContacts() As Boolean
+    Public ReadOnly Property InHisContacts() As Boolean Implements _IMContactInterface.InHisContacts
         Get
             Try
                 InHisContacts = False
@@ -142,7 +142,7 @@ Friend Class IMMSPContact
         End Get
     End Property
 
-    Public ReadOnly Property InMyContacts() As Boolean
+    Public ReadOnly Property InMyContacts() As Boolean Implements _IMContactInterface.InMyContacts
         Get
             Try
                 ' The lookup is by username and network, the same way as in InAllContacts.
@@ -157,13 +157,13 @@ Friend Class IMMSPContact
         End Get
     End Property
 
-    Public ReadOnly Property IsAutomaticContact() As Boolean
+    Public ReadOnly Property IsAutomaticContact() As Boolean Implements _IMContactInterface.IsAutomaticContact
         Get
 
         End Get
     End Property
 
-    Public ReadOnly Property LastName() As String
+    Public ReadOnly Property LastName() As String Implements _IMContactInterface.LastName
         Get
             Dim vec() As String
             Try
@@ -180,7 +180,7 @@ Friend Class IMMSPContact
         End Get
     End Property
 
-    Public ReadOnly Property NetworkType() As IMNetworkType
+    Public ReadOnly Property NetworkType() As IMNetworkType Implements _IMContactInterface.NetworkType
         Get
             Try
                 ' This always reports Jabber, and the collection lookups above use it as the key.
@@ -197,7 +197,7 @@ Friend Class IMMSPContact
         End Set
     End Property
 
-    Public ReadOnly Property ParentApp() As IMApp
+    Public ReadOnly Property ParentApp() As IMApp Implements _IMContactInterface.ParentApp
         Get
             Try
                 ParentApp = iParent.MyApp
@@ -208,7 +208,7 @@ Friend Class IMMSPContact
     End Property
 
 	
-    Public Property Status() As IMContactStatus
+    Public Property Status() As IMContactStatus Implements _IMContactInterface.Status
         Get
             Try
                 Status = iStatus
@@ -224,7 +224,7 @@ Friend Class IMMSPContact
         iStatus = newstatus
     End Sub
 
-    Private ReadOnly Property IMContactInterface_Username() As String
+    Private ReadOnly Property IMContactInterface_Username() As String Implements _IMContactInterface.Username
         Get
             Try
                 IMContactInterface_Username = iUsername

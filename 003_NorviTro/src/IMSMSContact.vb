@@ -57,7 +57,7 @@ Friend Class IMSMSContact
   Private Sub IMContactInterface_Authorize(Optional ByRef bAuthorize As Boolean = True) Implements _IMContactInterface.Authorize
   End Sub
 
-  Public ReadOnly Property PendingAuthorization() As Boolean
+  Public ReadOnly Property PendingAuthorization() As Boolean Implements _IMContactInterface.PendingAuthorization
     Get
       Return False
     End Get
@@ -85,7 +85,7 @@ Friend Class IMSMSContact
     GetIMC = iParent.GetIMC(Me)
   End Function
 
-  Public ReadOnly Property IsAutomaticContact() As Boolean
+  Public ReadOnly Property IsAutomaticContact() As Boolean Implements _IMContactInterface.IsAutomaticContact
     Get
       IsAutomaticContact = False
     End Get
@@ -97,34 +97,34 @@ Friend Class IMSMSContact
     End Set
   End Property
 
-  Public ReadOnly Property ParentApp() As IMApp
+  Public ReadOnly Property ParentApp() As IMApp Implements _IMContactInterface.ParentApp
     Get
       ParentApp = iParent
     End Get
   End Property
 
-  Public ReadOnly Property Username() As String
+  Public ReadOnly Property Username() As String Implements _IMContactInterface.Username
     Get
       Username = iUsername
     End Get
   End Property
-  Public ReadOnly Property id() As Integer
+  Public ReadOnly Property id() As Integer Implements _IMContactInterface.id
     Get
       id = iID
     End Get
   End Property
 
-  Public ReadOnly Property FirstName() As String
+  Public ReadOnly Property FirstName() As String Implements _IMContactInterface.FirstName
     Get
       FirstName = ""
     End Get
   End Property
-  Public ReadOnly Property LastName() As String
+  Public ReadOnly Property LastName() As String Implements _IMContactInterface.LastName
     Get
       LastName = ""
     End Get
   End Property
-  Public Property DisplayName() As String
+  Public Property DisplayName() As String Implements _IMContactInterface.DisplayName
     Get
       DisplayName = iNick
     End Get
@@ -158,12 +158,12 @@ Friend Class IMSMSContact
       End If
     End Set
   End Property
-  Public ReadOnly Property Email() As String
+  Public ReadOnly Property Email() As String Implements _IMContactInterface.Email
     Get
       Email = ""
     End Get
   End Property
-  Private Property Status1() As IMContactStatus
+  Private Property Status1() As IMContactStatus Implements _IMContactInterface.Status
     Get
       ' Always reports online; the setter is ignored.
       Return IMContactStatus.IMContactStatusOnline
@@ -172,7 +172,7 @@ Friend Class IMSMSContact
     End Set
   End Property
 
-  Private ReadOnly Property InHisContacts1() As Boolean
+  Private ReadOnly Property InHisContacts1() As Boolean Implements _IMContactInterface.InHisContacts
     Get
       If iParent.isConnected = False Then
         iParent.ErrorNotConnected()
@@ -183,7 +183,7 @@ Friend Class IMSMSContact
     End Get
   End Property
 
-  Public ReadOnly Property InMyContacts() As Boolean
+  Public ReadOnly Property InMyContacts() As Boolean Implements _IMContactInterface.InMyContacts
     Get
       If iParent.isConnected = False Then
         iParent.ErrorNotConnected()
@@ -198,14 +198,14 @@ Friend Class IMSMSContact
     End Get
   End Property
 
-  Public ReadOnly Property InAllContacts() As Boolean
+  Public ReadOnly Property InAllContacts() As Boolean Implements _IMContactInterface.InAllContacts
     Get
       ' Unlike InMyContacts, this needs no connection.
       Return (iParent.AllContacts.Item2(iUsername, IMNetworkType.IMNetworkTypeSMS) IsNot Nothing)
     End Get
   End Property
 
-  Public ReadOnly Property NetworkType() As IMNetworkType
+  Public ReadOnly Property NetworkType() As IMNetworkType Implements _IMContactInterface.NetworkType
     Get
       Return IMNetworkType.IMNetworkTypeSMS
     End Get

@@ -36,7 +36,7 @@ Implements _IMContactInterface
         Call mParent.YHO.AddContact(mUsername, GroupName)
     End Sub
 
-    Public Property DisplayName() As String
+    Public Property DisplayName() As String Implements _IMContactInterface.DisplayName
         Get
             If sRenamed = "" Then
                 DisplayName = mDisplayName
@@ -53,13 +53,13 @@ Implements _IMContactInterface
         End Set
     End Property
 
-    Public ReadOnly Property Email() As String
+    Public ReadOnly Property Email() As String Implements _IMContactInterface.Email
         Get
             Email = ""
         End Get
     End Property
 
-    Public ReadOnly Property FirstName() As String
+    Public ReadOnly Property FirstName() As String Implements _IMContactInterface.FirstName
         Get
             FirstName = ""
         End Get
@@ -69,7 +69,7 @@ Implements _IMContactInterface
         GetIMC = mParent.GetIMC(Me)
     End Function
 
-    Public ReadOnly Property id() As Integer
+    Public ReadOnly Property id() As Integer Implements _IMContactInterface.id
         Get
             ' The hash input is "YHO_" plus the username, so the id is stable for a given
             ' username. It uses a different input than GetInternalId, which hashes the bare name.
@@ -77,7 +77,7 @@ Implements _IMContactInterface
         End Get
     End Property
 
-    Public ReadOnly Property InAllContacts() As Boolean
+    Public ReadOnly Property InAllContacts() As Boolean Implements _IMContactInterface.InAllContacts
         Get
             InAllContacts = mParent.MyApp.AllContacts.Exists(mUsername, IMNetworkType.IMNetworkTypeYHO)
         End Get
@@ -87,7 +87,7 @@ Implements _IMContactInterface
         InGroup = mParent.MyApp.IsUserInGroup(IMNetworkType.IMNetworkTypeYHO, Me.id, GroupName)
     End Function
 
-    Public ReadOnly Property InHisContacts() As Boolean
+    Public ReadOnly Property InHisContacts() As Boolean Implements _IMContactInterface.InHisContacts
         Get
             InHisContacts = True
         End Get
@@ -102,13 +102,13 @@ Implements _IMContactInterface
         'nothing to do
     End Sub
 
-    Public ReadOnly Property InMyContacts() As Boolean
+    Public ReadOnly Property InMyContacts() As Boolean Implements _IMContactInterface.InMyContacts
         Get
             InMyContacts = mParent.MyApp.MyContacts.Exists(mUsername, IMNetworkType.IMNetworkTypeYHO)
         End Get
     End Property
 
-    Public ReadOnly Property IsAutomaticContact() As Boolean
+    Public ReadOnly Property IsAutomaticContact() As Boolean Implements _IMContactInterface.IsAutomaticContact
         Get
             IsAutomaticContact = False
         End Get
@@ -118,7 +118,7 @@ Implements _IMContactInterface
         IsItTyping = typingTimer.Enabled
     End Function
 
-    Public ReadOnly Property LastName() As String
+    Public ReadOnly Property LastName() As String Implements _IMContactInterface.LastName
         Get
             LastName = ""
         End Get
@@ -173,13 +173,13 @@ Implements _IMContactInterface
         Return sUrl
     End Function
 
-    Public ReadOnly Property NetworkType() As IMNetworkType
+    Public ReadOnly Property NetworkType() As IMNetworkType Implements _IMContactInterface.NetworkType
         Get
             NetworkType = IMNetworkType.IMNetworkTypeYHO
         End Get
     End Property
 
-    Public ReadOnly Property ParentApp() As IMApp
+    Public ReadOnly Property ParentApp() As IMApp Implements _IMContactInterface.ParentApp
         Get
             ParentApp = mParent.MyApp
         End Get
@@ -190,7 +190,7 @@ Implements _IMContactInterface
         ParentGroups = lRet
     End Function
 
-    Public ReadOnly Property PendingAuthorization() As Boolean
+    Public ReadOnly Property PendingAuthorization() As Boolean Implements _IMContactInterface.PendingAuthorization
         Get
             PendingAuthorization = False
         End Get
@@ -240,7 +240,7 @@ Implements _IMContactInterface
         'nothing to do
     End Sub
 
-    Public Property Status() As IMContactStatus
+    Public Property Status() As IMContactStatus Implements _IMContactInterface.Status
         Get
             Status = mStatus
         End Get
@@ -254,7 +254,7 @@ Implements _IMContactInterface
         'Nothing to do
     End Sub
 
-    Public ReadOnly Property Username() As String
+    Public ReadOnly Property Username() As String Implements _IMContactInterface.Username
         Get
             Username = mUsername
         End Get

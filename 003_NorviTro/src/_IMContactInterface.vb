@@ -23,6 +23,20 @@ Interface _IMContactInterface
     Sub CleanUp()
 
     ReadOnly Property GroupChatSupported() As Boolean
+    Property DisplayName() As String
+    ReadOnly Property Email() As String
+    ReadOnly Property FirstName() As String
+    ReadOnly Property LastName() As String
+    ReadOnly Property id() As Integer
+    ReadOnly Property InAllContacts() As Boolean
+    ReadOnly Property InHisContacts() As Boolean
+    ReadOnly Property InMyContacts() As Boolean
+    ReadOnly Property IsAutomaticContact() As Boolean
+    ReadOnly Property NetworkType() As IMNetworkType
+    ReadOnly Property ParentApp() As IMApp
+    ReadOnly Property PendingAuthorization() As Boolean
+    Property Status() As IMContactStatus
+    ReadOnly Property Username() As String
 
     'Standard Methods for Init
     Sub InitContactFromSearch(ByRef id As Integer, ByRef Username As String, ByRef Nick As String, ByRef Nombre As String, ByRef Apellido As String, ByRef Email As String, ByRef Sexo As String, ByRef Pais As Short, ByRef Edad As Byte, ByRef Flag As Byte)

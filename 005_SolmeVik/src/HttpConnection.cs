@@ -36,12 +36,12 @@ namespace SolmeVik
         #endregion
 
         #region connection events
-        private event Connected onConnected;
-        private event ConnectionFailed onConnectionFailed;
-        private event ConnectionLost onConnectionLost;
-        private event PacketReceived onPacketReceived;
+        private event Connection.Connected onConnected;
+        private event Connection.ConnectionFailed onConnectionFailed;
+        private event Connection.ConnectionLost onConnectionLost;
+        private event Connection.PacketReceived onPacketReceived;
 
-        public event Connected evConnected
+        public event Connection.Connected evConnected
         {
             [MethodImpl(MethodImplOptions.Synchronized)]
             add { onConnected += value; }
@@ -49,7 +49,7 @@ namespace SolmeVik
             remove { onConnected -= value; }
         }
 
-        public event ConnectionFailed evConnectionFailed
+        public event Connection.ConnectionFailed evConnectionFailed
         {
             [MethodImpl(MethodImplOptions.Synchronized)]
             add { onConnectionFailed += value; }
@@ -57,7 +57,7 @@ namespace SolmeVik
             remove { onConnectionFailed -= value; }
         }
 
-        public event ConnectionLost evConnectionLost
+        public event Connection.ConnectionLost evConnectionLost
         {
             [MethodImpl(MethodImplOptions.Synchronized)]
             add { onConnectionLost += value; }
@@ -65,7 +65,7 @@ namespace SolmeVik
             remove { onConnectionLost -= value; }
         }
 
-        public event PacketReceived evPacketReceived
+        public event Connection.PacketReceived evPacketReceived
         {
             [MethodImpl(MethodImplOptions.Synchronized)]
             add { onPacketReceived += value; }
