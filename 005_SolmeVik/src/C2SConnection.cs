@@ -278,11 +278,12 @@ namespace SolmeVik {
                             }
                             break;
                         case Estados.RecibiendoDatos:
-                            // The handler may call disconnect; the state is rechecked afterwards
-                            // so no new receive is issued on a closed socket.
+                            // The handler may call disconnect, or shutDown(true) on a packet out of
+                            // sequence; the state is rechecked afterwards so no new receive is
+                            // issued on a closed socket.
                             g(recBuf);
 
-                            if (estado != Estados.Apagando) {
+                            if (estado != Estados.Apagando && estado != Estados.Reconectando) {
 
                                 estado = Estados.RecibiendoCabezal;
                                 forRead = 2;

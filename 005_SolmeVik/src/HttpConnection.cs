@@ -235,7 +235,11 @@ namespace SolmeVik
             //Get the Stream object from the response.
             System.IO.Stream tmp = response.GetResponseStream();
             System.IO.StreamReader reader = new System.IO.StreamReader(tmp);
-            DatosRecibidos(reader.ReadToEnd());
+            string datos = reader.ReadToEnd();
+            // Closed before DatosRecibidos, which may post the next request: an open response
+            // holds one of the two connections allowed per server, and the third post then hangs.
+            response.Close();
+            DatosRecibidos(datos);
         }
 
         private void PostearDatos(string inputData)

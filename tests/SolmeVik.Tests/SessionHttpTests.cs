@@ -1,0 +1,68 @@
+using System;
+using ChatServer;
+using SolmeVik;
+using Xunit;
+
+namespace SolmeVik.Tests
+{
+    /// <summary>
+    /// TESecurity over HttpConnection, which posts to http://127.0.0.1 (port 80) and polls every
+    /// 2 s. The tests of this class run one after another, each with its own server on port 80.
+    /// </summary>
+    public class SessionHttpTests
+    {
+        [Fact]
+        public void HttpLogin_Ok_RaisesEvLoginOkWithServerValues()
+        {
+            using (var ts = new TestServer(Server.DefaultHttpPort))
+            {
+                string user = TestServer.NewUser("hok");
+                int id = ts.Server.AddUser(user, "secret");
+                var c = new SessionClient(TESecurity.ConnectionMode.HTTP);
+
+                c.Connect(ts.Server, user, "secret");
+
+                Assert.True(c.LoginOk.WaitOne(SessionClient.Wait), "no evLoginOk");
+                Assert.Equal(id, c.UserId);
+                Assert.Equal(ts.Server.WebServer, c.WebServer);
+                Assert.Equal(AuxUtils.String2IP("127.0.0.1"), c.LocalIP);
+                Assert.True(ts.Server.IsOnline(id));
+                c.Tes.PostLogout();
+            }
+        }
+
+        [Fact]
+        public void HttpPackets_GoBothWaysThroughPolling()
+        {
+            using (var ts = new TestServer(Server.DefaultHttpPort))
+            {
+                string user = TestServer.NewUser("hpk");
+                int id = ts.Server.AddUser(user, "pw");
+                var c = new SessionClient(TESecurity.ConnectionMode.HTTP);
+                c.Connect(ts.Server, user, "pw");
+                Assert.True(c.LoginOk.WaitOne(SessionClient.Wait), "no evLoginOk");
+
+                // Two packets wait for the first poll, which brings them in one reply of kind 100.
+                byte[] down1 = Server.MakePayload(0, 2040, new byte[] { 1, 2, 3 });
+                byte[] down2 = Server.MakePayload(0, 2041, new byte[] { 4, 5, 6, 7, 8, 9, 10, 11, 12 });
+                Assert.True(ts.Server.Send(id, down1));
+                Assert.True(ts.Server.Send(id, down2));
+                Assert.Equal(down1, c.NextPacket(SessionClient.Wait));
+                Assert.Equal(down2, c.NextPacket(SessionClient.Wait));
+
+                // Sending brings the poll interval back to 2 s; the packet rides the next poll, whose
+                // reply (kind 1) carries the server's packet queued meanwhile.
+                byte[] up = Server.MakePayload(id, 1040, new byte[] { 5, 6 });
+                byte[] down3 = Server.MakePayload(0, 2040, new byte[] { 7 });
+                Assert.True(ts.Server.Send(id, down3));
+                c.Tes.sendPacket(up);
+                var got = ts.NextReceived(SessionClient.Wait);
+                Assert.NotNull(got);
+                Assert.Equal(id, got.Item1);
+                Assert.Equal(up, got.Item2);
+                Assert.Equal(down3, c.NextPacket(SessionClient.Wait));
+                c.Tes.PostLogout();
+            }
+        }
+    }
+}
