@@ -838,6 +838,8 @@ Public Class IMApp
                 If Len(SearchString) > 500 Then SearchString = Left(SearchString, 500)
                 p.addString(SearchString)
                 ReDim Preserve BufOut(p.getCursor - 1)
+                iSearchResult = New IMContacts
+                iSearchResult.Parent = Me
                 CmdSend(1210, BufOut)
             End If
         End If
@@ -1294,7 +1296,8 @@ Public Class IMApp
                 imc.IMContactInterface_AddToGroup(ng)
             End If
         Else
-            Dim imc2 As IMUnknownContact = iUnContacts(id)
+            Dim imc2 As IMUnknownContact = Nothing
+            iUnContacts.TryGetValue(id, imc2)
             Dim myobj As Object = Nothing
             If Not imc2 Is Nothing Then
                 For Each myobj In imc2.PendingStore
@@ -2119,7 +2122,7 @@ Public Class IMApp
     Friend Sub RaiseAddOk(ByRef imc As IMContact)
         Try
             RaiseEvent AddContactSuccessful(imc)
-            If Not gruposContactosAgregados(imc.Username) Is Nothing Then
+            If gruposContactosAgregados.ContainsKey(imc.Username) Then
                 RaiseEvent ContactReceivedToGroup(imc, gruposContactosAgregados(imc.Username))
                 gruposContactosAgregados.Remove(imc.Username)
             End If
@@ -2382,6 +2385,7 @@ Public Class IMApp
         iIntegrationManager = New IMIntegrationManager
         iIntegrationManager.Parent = Me
         iSettings = New IMSettings
+        iSettings.Parent = Me
         InitCollections()
     End Sub
 

@@ -91,11 +91,6 @@ Friend Class IMITContact
 
     Private Sub Authorize(Optional ByRef bAuthorize As Boolean = True) Implements _IMContactInterface.Authorize
         Try
-            If mPendingAut Then
-                iParent.ErrorInvalidCall()
-                Err.Raise(iParent.LastError, , iParent.LastErrorMsg)
-                Exit Sub
-            End If
             If iParent.isConnected = False Then
                 iParent.ErrorNotConnected()
                 Err.Raise(iParent.LastError, , iParent.LastErrorMsg)

@@ -255,6 +255,7 @@ Public Class IMUserProfile
         Dim szUsername As String, szPassword As String
         Dim bEnabled As Boolean, bAuth As Boolean
 
+        If NetworkType = IMNetworkType.IMNetworkTypePrivate Then Return iRequireAuth
         szUsername = ""
         szPassword = ""
         Me.GetPublicNetworkAccount(NetworkType, szUsername, szPassword, bEnabled, bAuth)
