@@ -169,8 +169,9 @@ Partial Class IMApp
                     RaiseContactReceivedToMyContacts(imc)
                 End If
                 If folder <> iPersonasRoot AndAlso iAllGroups.ContainsKey(folder) Then
-                    AddContactToGroupLocal(imc, iAllGroups(folder).GroupName)
-                    RaiseContactReceivedToGroup(imc, iAllGroups(folder).GroupName)
+                    Dim groupName As String = iAllGroups(folder).GroupName
+                    AddContactToGroupLocal(imc, groupName)
+                    RaiseContactReceivedToGroup(imc, groupName)
                 End If
             Case Else
                 SetRenamed(CInt(objType), id, params)
@@ -184,7 +185,8 @@ Partial Class IMApp
     Private Sub RemoveObjectReceived(ByVal folder As Integer, ByVal objType As Short, ByVal id As Integer)
         If objType = 103 Then
             If iAllGroups.ContainsKey(id) Then
-                RemoveFolderInternal(LCase(iAllGroups(id).GroupName))
+                Dim key As String = LCase(iAllGroups(id).GroupName)
+                RemoveFolderInternal(key)
                 iAllGroups.Remove(id)
             End If
             Exit Sub
@@ -194,7 +196,9 @@ Partial Class IMApp
         If objType = 155 Then network = IMNetworkType.IMNetworkTypeFederate
         Dim imc As IMContact = iAllContacts.Item2(id, network)
         If imc Is Nothing Then Exit Sub
-        If iAllGroups.ContainsKey(folder) Then RemoveContactFromGroupLocal(imc, iAllGroups(folder).GroupName)
+        Dim groupName As String = Nothing
+        If iAllGroups.ContainsKey(folder) Then groupName = iAllGroups(folder).GroupName
+        If groupName IsNot Nothing Then RemoveContactFromGroupLocal(imc, groupName)
         If imc.ParentGroups.Count = 0 And Not iMyContacts.Item2(id, network) Is Nothing Then
             iMyContacts.Remove(imc)
             RaiseContactRemovedFromMyContacts(imc)

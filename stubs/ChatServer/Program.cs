@@ -32,7 +32,7 @@ namespace ChatServer {
                 i++;
             }
 
-            Server server = new Server(port, httpPort);
+            ImServer server = new ImServer(port, httpPort);
             server.Log = Console.Out;
             if (webServer != null)
                 server.WebServer = webServer;

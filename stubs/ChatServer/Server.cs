@@ -16,7 +16,7 @@ namespace ChatServer {
     /// packet goes to OnPacketReceived (the one dispatch point); Send puts a payload into a user's
     /// session. Payloads in both directions start [TEID long][cmd short][params]: from a client
     /// the TEID is the sender's own user id, from the server it is the other party (0 for the
-    /// server itself); see MakePayload.
+    /// server itself); see MakePayload. ImServer adds IMApp's commands through the hooks below.
     /// </summary>
     public class Server : IDisposable {
         public const int DefaultTcpPort = 12890;
@@ -132,14 +132,19 @@ namespace ChatServer {
         #region Users
         /// <summary>Adds a user, or sets the password of one already there; returns its id.</summary>
         public int AddUser(string name, string password) {
+            User u;
+            bool added = false;
             lock (sync) {
-                User u;
-                if (users.TryGetValue(name, out u))
+                if (users.TryGetValue(name, out u)) {
                     u.Password = password;
-                else
+                } else {
                     u = AddUserLocked(name, password);
-                return u.Id;
+                    added = true;
+                }
             }
+            if (added)
+                OnUserAdded(u.Id, u.Name);
+            return u.Id;
         }
 
         /// <summary>The user's id, or 0 for an unknown user.</summary>
@@ -147,6 +152,17 @@ namespace ChatServer {
             lock (sync) {
                 User u;
                 return users.TryGetValue(name, out u) ? u.Id : 0;
+            }
+        }
+
+        /// <summary>For a layer on top: sets a new password when the old one is right.</summary>
+        protected bool ChangePassword(string name, string oldPassword, string newPassword) {
+            lock (sync) {
+                User u;
+                if (!users.TryGetValue(name, out u) || u.Password != oldPassword)
+                    return false;
+                u.Password = newPassword;
+                return true;
             }
         }
 
@@ -241,6 +257,38 @@ namespace ChatServer {
         }
         #endregion
 
+        #region Hooks for a command layer
+        // Except ReplacedNotice, none is called under the server's locks, so a layer may Send from them.
+
+        /// <summary>A new user, from AddUser or a registration (login kind 1).</summary>
+        protected virtual void OnUserAdded(int userId, string name) {
+        }
+
+        /// <summary>
+        /// After a login reply LoginOk has been sent (TCP) or is ready for the client's poll
+        /// (HTTP): what Send puts into the session now follows it. kind is regData's first byte
+        /// (4, 5 or 1); regData is the decrypted registration data, zero-padded to 8.
+        /// </summary>
+        protected virtual void OnLoggedIn(Session session, byte kind, byte[] regData) {
+        }
+
+        /// <summary>
+        /// A logged-in session is over for good: the TCP socket stayed down past ReconnectWindow,
+        /// HTTP stopped polling for IdleTimeout, or a new login of the same user replaced it.
+        /// </summary>
+        protected virtual void OnSessionEnded(Session session) {
+        }
+
+        /// <summary>
+        /// The payload sent to a session that a new login of the same user replaces, before it is
+        /// closed (HTTP: handed out on its next poll); null sends nothing. Called under the server's
+        /// lock: build the payload, no more.
+        /// </summary>
+        protected virtual byte[] ReplacedNotice(Session old) {
+            return null;
+        }
+        #endregion
+
         #region Login
         /// <summary>
         /// Reads the login block (TESecurity.conexion_evConnected): [appVersion long][client public
@@ -248,8 +296,10 @@ namespace ChatServer {
         /// [appHD\0][enc(regData padded to 8)]. Sets up and registers the session on success and
         /// returns the encrypted reply: LoginOk, or a refusal code that IMApp.Server_LoginCmd reads.
         /// </summary>
-        private byte[] Login(Session session, byte[] block, int serverIP, int clientIP, out bool ok) {
+        private byte[] Login(Session session, byte[] block, int serverIP, int clientIP, out bool ok, out byte kind, out byte[] regData) {
             ok = false;
+            kind = 0;
+            regData = null;
             PacketUtil pu = new PacketUtil(block);
             pu.getLong();
             byte[] clientKey = pu.getBA(128);
@@ -284,12 +334,13 @@ namespace ChatServer {
             pu.getLong();
             pu.getString();
             int regLen = (block.Length - pu.getCursor()) / 8 * 8;
-            byte[] regData = regLen > 0 ? Session.Decrypt(block, pu.getCursor(), regLen, key) : new byte[1];
-            byte kind = regData[0];
+            regData = regLen > 0 ? Session.Decrypt(block, pu.getCursor(), regLen, key) : new byte[1];
+            kind = regData[0];
             if (udpPort != session.UdpPort)
                 Trace("Login of {0} names UDP port {1}, was given {2}", user, udpPort, session.UdpPort);
 
             User u = null;
+            Session replaced = null;
             lock (sync) {
                 users.TryGetValue(user, out u);
                 switch (kind) {
@@ -328,8 +379,16 @@ namespace ChatServer {
                     session.SetKey(key);
                     session.LoggedIn = true;
                     Session old;
-                    if (sessions.TryGetValue(u.Id, out old) && old != session)
-                        EndLocked(old);
+                    if (sessions.TryGetValue(u.Id, out old) && old != session) {
+                        byte[] notice = ReplacedNotice(old);
+                        if (notice != null) {
+                            lock (old.Lock) {
+                                old.Push(old.Seal(notice, old.OutSeq++));
+                            }
+                        }
+                        if (EndLocked(old, notice != null))
+                            replaced = old;
+                    }
                     sessions[u.Id] = session;
                     if (!session.IsHttp)
                         byUdpPort[session.UdpPort] = session;
@@ -340,6 +399,10 @@ namespace ChatServer {
                 return Session.Encrypt(reply, reply.Length, key);
             }
             Trace("Login of {0} (kind {1}) ok, id {2}", user, kind, u.Id);
+            if (kind == 1)
+                OnUserAdded(u.Id, u.Name);
+            if (replaced != null)
+                OnSessionEnded(replaced);
             ok = true;
             byte[] loginOk = new byte[1000];
             PacketUtil po = new PacketUtil(loginOk);
@@ -362,17 +425,23 @@ namespace ChatServer {
             return r;
         }
 
-        private void EndLocked(Session s) {
+        /// <summary>
+        /// True when the session was logged in. keepHttp leaves an HTTP session findable, so that
+        /// its next poll gets what waits in its outbox (the ReplacedNotice) once.
+        /// </summary>
+        private bool EndLocked(Session s, bool keepHttp = false) {
             Session x;
             if (sessions.TryGetValue(s.UserId, out x) && x == s)
                 sessions.Remove(s.UserId);
             if (byUdpPort.TryGetValue(s.UdpPort, out x) && x == s)
                 byUdpPort.Remove(s.UdpPort);
-            if (s.IsHttp)
+            if (s.IsHttp && !keepHttp)
                 byHttpId.Remove(s.HttpId);
             lock (s.Lock) {
+                bool was = s.LoggedIn;
                 s.Detach();
                 s.LoggedIn = false;
+                return was;
             }
         }
 
@@ -405,6 +474,7 @@ namespace ChatServer {
 
         private void Sweep(object state) {
             DateTime now = DateTime.UtcNow;
+            List<Session> gone = new List<Session>();
             lock (sync) {
                 List<Session> ended = new List<Session>();
                 foreach (Session s in sessions.Values) {
@@ -417,9 +487,12 @@ namespace ChatServer {
                 }
                 foreach (Session s in ended) {
                     Trace("Session of {0} ended", s.User);
-                    EndLocked(s);
+                    if (EndLocked(s))
+                        gone.Add(s);
                 }
             }
+            foreach (Session s in gone)
+                OnSessionEnded(s);
         }
         #endregion
 
@@ -515,7 +588,9 @@ namespace ChatServer {
             pu.getInt();
             pu.getInt();
             bool ok;
-            byte[] reply = Login(session, pu.getBA(), IPOf(s.LocalEndPoint), IPOf(s.RemoteEndPoint), out ok);
+            byte kind;
+            byte[] regData;
+            byte[] reply = Login(session, pu.getBA(), IPOf(s.LocalEndPoint), IPOf(s.RemoteEndPoint), out ok, out kind, out regData);
             lock (session.Lock) {
                 // The socket is the session's before the reply goes, so the user is online as soon
                 // as the client sees LoginOk; packets sent to it since it was registered went to
@@ -525,6 +600,8 @@ namespace ChatServer {
                 s.Send(Session.Frame(reply));
                 session.Flush();
             }
+            if (ok)
+                OnLoggedIn(session, kind, regData);
             return ok;
         }
 
@@ -647,10 +724,14 @@ namespace ChatServer {
                     pu.getLong();
                     pu.getString();
                     bool ok;
-                    byte[] loginReply = Login(s, pu.getBA(), serverIP, clientIP, out ok);
+                    byte kind;
+                    byte[] regData;
+                    byte[] loginReply = Login(s, pu.getBA(), serverIP, clientIP, out ok, out kind, out regData);
                     lock (s.Lock) {
                         s.LoginReply = loginReply;
                     }
+                    if (ok)
+                        OnLoggedIn(s, kind, regData);
                     return new byte[] { 1 };
                 case 2:
                     byte[] answer;
@@ -668,8 +749,15 @@ namespace ChatServer {
                     }
                     return answer;
                 case 100:
-                    if (!s.LoggedIn)
-                        return new byte[] { 0 };
+                    if (!s.LoggedIn) {
+                        // A session replaced by a new login gets its ReplacedNotice, then no more.
+                        if (s.Key == null || s.Outbox.Count == 0)
+                            return new byte[] { 0 };
+                        lock (sync) {
+                            byHttpId.Remove(id);
+                        }
+                        return HttpPending(s);
+                    }
                     int count = pu.getInt();
                     for (int i = 0; i < count; i++) {
                         int len = pu.getInt();
@@ -728,7 +816,7 @@ namespace ChatServer {
             t.Start();
         }
 
-        private void Trace(string format, params object[] args) {
+        protected void Trace(string format, params object[] args) {
             TextWriter log = Log;
             if (log == null)
                 return;

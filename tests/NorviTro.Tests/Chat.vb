@@ -1,0 +1,125 @@
+Imports System.Collections.Concurrent
+Imports System.Threading
+Imports ChatServer
+Imports SolmeVik
+Imports Xunit
+
+''' <summary>
+''' A chat server stand-in on a free loopback port, and IMApp clients that log in to it. The
+''' licence check refuses every key, so a client starts where Connect goes on after it: InitAll,
+''' then TESecurity.login with the arguments Connect builds. The events of IMApp come on pool
+''' threads; Events records them by name for the tests to wait on.
+''' </summary>
+Public NotInheritable Class Chat
+    Implements IDisposable
+
+    Public Shared ReadOnly Wait As TimeSpan = TimeSpan.FromSeconds(10)
+    Public ReadOnly Server As ImServer
+
+    Public Sub New()
+        Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory
+        If Environment.GetEnvironmentVariable("NORVITRO_LOG") IsNot Nothing AndAlso NorviTro.Types.NorviTroTraceSource.Listeners.Count < 3 Then
+            NorviTro.Types.NorviTroTraceSource.Switch.Level = SourceLevels.All
+            NorviTro.Types.NorviTroTraceSource.Listeners.Add(New TextWriterTraceListener(Environment.GetEnvironmentVariable("NORVITRO_LOG")))
+            Trace.AutoFlush = True
+        End If
+        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        l.Start()
+        Dim port As Integer = CType(l.LocalEndpoint, Net.IPEndPoint).Port
+        l.Stop()
+        Server = New ImServer(port, 0)
+        Server.Start()
+    End Sub
+
+    ''' <summary>Connect's login after the licence check: [kind][Serial2]["1.00"], kind 4.</summary>
+    Public Sub Login(ByVal app As IMApp, ByVal user As String, ByVal password As String, Optional ByVal regData() As Byte = Nothing)
+        If regData Is Nothing Then regData = Reg(4, "", "1.00")
+        app.ServerAddress = "127.0.0.1"
+        app.InitAll()
+        app.iUsername = user.ToLower
+        app.iStatus = IMUserStatus.IMUserStatusOnline
+        app.GetServer.login(user, password, "127.0.0.1", "127.0.0.1", CUShort(Server.TcpPort), 2501, regData)
+    End Sub
+
+    Public Shared Function Reg(ByVal kind As Byte, ByVal ParamArray strings() As String) As Byte()
+        Dim buf(1000) As Byte
+        Dim p As New PacketUtil(buf)
+        p.addByte(kind)
+        For Each s As String In strings
+            p.addString(s)
+        Next
+        ReDim Preserve buf(p.getCursor - 1)
+        Return buf
+    End Function
+
+    ''' <summary>A client of its own, logged in as user (made on the server if new) and Connected.</summary>
+    Public Function Connect(ByVal user As String, Optional ByVal password As String = "pw") As Client
+        If Server.GetUserId(user) = 0 Then Server.AddUser(user, password)
+        Dim c As New Client(New IMApp)
+        Login(c.App, user, password)
+        c.WaitFor("Connected")
+        Return c
+    End Function
+
+    Public Shared Sub Until(ByVal condition As Func(Of Boolean), ByVal what As String)
+        Dim sw As Stopwatch = Stopwatch.StartNew
+        While Not condition()
+            If sw.Elapsed > Wait Then Assert.True(False, "Timed out waiting for " & what)
+            Thread.Sleep(20)
+        End While
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Server.Stop()
+    End Sub
+End Class
+
+''' <summary>An IMApp and the events it raised, in order, each with its arguments.</summary>
+Public NotInheritable Class Client
+    Public ReadOnly App As IMApp
+    Public ReadOnly Events As New ConcurrentQueue(Of KeyValuePair(Of String, Object()))
+
+    Public Sub New(ByVal app As IMApp)
+        Me.App = app
+        AddHandler app.Connected, Sub() Record("Connected")
+        AddHandler app.ConnectionFailed, Sub(r, d) Record("ConnectionFailed", r, d)
+        AddHandler app.ConnectionLost, Sub(r) Record("ConnectionLost", r)
+        AddHandler app.ForgotPasswordOk, Sub() Record("ForgotPasswordOk")
+        AddHandler app.ForgotPasswordFailed, Sub() Record("ForgotPasswordFailed")
+        AddHandler app.GroupReceived, Sub(g) Record("GroupReceived", g)
+        AddHandler app.ContactListCompleted, Sub() Record("ContactListCompleted")
+        AddHandler app.ContactReceivedToGroup, Sub(c As IMContact, ByRef g As String) Record("ContactReceivedToGroup", c, g)
+        AddHandler app.ContactReceivedToMyContacts, Sub(c) Record("ContactReceivedToMyContacts", c)
+        AddHandler app.ContactReceivedToHisContacts, Sub(c) Record("ContactReceivedToHisContacts", c)
+        AddHandler app.ContactRemovedFromMyContacts, Sub(c) Record("ContactRemovedFromMyContacts", c)
+        AddHandler app.ContactRemovedFromHisContacts, Sub(c) Record("ContactRemovedFromHisContacts", c)
+        AddHandler app.StatusChanged, Sub(c) Record("StatusChanged", c, c.Status, c.StatusText)
+        AddHandler app.MessageReceived, Sub(c, m, o, d) Record("MessageReceived", c, m, o, d)
+        AddHandler app.DataReceived, Sub(c As IMContact, n As String, ByRef d As Object, o As Boolean, t As DateTime) Record("DataReceived", c, n, d, o)
+        AddHandler app.IsTypingReceived, Sub(c, t) Record("IsTypingReceived", c, t)
+        AddHandler app.MessageAckReceived, Sub(ByRef c As IMContact) Record("MessageAckReceived", c)
+        AddHandler app.SearchCompleted, Sub() Record("SearchCompleted")
+        AddHandler app.AuthorizationRequestReceived, Sub(ByRef c As IMContact) Record("AuthorizationRequestReceived", c)
+        AddHandler app.AddContactSuccessful, Sub(ByRef c As IMContact) Record("AddContactSuccessful", c)
+        AddHandler app.AddContactFailed, Sub(ByRef u As String, r As IMErrorCode, d As String, ByRef t As IMNetworkType) Record("AddContactFailed", u, r, d, t)
+        AddHandler app.ServerMessage, Sub(t, m) Record("ServerMessage", t, m)
+        AddHandler app.InternalCommandReceived, Sub(c, p) Record("InternalCommandReceived", c, p)
+        AddHandler app.ContactInformationUpdated, Sub(ByRef c As IMContact) Record("ContactInformationUpdated", c)
+        AddHandler app.DisplayPictureChanged, Sub(c) Record("DisplayPictureChanged", c)
+    End Sub
+
+    Private Sub Record(ByVal name As String, ByVal ParamArray args() As Object)
+        Events.Enqueue(New KeyValuePair(Of String, Object())(name, args))
+    End Sub
+
+    ''' <summary>The arguments of every event of that name so far.</summary>
+    Public Function Seen(ByVal name As String) As List(Of Object())
+        Return Events.Where(Function(e) e.Key = name).Select(Function(e) e.Value).ToList
+    End Function
+
+    ''' <summary>Waits for the count-th event of that name and returns its arguments.</summary>
+    Public Function WaitFor(ByVal name As String, Optional ByVal count As Integer = 1) As Object()
+        Chat.Until(Function() Seen(name).Count >= count, name)
+        Return Seen(name)(count - 1)
+    End Function
+End Class
