@@ -425,7 +425,9 @@ namespace SolmeVik {
 
             if (estado != Estados.Reconectando) {
                 try {
-                    s.BeginSend(sendData, 0, sendData.Length, SocketFlags.None, new AsyncCallback(finSend), null);
+                    // Sent at once: under Mono a BeginSend still queued when disconnect closes the
+                    // socket is dropped, and the logout's last packet was lost that way.
+                    s.Send(sendData, 0, sendData.Length, SocketFlags.None);
                 } catch (Exception e) {
                     AuxUtils.TENet2TraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} Error sending data to bellevan server {1}", cRef, e);
                     shutDown(true);

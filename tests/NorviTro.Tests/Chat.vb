@@ -28,6 +28,7 @@ Public NotInheritable Class Chat
         Dim port As Integer = CType(l.LocalEndpoint, Net.IPEndPoint).Port
         l.Stop()
         Server = New ImServer(port, 0)
+        If Environment.GetEnvironmentVariable("CHATSERVER_LOG") IsNot Nothing Then Server.Log = New IO.StreamWriter(Environment.GetEnvironmentVariable("CHATSERVER_LOG"), True) With {.AutoFlush = True}
         Server.Start()
     End Sub
 
@@ -38,6 +39,9 @@ Public NotInheritable Class Chat
         app.InitAll()
         app.iUsername = user.ToLower
         app.iStatus = IMUserStatus.IMUserStatusOnline
+        For Each field In {({"iPwd", CObj(password)}), ({"bConnecting", CObj(True)})}
+            GetType(IMApp).GetField(CStr(field(0)), Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(app, field(1))
+        Next
         app.GetServer.login(user, password, "127.0.0.1", "127.0.0.1", CUShort(Server.TcpPort), 2501, regData)
     End Sub
 
@@ -61,10 +65,22 @@ Public NotInheritable Class Chat
         Return c
     End Function
 
-    Public Shared Sub Until(ByVal condition As Func(Of Boolean), ByVal what As String)
+    ''' <summary>a adds b into group (made first if new); b's client authorizes it by itself.</summary>
+    Public Shared Sub AddToList(ByVal a As Client, ByVal b As String, Optional ByVal group As String = "Friends")
+        Dim n As Integer = a.Seen("AddContactSuccessful").Count + 1
+        If a.App.AllGroups.Count = 0 OrElse Not a.Seen("GroupReceived").Any(Function(g) CStr(g(0)) = group) Then
+            Dim groups As Integer = a.Seen("GroupReceived").Count + 1
+            a.App.AddGroup(group)
+            a.WaitFor("GroupReceived", groups)
+        End If
+        a.App.AddContact(b, IMNetworkType.IMNetworkTypePrivate, group)
+        a.WaitFor("AddContactSuccessful", n)
+    End Sub
+
+    Public Shared Sub Until(ByVal condition As Func(Of Boolean), ByVal what As String, Optional ByVal seconds As Integer = 10)
         Dim sw As Stopwatch = Stopwatch.StartNew
         While Not condition()
-            If sw.Elapsed > Wait Then Assert.True(False, "Timed out waiting for " & what)
+            If sw.Elapsed.TotalSeconds > seconds Then Assert.True(False, "Timed out waiting for " & what)
             Thread.Sleep(20)
         End While
     End Sub
