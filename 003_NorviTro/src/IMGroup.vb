@@ -71,6 +71,8 @@ Public Class IMGroup
 			Return szGroupName
 		End Get
 		Set(ByVal Value As String)
+               ' The same name is no rename: a ByRef argument writes the name back on return.
+               If Value = szGroupName Then Exit Property
                If Not (MyApp Is Nothing) Then
                    ' The personas root group cannot be renamed, unless its id is 0.
                    If iID = MyApp.PersonasRoot And iID <> 0 Then

@@ -112,6 +112,7 @@ Friend Class IMITContact
             End If
 
             iParent.CmdSend(1205, pkt, -1)
+            If bAuthorize Then mPendingAut = False
 
             iParent.SendMsgVariant(iID, "Internal", 2, Nothing, True)
 
@@ -996,8 +997,8 @@ Friend Class IMITContact
         iIP = CInt((spl(7)))
     End Sub
     ''' <summary>
-    ''' The pending state is fixed here. No member of this class clears it, and while it is set most
-    ''' actions are refused.
+    ''' The pending state is set here and cleared only when the contact is authorized; while it is
+    ''' set most actions are refused.
     ''' </summary>
     Public Sub New(ByVal isPending As Boolean)
         MyBase.New()
