@@ -321,17 +321,15 @@ Partial Class IMApp
     End Function
 
     ''' <summary>
-    ''' [file][size Long][tunnel id][key][IP]: the key has no length of its own, and the IP, the
-    ''' last zero-ended string, holds no zero byte, so the key is what lies between the two.
+    ''' [file][size Long][tunnel id][key][IP]: the key has no length of its own; it is as long as
+    ''' the keys the file-transfer manager makes.
     ''' </summary>
     Private Sub ReceiveFileTransferRequest(ByVal fromId As Integer, ByVal imc As IMContact, ByVal data() As Byte)
         Dim fp As New PacketUtil(data)
         Dim fileName As String = fp.getString
         Dim size As Integer = fp.getLong
         Dim tunnel As String = fp.getString
-        Dim ipStart As Integer = Array.LastIndexOf(data, CByte(0), data.Length - 2) + 1
-        If ipStart <= fp.getCursor Then ipStart = fp.getCursor + 1
-        Dim key() As Byte = fp.getBA(ipStart - fp.getCursor)
+        Dim key() As Byte = fp.getBA(FTMngr.GetRandomKey.Length)
         Dim ip As String = fp.getString
         Dim f As New IMFileTransfer
         f.Init(Me, fromId, fileName, size, tunnel, key, ip, True)

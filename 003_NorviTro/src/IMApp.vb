@@ -2424,7 +2424,7 @@ Public Class IMApp
         Dim myPack As New PacketUtil(myBuf)
         myPack.addString(f.id)
         myPack.addBA(f.Key)
-        ReDim Preserve myBuf(p.getCursor)
+        ReDim Preserve myBuf(myPack.getCursor - 1)
         CmdSend(1401, myBuf)
         StartFT = f
     End Function

@@ -83,12 +83,12 @@ Public Class IMFileTransfer
 
     Public ReadOnly Property ParentContact() As IMContact
         Get
-            ' Contacts are keyed by FromID as a string. AllContacts is checked first and search
+            ' Contacts are keyed by network and FromID. AllContacts is checked first and search
             ' results are the fallback.
-            If iParent.AllContacts.iContacts.ContainsKey(CStr(iFromID)) Then
-                Return iParent.AllContacts.iContacts(CStr(iFromID))
+            If iParent.AllContacts.iContactsById.ContainsKey(iFromType & ":" & iFromID) Then
+                Return iParent.AllContacts.iContactsById(iFromType & ":" & iFromID)
             Else
-                Return iParent.SearchResultContacts.iContacts(CStr(iFromID))
+                Return iParent.SearchResultContacts.iContactsById(iFromType & ":" & iFromID)
             End If
 
         End Get

@@ -65,6 +65,15 @@ Public NotInheritable Class Chat
         Return c
     End Function
 
+    ''' <summary>ann and bob in each other's lists; returns ann's contact bob.</summary>
+    Public Function Friends(ByRef ann As Client, ByRef bob As Client) As IMContact
+        bob = Connect("bob")
+        ann = Connect("ann")
+        AddToList(ann, "bob")
+        AddToList(bob, "ann")
+        Return ann.App.MyContacts.Item("bob")
+    End Function
+
     ''' <summary>a adds b into group (made first if new); b's client authorizes it by itself.</summary>
     Public Shared Sub AddToList(ByVal a As Client, ByVal b As String, Optional ByVal group As String = "Friends")
         Dim n As Integer = a.Seen("AddContactSuccessful").Count + 1
@@ -122,6 +131,11 @@ Public NotInheritable Class Client
         AddHandler app.InternalCommandReceived, Sub(c, p) Record("InternalCommandReceived", c, p)
         AddHandler app.ContactInformationUpdated, Sub(ByRef c As IMContact) Record("ContactInformationUpdated", c)
         AddHandler app.DisplayPictureChanged, Sub(c) Record("DisplayPictureChanged", c)
+        AddHandler app.FileTransferRequestReceived, Sub(c, f) Record("FileTransferRequestReceived", c, f)
+        AddHandler app.FileTransferRequestAccepted, Sub(c, f) Record("FileTransferRequestAccepted", c, f)
+        AddHandler app.FileTransferRequestDenied, Sub(c, f) Record("FileTransferRequestDenied", c, f)
+        AddHandler app.FileTransferCompleted, Sub(c, f) Record("FileTransferCompleted", c, f)
+        AddHandler app.FileTransferCanceled, Sub(c, f) Record("FileTransferCanceled", c, f)
     End Sub
 
     Private Sub Record(ByVal name As String, ByVal ParamArray args() As Object)

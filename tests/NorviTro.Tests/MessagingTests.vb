@@ -2,19 +2,11 @@ Imports Xunit
 
 ''' <summary>Between users on the chat server: messages, data, typing, search, adding, authorizing, removing, notices.</summary>
 Public Class MessagingTests
-    Private Shared Function Friends(ByVal chat As Chat, ByRef ann As Client, ByRef bob As Client) As IMContact
-        bob = chat.Connect("bob")
-        ann = chat.Connect("ann")
-        Chat.AddToList(ann, "bob")
-        Chat.AddToList(bob, "ann")
-        Return ann.App.MyContacts.Item("bob")
-    End Function
-
     <Fact>
     Public Sub MessagesArriveLiveOrStoredWithAcknowledgements()
         Using chat As New Chat
             Dim ann As Client = Nothing, bob As Client = Nothing
-            Dim toBob = Friends(chat, ann, bob)
+            Dim toBob = chat.Friends(ann, bob)
             toBob.SendMessage("hello € there")
             Dim got = bob.WaitFor("MessageReceived")
             Assert.Equal("ann", CType(got(0), IMContact).Username)
@@ -54,7 +46,7 @@ Public Class MessagingTests
     Public Sub DataArrivesByContactAndByUsername()
         Using chat As New Chat
             Dim ann As Client = Nothing, bob As Client = Nothing
-            Dim toBob = Friends(chat, ann, bob)
+            Dim toBob = chat.Friends(ann, bob)
             toBob.SendData("count", 42)
             Dim got = bob.WaitFor("DataReceived")
             Assert.Equal("count", got(1))
@@ -68,7 +60,7 @@ Public Class MessagingTests
     Public Sub TypingIsRaisedOnlyWhenItChanges()
         Using chat As New Chat
             Dim ann As Client = Nothing, bob As Client = Nothing
-            Dim toBob = Friends(chat, ann, bob)
+            Dim toBob = chat.Friends(ann, bob)
             toBob.SendIsTyping(True)
             toBob.SendIsTyping(True)
             toBob.SendIsTyping(False)
@@ -130,7 +122,7 @@ Public Class MessagingTests
     Public Sub RemovingTakesTheContactOutOnBothSides()
         Using chat As New Chat
             Dim ann As Client = Nothing, bob As Client = Nothing
-            Dim toBob = Friends(chat, ann, bob)
+            Dim toBob = chat.Friends(ann, bob)
             bob.App.MyContacts.Item("ann").RemoveFromHisContacts()
             Assert.Equal("bob", CType(ann.WaitFor("ContactRemovedFromHisContacts")(0), IMContact).Username)
             toBob.RemoveContact()
@@ -144,7 +136,7 @@ Public Class MessagingTests
     Public Sub ServerNoticesInternalCommandsAndInformationUpdatesReachTheHost()
         Using chat As New Chat
             Dim ann As Client = Nothing, bob As Client = Nothing
-            Friends(chat, ann, bob)
+            chat.Friends(ann, bob)
             chat.Server.ServerMessage("ann", "Maintenance", "at noon")
             Assert.Equal({"Maintenance", "at noon"}, ann.WaitFor("ServerMessage"))
             ann.App.GetInternalObject.RegisterCommandHandler(3000)
