@@ -237,9 +237,9 @@ Friend Class IMFedContact
 
     ReadOnly Property InAllContacts() As Boolean Implements _IMContactInterface.InAllContacts
         Get
-            ' Checks under the Private type, which is the same type AddToAllContacts uses to add
+            ' Checks under the Federate type, which is the same type AddToAllContacts uses to add
             ' the contact.
-            Return (iParent.AllContacts.Item2(iUsername, IMNetworkType.IMNetworkTypePrivate) IsNot Nothing)
+            Return (iParent.AllContacts.Item2(iUsername, IMNetworkType.IMNetworkTypeFederate) IsNot Nothing)
         End Get
     End Property
 
@@ -329,7 +329,7 @@ Friend Class IMFedContact
             Err.Raise(iParent.LastError, , iParent.LastErrorMsg)
             Exit Sub
         End If
-        ' Puts the contact into AllContacts under Private before anything is sent.
+        ' Puts the contact into AllContacts under Federate before anything is sent.
         AddToAllContacts()
         ' Messages are cut to 10000 characters, and the 10501-byte buffer is trimmed to the
         ' cursor. The packet holds the username, then the tick count, then the text.
@@ -348,7 +348,7 @@ Friend Class IMFedContact
     End Sub
     Private Sub AddToAllContacts()
         If Not (InAllContacts) Then
-            iParent.AllContacts.Add(Me, IMNetworkType.IMNetworkTypePrivate)
+            iParent.AllContacts.Add(Me, IMNetworkType.IMNetworkTypeFederate)
         End If
     End Sub
 

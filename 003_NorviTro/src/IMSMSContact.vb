@@ -332,7 +332,7 @@ Friend Class IMSMSContact
 
   Public Sub IMContactInterface_AddToAllContacts()
     If Not Me.InAllContacts Then
-      iParent.AllContacts.Add(Me, IMNetworkType.IMNetworkTypePrivate)
+      iParent.AllContacts.Add(Me, IMNetworkType.IMNetworkTypeSMS)
     End If
   End Sub
 

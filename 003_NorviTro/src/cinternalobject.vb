@@ -190,7 +190,7 @@ Imports System.Drawing
     Private Function Image2String(ByVal img As Image) As String
         'Image es un WinFrm, o .. otro Imagedll
         Dim ms As New MemoryStream
-        img.Save(ms, img.RawFormat)
+        img.Save(ms, System.Drawing.Imaging.ImageFormat.Jpeg)
         Image2String = Convert.ToBase64String(ms.ToArray)
     End Function
     Public Function GetInternalId(ByRef contact As IMContact) As Integer

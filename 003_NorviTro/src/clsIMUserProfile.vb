@@ -652,7 +652,8 @@ Public Class IMUserProfile
 
 
         Dim bmPhoto As New Bitmap(Width, Height, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
-        bmPhoto.SetResolution(imgPhoto.HorizontalResolution, imgPhoto.VerticalResolution)
+        ' A thumbnail made by Mono's GDI+ has no resolution (0), which SetResolution refuses.
+        If imgPhoto.HorizontalResolution > 0 Then bmPhoto.SetResolution(imgPhoto.HorizontalResolution, imgPhoto.VerticalResolution)
 
 
         Dim grPhoto As Graphics = Graphics.FromImage(bmPhoto)

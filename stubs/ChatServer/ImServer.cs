@@ -3,6 +3,7 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using System.Net;
 using System.Text;
 using SolmeVik;
 
@@ -73,6 +74,7 @@ namespace ChatServer {
         private readonly Dictionary<int, Account> byId = new Dictionary<int, Account>();
         private readonly Dictionary<string, Account> byName = new Dictionary<string, Account>(StringComparer.OrdinalIgnoreCase);
         private readonly HashSet<string> federated = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
+        private readonly Dictionary<int, byte[]> pictures = new Dictionary<int, byte[]>();
         private int nextFolderId = 500000;
         private int nextFederatedId = 1;
 
@@ -210,6 +212,45 @@ namespace ChatServer {
         /// <summary>A message from a federated user: 2704 [from][text].</summary>
         public bool FederatedMessage(string user, string from, string text) {
             return Notify(user, 2704, new Out().Str(from).Str(text).ToArray());
+        }
+
+        /// <summary>The display picture the user uploaded, or null.</summary>
+        public byte[] Picture(string user) {
+            lock (state) {
+                Account a = Named(user);
+                byte[] jpeg;
+                return a != null && pictures.TryGetValue(a.Id, out jpeg) ? jpeg : null;
+            }
+        }
+
+        /// <summary>
+        /// The web server's display pictures: POST /displaypic/upload.aspx?ID=id keeps the JPEG of
+        /// that user, GET /displaypic/pics/id.jpg serves it.
+        /// </summary>
+        protected override bool OnWebRequest(HttpListenerContext ctx) {
+            string path = ctx.Request.Url.AbsolutePath;
+            if (!path.StartsWith("/displaypic/", StringComparison.OrdinalIgnoreCase))
+                return false;
+            int id;
+            if (ctx.Request.HttpMethod == "POST" && int.TryParse(ctx.Request.QueryString["ID"], out id)) {
+                MemoryStream ms = new MemoryStream();
+                ctx.Request.InputStream.CopyTo(ms);
+                lock (state)
+                    pictures[id] = ms.ToArray();
+            } else {
+                byte[] jpeg = null;
+                lock (state)
+                    if (int.TryParse(Path.GetFileNameWithoutExtension(path), out id))
+                        pictures.TryGetValue(id, out jpeg);
+                if (jpeg == null)
+                    ctx.Response.StatusCode = 404;
+                else {
+                    ctx.Response.ContentType = "image/jpeg";
+                    ctx.Response.OutputStream.Write(jpeg, 0, jpeg.Length);
+                }
+            }
+            ctx.Response.Close();
+            return true;
         }
 
         /// <summary>A server notice: 210 [title][text].</summary>
@@ -379,6 +420,12 @@ namespace ChatServer {
                 case 1700: {
                     string user = p.getString();
                     bool found = federated.Contains(user);
+                    if (found) {
+                        // A federated user found is put under the root, and the client told so.
+                        byte[] add = new Out().Long(a.Root).Short(155).Long(user.ToLowerInvariant().GetHashCode()).Str(user + "|" + user).ToArray();
+                        Place(a, a.Root, 155, user.ToLowerInvariant().GetHashCode(), user + "|" + user, false);
+                        Tell(a, MakePayload(0, 1201, add));
+                    }
                     Tell(a, MakePayload(0, 2700, new Out().Str(user).Short((short)(found ? 0 : 1))
                         .Str(found ? "User found" : "User does not exist").ToArray()));
                     break;

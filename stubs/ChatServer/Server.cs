@@ -661,8 +661,15 @@ namespace ChatServer {
         /// The body is "data=NNN:base64\r \n", sent without form encoding, so it is read as it is;
         /// the answer is the base64 of the reply bytes.
         /// </summary>
+        /// <summary>A request that is not the chat's polling; true when it was answered.</summary>
+        protected virtual bool OnWebRequest(HttpListenerContext ctx) {
+            return false;
+        }
+
         private void ServeHttp(HttpListenerContext ctx) {
             try {
+                if (OnWebRequest(ctx))
+                    return;
                 string body;
                 using (StreamReader r = new StreamReader(ctx.Request.InputStream, Encoding.ASCII))
                     body = r.ReadToEnd();

@@ -16,21 +16,26 @@ Public NotInheritable Class Chat
     Public Shared ReadOnly Wait As TimeSpan = TimeSpan.FromSeconds(10)
     Public ReadOnly Server As ImServer
 
-    Public Sub New()
+    ''' <summary>With web, the server also serves its web pages on a free port named in the login.</summary>
+    Public Sub New(Optional ByVal web As Boolean = False)
         Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory
         If Environment.GetEnvironmentVariable("NORVITRO_LOG") IsNot Nothing AndAlso NorviTro.Types.NorviTroTraceSource.Listeners.Count < 3 Then
             NorviTro.Types.NorviTroTraceSource.Switch.Level = SourceLevels.All
             NorviTro.Types.NorviTroTraceSource.Listeners.Add(New TextWriterTraceListener(Environment.GetEnvironmentVariable("NORVITRO_LOG")))
             Trace.AutoFlush = True
         End If
-        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        l.Start()
-        Dim port As Integer = CType(l.LocalEndpoint, Net.IPEndPoint).Port
-        l.Stop()
-        Server = New ImServer(port, 0)
+        Server = New ImServer(FreePort(), If(web, FreePort(), 0))
+        If web Then Server.WebServer = "127.0.0.1:" & Server.HttpPort
         If Environment.GetEnvironmentVariable("CHATSERVER_LOG") IsNot Nothing Then Server.Log = New IO.StreamWriter(Environment.GetEnvironmentVariable("CHATSERVER_LOG"), True) With {.AutoFlush = True}
         Server.Start()
     End Sub
+
+    Private Shared Function FreePort() As Integer
+        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        l.Start()
+        FreePort = CType(l.LocalEndpoint, Net.IPEndPoint).Port
+        l.Stop()
+    End Function
 
     ''' <summary>Connect's login after the licence check: [kind][Serial2]["1.00"], kind 4.</summary>
     Public Sub Login(ByVal app As IMApp, ByVal user As String, ByVal password As String, Optional ByVal regData() As Byte = Nothing)
@@ -131,6 +136,9 @@ Public NotInheritable Class Client
         AddHandler app.InternalCommandReceived, Sub(c, p) Record("InternalCommandReceived", c, p)
         AddHandler app.ContactInformationUpdated, Sub(ByRef c As IMContact) Record("ContactInformationUpdated", c)
         AddHandler app.DisplayPictureChanged, Sub(c) Record("DisplayPictureChanged", c)
+        AddHandler app.VoiceChatRequestReceived, Sub(ByRef c As IMContact, ByRef u As String) Record("VoiceChatRequestReceived", c, u)
+        AddHandler app.VideoChatRequestReceived, Sub(ByRef c As IMContact, ByRef u As String) Record("VideoChatRequestReceived", c, u)
+        AddHandler app.MultipersonChatRequestReceived, Sub(c, u, r) Record("MultipersonChatRequestReceived", c, u, r)
         AddHandler app.FileTransferRequestReceived, Sub(c, f) Record("FileTransferRequestReceived", c, f)
         AddHandler app.FileTransferRequestAccepted, Sub(c, f) Record("FileTransferRequestAccepted", c, f)
         AddHandler app.FileTransferRequestDenied, Sub(c, f) Record("FileTransferRequestDenied", c, f)
