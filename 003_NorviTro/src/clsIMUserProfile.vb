@@ -504,7 +504,7 @@ Public Class IMUserProfile
         End If
 
         Me.iParent.Settings.Remove(szNAM)
-        Me.iParent.Settings.Remove(szNAM & "Enabled")
+        Me.iParent.Settings.Remove(szNAM & "ENABL")
 
     End Function
 #End Region
