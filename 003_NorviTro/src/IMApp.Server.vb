@@ -87,6 +87,8 @@ Partial Class IMApp
                     Dim imc As IMContact = iAllContacts.Item2(fromId)
                     CType(imc.GetIMCI, IMITContact).Flags = pp.getInt
                     RaiseStatusChanged(imc)
+                Case MANAGERAUTHR
+                    If bAutManager Then RaiseEvent ManagerAuthorizationResponse(pp.getByte <> 0, pp.getString)
                 Case 2304
                     ProcessSmsCmd(cmd, params)
                 Case 2700 To 2704

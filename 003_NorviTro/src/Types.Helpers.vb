@@ -1,4 +1,7 @@
 Partial Module Types
+    ''' <summary>The manager's answer [authorized byte][usernames], read while FUNC asks for it.</summary>
+    Public Const MANAGERAUTHR As Short = 2230
+
     Public ReadOnly NorviTroTraceSource As New TraceSource("NorviTroTraceSource")
 
     ''' <summary>

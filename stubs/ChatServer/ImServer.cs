@@ -253,6 +253,11 @@ namespace ChatServer {
             return true;
         }
 
+        /// <summary>A manager's answer to the user's request: 2230 [authorized byte][usernames].</summary>
+        public bool ManagerAuthorization(string user, bool authorized, string usernames) {
+            return Notify(user, 2230, new Out().Byte((byte)(authorized ? 1 : 0)).Str(usernames).ToArray());
+        }
+
         /// <summary>A server notice: 210 [title][text].</summary>
         public bool ServerMessage(string user, string title, string text) {
             return Notify(user, 210, new Out().Str(title).Str(text).ToArray());

@@ -135,6 +135,7 @@ Public NotInheritable Class Client
         AddHandler app.ServerMessage, Sub(t, m) Record("ServerMessage", t, m)
         AddHandler app.InternalCommandReceived, Sub(c, p) Record("InternalCommandReceived", c, p)
         AddHandler app.ContactInformationUpdated, Sub(ByRef c As IMContact) Record("ContactInformationUpdated", c)
+        AddHandler app.ManagerAuthorizationResponse, Sub(a, u) Record("ManagerAuthorizationResponse", a, u)
         AddHandler app.DisplayPictureChanged, Sub(c) Record("DisplayPictureChanged", c)
         AddHandler app.VoiceChatRequestReceived, Sub(ByRef c As IMContact, ByRef u As String) Record("VoiceChatRequestReceived", c, u)
         AddHandler app.VideoChatRequestReceived, Sub(ByRef c As IMContact, ByRef u As String) Record("VideoChatRequestReceived", c, u)

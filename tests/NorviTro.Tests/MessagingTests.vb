@@ -133,7 +133,7 @@ Public Class MessagingTests
     End Sub
 
     <Fact>
-    Public Sub ServerNoticesInternalCommandsAndInformationUpdatesReachTheHost()
+    Public Sub ServerNoticesManagerAnswersInternalCommandsAndInformationUpdatesReachTheHost()
         Using chat As New Chat
             Dim ann As Client = Nothing, bob As Client = Nothing
             chat.Friends(ann, bob)
@@ -147,6 +147,14 @@ Public Class MessagingTests
             bob.App.ConnectedUserProfile.FirstName = "Robert"
             bob.App.ConnectedUserProfile.Save()
             Assert.Equal("Robert", CType(ann.WaitFor("ContactInformationUpdated")(0), IMContact).FirstName)
+            chat.Server.ManagerAuthorization("bob", True, "ann")
+            chat.Server.ServerMessage("bob", "after", "the answer")
+            bob.WaitFor("ServerMessage")
+            Assert.Empty(bob.Seen("ManagerAuthorizationResponse"))
+            chat.Server.SetFunc("ann", ChatServer.ImServer.DefaultFunc Or 536870912)
+            Dim managed = chat.Connect("ann")
+            chat.Server.ManagerAuthorization("ann", False, "bob;carol")
+            Assert.Equal({False, "bob;carol"}, managed.WaitFor("ManagerAuthorizationResponse"))
         End Using
     End Sub
 End Class
