@@ -2184,6 +2184,10 @@ Public Class IMApp
     Public Sub AddContact(ByVal Username As String, ByVal contactType As IMNetworkType, Optional ByVal GroupName As String = "")
         NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "AddContact Ref: {0} {1} {2} {3}", cRef.ToString(), Username, contactType.ToString(), GroupName)
         Username = Username.ToLower
+        ' MSN and Jabber names get their default domain here, as PublicNetworkAddContact gives
+        ' them, so the group kept for RaiseAddOk and the duplicate check use the full name.
+        If contactType = IMNetworkType.IMNetworkTypeMSN And Not Username.Contains("@") Then Username &= "@hotmail.com"
+        If contactType = IMNetworkType.IMNetworkTypeJabber And Not Username.Contains("@") Then Username &= "@gmail.com"
         ' Federated contacts skip every check below. The name goes out with command 1700, and the
         ' answer comes back as command 2700 in ProcessFedCommands.
         If contactType = IMNetworkType.IMNetworkTypeFederate Then

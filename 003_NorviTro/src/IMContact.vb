@@ -351,7 +351,7 @@ Public Class IMContact
 
         Dim G As IMGroup = myContact.ParentApp.AddGroup(GroupName)
 
-        myContact.MoveToGroup(GroupName, szFromGroup)
+        myContact.MoveToGroup((GroupName), (szFromGroup))
 
         ' " AllGroups ", with its surrounding spaces, is the sentinel for every group. It must
         ' match the default parameter value exactly.
@@ -493,7 +493,7 @@ Public Class IMContact
             Next
             For count As Integer = 0 To lGroups.Count - 1
                 lGroups(count).RemoveContact(Me)
-                If bCallback Then myContact.RemoveContact(lGroups(count).GroupName)
+                If bCallback Then myContact.RemoveContact((lGroups(count).GroupName))
             Next
         End If
     End Sub

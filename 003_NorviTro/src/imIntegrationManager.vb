@@ -470,7 +470,8 @@ Friend Class IMIntegrationManager
                 result = False
         End Select
         ' One timer serves every network. It is started at one tick per 1000 ms only if it is not
-        ' already running.
+        ' already running; CleanUp disposed of it, so after that a new one is made.
+        If myTimer Is Nothing Then myTimer = New Timers.Timer
         If Not myTimer.Enabled Then
             myTimer.Interval = 1000
             myTimer.Enabled = True
@@ -1709,9 +1710,10 @@ Friend Class IMIntegrationManager
             newContact.SetUsername(sWho)
             newContact.SetStatus(IMContactStatus.IMContactStatusOffline)
             newContact.SetParent(Me)
-            ' Only the AOL handler renames a new contact here, before it is added to AllContacts.
-            MyApp.GetRenamed(newContact)
+            ' Only the AOL handler renames a new contact here, once it is in AllContacts, where
+            ' GetRenamed finds its IMContact.
             MyApp.AllContacts.Add(newContact, IMNetworkType.IMNetworkTypeAOLICQ)
+            MyApp.GetRenamed(newContact)
 
             FoundIMC = MyApp.AllContacts.GetContact(sWho, IMNetworkType.IMNetworkTypeAOLICQ)
         End If
