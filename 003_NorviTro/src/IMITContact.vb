@@ -77,12 +77,15 @@ Friend Class IMITContact
             Dim gp As IMGroup, gpid As Integer
 
             gp = iParent.AddGroup(GroupName)
-            ' The group id is used as a Boolean, so a zero id skips the add without any error.
+            ' The group id is used as a Boolean. A group the server has not numbered yet keeps the
+            ' contact pending, and adds it once its id arrives.
             If gp.id Then
                 gpid = gp.id
                 ' 101 is the object type used for a contact wherever contacts are added to or
                 ' removed from a group or the root folder.
                 iParent.AddObject(gpid, 101, iID, iNick)
+            Else
+                gp.AddPendingContact(Me.GetIMC)
             End If
         Catch ae As System.Exception
             NorviTroTraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} {1}", iParent.cRef.ToString, ae)

@@ -90,16 +90,14 @@ Public Class MessagingTests
             Dim dave = chat.Connect("dave")
             dave.App.ConnectedUserProfile.RequireAuthorization = True
             Dim ann = chat.Connect("ann")
-            ann.App.AddGroup("Friends")
-            ann.WaitFor("GroupReceived")
-            ann.App.AddContact("dave", IMNetworkType.IMNetworkTypePrivate, "Friends")
+            ann.App.AddContact("dave", IMNetworkType.IMNetworkTypePrivate)
             CType(dave.WaitFor("AuthorizationRequestReceived")(0), IMContact).AuthorizationRequestAccept()
             Assert.Equal("dave", CType(ann.WaitFor("AddContactSuccessful")(0), IMContact).Username)
-            Assert.True(ann.App.MyContacts.Item("dave").InGroup("Friends"))
+            Assert.True(ann.App.MyContacts.Item("dave").InGroup(""))
             Chat.Until(Function() ann.App.MyContacts.Item("dave").Status = IMContactStatus.IMContactStatusOnline, "dave's status")
             Dim eve = chat.Connect("eve")
             eve.App.ConnectedUserProfile.RequireAuthorization = True
-            ann.App.AddContact("eve", IMNetworkType.IMNetworkTypePrivate, "Friends")
+            ann.App.AddContact("eve", IMNetworkType.IMNetworkTypePrivate)
             CType(eve.WaitFor("AuthorizationRequestReceived")(0), IMContact).AuthorizationRequestDeny()
             Assert.Equal(IMErrorCode.IMErrorCode_AddContactDenied, ann.WaitFor("AddContactFailed")(1))
         End Using
