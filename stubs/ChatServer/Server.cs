@@ -37,6 +37,8 @@ namespace ChatServer {
         /// <summary>A TCP client silent this long (keep-alive comes every 30 s) or an HTTP client
         /// that stops polling this long is dropped.</summary>
         public TimeSpan IdleTimeout = TimeSpan.FromSeconds(90);
+        /// <summary>While above 0, a busy server: logins are answered 50, to retry after that many seconds.</summary>
+        public short DeferLoginsSeconds;
         /// <summary>Trace lines go here when set.</summary>
         public TextWriter Log;
 
@@ -343,7 +345,14 @@ namespace ChatServer {
             Session replaced = null;
             lock (sync) {
                 users.TryGetValue(user, out u);
-                switch (kind) {
+                switch (DeferLoginsSeconds > 0 ? (byte)50 : kind) {
+                    case 50:
+                        reply = new byte[3];
+                        PacketUtil d = new PacketUtil(reply);
+                        d.addByte(50);
+                        d.addInt(DeferLoginsSeconds);
+                        u = null;
+                        break;
                     case 4:
                     case 5:
                         if (u == null || u.Password != password) {

@@ -10,7 +10,7 @@ Public Class SessionTests
             chat.Server.AddUser("ann", "pw")
             chat.Server.AddUser("nofunc", "pw")
             chat.Server.SetFunc("nofunc", ImServer.DefaultFunc And Not 32)
-            Dim cases = {({"ann", "wrong", "4"}), ({"ann", "pw", "1"}), ({"newbie", "", "1"}), ({"ann", "pw", "9"})}
+            Dim cases = {({"ann", "wrong", "4"}), ({"ann", "pw", "1"}), ({"newbie", "", "1"}), ({"ann", "pw", "9"}), ({"ann", "", "2"})}
             For Each c In cases
                 Dim client As New Client(New IMApp)
                 chat.Login(client.App, c(0), c(1), Chat.Reg(CByte(c(2)), "", "1.00"))
@@ -18,6 +18,11 @@ Public Class SessionTests
                 Assert.Equal(IMErrorCode.IMErrorCode_ServerRefused, failed(0))
                 Assert.NotEqual("", failed(1))
             Next
+            chat.Server.DeferLoginsSeconds = 30
+            Dim deferred As New Client(New IMApp)
+            chat.Login(deferred.App, "ann", "pw")
+            Assert.Equal({CObj(IMErrorCode.IMErrorCode_DeferredRetry), "30"}, deferred.WaitFor("ConnectionFailed"))
+            chat.Server.DeferLoginsSeconds = 0
             Dim refused As New Client(New IMApp)
             chat.Login(refused.App, "nofunc", "pw")
             Assert.Equal(IMErrorCode.IMErrorCode_ServerRefused, refused.WaitFor("ConnectionFailed")(0))
