@@ -4,27 +4,29 @@ Public Class LoginTests
     <Fact>
     Public Sub LoginFillsSettingsProfileAndContactListThenConnects()
         Using chat As New Chat
-            Dim bob = chat.Connect("bob")
+            chat.Connect("bob")
             Dim alice = chat.Connect("alice")
-            alice.App.AddGroup("Friends")
-            alice.WaitFor("GroupReceived")
-            alice.App.AddContact("bob", IMNetworkType.IMNetworkTypePrivate, "Friends")
-            alice.WaitFor("AddContactSuccessful")
+            Chat.AddToList(alice, "bob", "Friends")
+            alice.App.AddContact("5551234", IMNetworkType.IMNetworkTypeSMS, "Friends")
+            chat.Server.AddFederatedUser("zoe@other.example")
+            alice.App.AddContact("zoe@other.example", IMNetworkType.IMNetworkTypeFederate)
+            alice.WaitFor("ContactReceivedToMyContacts", 2)
 
             Dim again As New Client(New IMApp)
             chat.Login(again.App, "alice", "pw")
             again.WaitFor("Connected")
             Dim names = again.Events.Select(Function(e) e.Key).ToList
-
             Assert.True(names.IndexOf("GroupReceived") < names.IndexOf("ContactListCompleted"))
             Assert.True(names.IndexOf("ContactListCompleted") < names.IndexOf("Connected"))
             Assert.Equal("Friends", again.Seen("GroupReceived")(0)(0))
-            Assert.Equal("bob", CType(again.Seen("ContactReceivedToMyContacts")(0)(0), IMContact).Username)
-            Assert.Equal("Friends", again.Seen("ContactReceivedToGroup")(0)(1))
+            Assert.Contains("bob", again.Seen("ContactReceivedToMyContacts").Select(Function(c) CType(c(0), IMContact).Username))
+            Assert.All(again.Seen("ContactReceivedToGroup"), Sub(c) Assert.Equal("Friends", c(1)))
             Dim app = again.App
             Assert.Equal("alice", app.ConnectedUserProfile.Username)
             Assert.NotNull(app.Settings.Item("FUNC"))
-            Assert.Equal(1, app.MyContacts.Count)
+            Assert.Equal(3, app.MyContacts.Count)
+            Assert.NotNull(app.MyContacts.Item("5551234", IMNetworkType.IMNetworkTypeSMS))
+            Assert.NotNull(app.MyContacts.Item("zoe@other.example", IMNetworkType.IMNetworkTypeFederate))
             Assert.Equal(IMContactStatus.IMContactStatusOnline, app.MyContacts.Item("bob").Status)
             Assert.Equal(1, app.AllGroups.Count)
             Assert.True(app.MyContacts.Item("bob").InGroup("Friends"))
