@@ -117,11 +117,16 @@ Partial Class IMApp
         iConnectedUser.OldPwd = iPwd
         If iSettings.Exists("STATUSMS") Then iConnectedUser.SetStatusTextLocal(New PacketUtil(CType(iSettings.Item("STATUSMS").Value, Byte())).getString)
         If iSettings.Exists("DPIC") AndAlso CType(iSettings.Item("DPIC").Value, Byte())(0) = 1 Then iConnectedUser.dispPicType = DisplayPictureType.Photo
-        Dim own(3) As Byte
-        Dim p As New PacketUtil(own)
-        p.addLong(TEID)
-        CmdSend(USERINFO, own)
+        AskUserInfo(TEID)
         RequestContactList()
+    End Sub
+
+    ''' <summary>USERINFO [id Long]: the server answers with USERINFOR.</summary>
+    Private Sub AskUserInfo(ByVal id As Integer)
+        Dim ask(3) As Byte
+        Dim p As New PacketUtil(ask)
+        p.addLong(id)
+        CmdSend(USERINFO, ask)
     End Sub
 
     ''' <summary>
@@ -248,10 +253,7 @@ Partial Class IMApp
                 Dim unknown As New IMUnknownContact
                 unknown.id = fromId
                 iUnContacts.Add(fromId, unknown)
-                Dim ask(3) As Byte
-                Dim pa As New PacketUtil(ask)
-                pa.addLong(fromId)
-                CmdSend(USERINFO, ask)
+                AskUserInfo(fromId)
             End If
             If plug = "Mensajes" And kind = 1 Then
                 If Not mensajesPendientes.ContainsKey(fromId) Then mensajesPendientes.Add(fromId, New List(Of String))
