@@ -48,9 +48,9 @@ Partial Class IMApp
                     ReceiveStatus(fromId, pp)
                 Case PEOPLEDONE
                     iCLDone = True
-                    RaiseContactListCompleted()
                     pSetStatus(iStatus, iConnectedUser.StatusText)
                     RaiseConnected()
+                    If iConnected Then RaiseContactListCompleted()
                 Case MSGBASIC, MSGSTORE
                     ReceiveMessage(fromId, cmd = MSGSTORE, pp, Packet)
                 Case MSGADVSERVERACK, MSGADV, MSGADVACK, MSGADVEXP
@@ -131,7 +131,8 @@ Partial Class IMApp
 
     ''' <summary>
     ''' An object put into a folder, from the contact list or as the server's answer to AddObject.
-    ''' A group learns its id here, and the contacts waiting for it are added.
+    ''' A group learns its id here, and the contacts waiting for it are added. A contact already
+    ''' held is found by id and network, and is not received again into a group that holds it.
     ''' </summary>
     Private Sub ReceiveObject(ByVal folder As Integer, ByVal objType As Short, ByVal id As Integer, ByVal params As String)
         Select Case objType
@@ -162,20 +163,26 @@ Partial Class IMApp
                     Dim sms As New IMSMSContact
                     sms.iParent = Me
                     sms.InitContact(params)
-                    iAllContacts.Add(sms, IMNetworkType.IMNetworkTypeSMS)
-                    imc = sms.GetIMC
+                    imc = iAllContacts.Item2(sms.id, IMNetworkType.IMNetworkTypeSMS)
+                    If imc Is Nothing Then
+                        iAllContacts.Add(sms, IMNetworkType.IMNetworkTypeSMS)
+                        imc = sms.GetIMC
+                    End If
                 Else
                     Dim fed As New IMFedContact
                     fed.iParent = Me
                     fed.InitContact(id, params)
-                    iAllContacts.Add(fed, IMNetworkType.IMNetworkTypeFederate)
-                    imc = fed.GetIMC
+                    imc = iAllContacts.Item2(fed.id, IMNetworkType.IMNetworkTypeFederate)
+                    If imc Is Nothing Then
+                        iAllContacts.Add(fed, IMNetworkType.IMNetworkTypeFederate)
+                        imc = fed.GetIMC
+                    End If
                 End If
                 If iMyContacts.Item2(imc.Username, imc.NetworkType) Is Nothing Then
                     iMyContacts.Add(imc.GetIMCI, imc.NetworkType)
                     RaiseContactReceivedToMyContacts(imc)
                 End If
-                If folder <> iPersonasRoot AndAlso iAllGroups.ContainsKey(folder) Then
+                If folder <> iPersonasRoot AndAlso iAllGroups.ContainsKey(folder) AndAlso Not iAllGroups(folder).HasUser(imc.id, imc.NetworkType) Then
                     Dim groupName As String = iAllGroups(folder).GroupName
                     AddContactToGroupLocal(imc, groupName)
                     RaiseContactReceivedToGroup(imc, groupName)

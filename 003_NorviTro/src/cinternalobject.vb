@@ -180,7 +180,7 @@ Imports System.Drawing
         ' message.Length is read next, so the header text must be flushed first.
         writer.Flush()
         Dim resultado As Byte()
-        ReDim resultado(CInt(message.Length + MensajeSOAP.Length))
+        ReDim resultado(CInt(message.Length + MensajeSOAP.Length) - 1)
         ' GetBuffer returns the backing array, which may be longer than the data, so Length limits
         ' each copy.
         Buffer.BlockCopy(message.GetBuffer(), 0, resultado, 0, CInt(message.Length))

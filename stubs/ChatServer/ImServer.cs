@@ -410,6 +410,8 @@ namespace ChatServer {
                 case 1226: {
                     Account o;
                     if (byId.TryGetValue(p.getLong(), out o)) {
+                        foreach (Member m in o.Members.Where(m => m.Type == 101 && m.Id == a.Id))
+                            Tell(o, MakePayload(0, 1202, new Out().Long(m.Folder).Short(101).Long(a.Id).ToArray()));
                         o.Members.RemoveAll(m => m.Type == 101 && m.Id == a.Id);
                         o.Relations.Remove(a.Id);
                         Tell(o, MakePayload(a.Id, 2225, null));
@@ -632,7 +634,7 @@ namespace ChatServer {
         }
 
         /// <summary>1202 [parent][type][id]; a group takes what it holds with it. A contact left
-        /// in no folder leaves the owner's relations.</summary>
+        /// in no folder leaves the owner's relations and gets 2225 about the owner.</summary>
         private void RemoveObject(Account a, PacketUtil p) {
             int parent = p.getLong();
             short type = p.getInt();
@@ -644,8 +646,12 @@ namespace ChatServer {
                 a.Members.RemoveAll(m => m.Folder == parent && m.Type == type && m.Id == id);
             }
             foreach (int c in a.Relations.Keys.ToList()) {
-                if (!a.Members.Any(m => m.Type == 101 && m.Id == c))
-                    a.Relations.Remove(c);
+                Account gone;
+                if (a.Members.Any(m => m.Type == 101 && m.Id == c))
+                    continue;
+                a.Relations.Remove(c);
+                if (byId.TryGetValue(c, out gone))
+                    Tell(gone, MakePayload(a.Id, 2225, null));
             }
             Tell(a, MakePayload(0, 1202, new Out().Long(parent).Short(type).Long(id).ToArray()));
         }

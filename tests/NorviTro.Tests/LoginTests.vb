@@ -12,16 +12,18 @@ Public Class LoginTests
             alice.App.AddContact("zoe@other.example", IMNetworkType.IMNetworkTypeFederate)
             alice.WaitFor("ContactReceivedToMyContacts", 2)
 
-            Dim again As New Client(New IMApp)
-            chat.Login(again.App, "alice", "pw")
+            Dim counted As Integer = -1
+            Dim app As New IMApp
+            AddHandler app.ContactListCompleted, Sub() counted = app.MyContacts.Count
+            Dim again As New Client(app)
+            chat.Login(app, "alice", "pw")
             again.WaitFor("Connected")
+            Chat.Until(Function() counted = 3, "MyContacts read in ContactListCompleted")
             Dim names = again.Events.Select(Function(e) e.Key).ToList
             Assert.True(names.IndexOf("GroupReceived") < names.IndexOf("ContactListCompleted"))
-            Assert.True(names.IndexOf("ContactListCompleted") < names.IndexOf("Connected"))
             Assert.Equal("Friends", again.Seen("GroupReceived")(0)(0))
             Assert.Contains("bob", again.Seen("ContactReceivedToMyContacts").Select(Function(c) CType(c(0), IMContact).Username))
             Assert.All(again.Seen("ContactReceivedToGroup"), Sub(c) Assert.Equal("Friends", c(1)))
-            Dim app = again.App
             Assert.Equal("alice", app.ConnectedUserProfile.Username)
             Assert.NotNull(app.Settings.Item("FUNC"))
             Assert.Equal(3, app.MyContacts.Count)

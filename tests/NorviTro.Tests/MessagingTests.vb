@@ -120,13 +120,16 @@ Public Class MessagingTests
     Public Sub RemovingTakesTheContactOutOnBothSides()
         Using chat As New Chat
             Dim ann As Client = Nothing, bob As Client = Nothing
-            Dim toBob = chat.Friends(ann, bob)
-            bob.App.MyContacts.Item("ann").RemoveFromHisContacts()
+            chat.Friends(ann, bob)
+            Dim toAnn = bob.App.MyContacts.Item("ann")
+            toAnn.RemoveFromHisContacts()
             Assert.Equal("bob", CType(ann.WaitFor("ContactRemovedFromHisContacts")(0), IMContact).Username)
-            toBob.RemoveContact()
             Assert.Equal("bob", CType(ann.WaitFor("ContactRemovedFromMyContacts")(0), IMContact).Username)
             Assert.Null(ann.App.MyContacts.Item("bob"))
             Chat.Until(Function() Not chat.Server.IsInList("ann", "bob"), "bob gone on the server")
+            toAnn.RemoveContact()
+            Assert.Equal("ann", CType(bob.WaitFor("ContactRemovedFromMyContacts")(0), IMContact).Username)
+            Assert.Equal("bob", CType(ann.WaitFor("ContactRemovedFromHisContacts", 2)(0), IMContact).Username)
         End Using
     End Sub
 

@@ -27,6 +27,7 @@ Public Class SessionTests
             chat.Login(refused.App, "nofunc", "pw")
             Assert.Equal(IMErrorCode.IMErrorCode_ServerRefused, refused.WaitFor("ConnectionFailed")(0))
             Assert.Empty(refused.Seen("Connected"))
+            Assert.Empty(refused.Seen("ContactListCompleted"))
             Assert.Equal(IMUserStatus.IMUserStatusOffline, refused.App.GetStatus)
         End Using
     End Sub
