@@ -400,6 +400,8 @@ namespace SolmeVik {
         }
 
         public void disconnect() {
+            // A logout while waiting to reconnect cancels the reconnect.
+            tmrReconexion.Enabled = false;
             shutDown(false);
         }
 

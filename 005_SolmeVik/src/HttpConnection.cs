@@ -134,6 +134,7 @@ namespace SolmeVik
                 switch ( didIt )
                 {
                     case 0:
+                        disconnect( );
                         onConnectionLost( );
                         break;
                     case 1:
@@ -282,6 +283,7 @@ namespace SolmeVik
         public void connect(string address, ushort port)
         {
             this.estado = Estados.Login;
+            puedoContinuar = true;
             url = ObtenerAddress( address );
             String primerPaquete = "data=000:\r \n";
             PostearDatos(primerPaquete);            
@@ -298,6 +300,8 @@ namespace SolmeVik
 
         public void disconnect()
         {
+            // Also keeps DatosRecibidos from polling again when called from a packet handler.
+            puedoContinuar = false;
             timerSendHttp.Enabled = false;
         }
 
@@ -321,6 +325,11 @@ namespace SolmeVik
 
         public void shutDown(bool raiseLost)
         {
+            disconnect();
+            if (raiseLost)
+            {
+                onConnectionLost();
+            }
         }
 
         #endregion

@@ -1,4 +1,5 @@
 using System;
+using System.Threading;
 using ChatServer;
 using SolmeVik;
 using Xunit;
@@ -62,6 +63,76 @@ namespace SolmeVik.Tests
                 Assert.Equal(up, got.Item2);
                 Assert.Equal(down3, c.NextPacket(SessionClient.Wait));
                 c.Tes.PostLogout();
+            }
+        }
+
+        [Fact]
+        public void HttpRefusedLogin_PollsNoMore()
+        {
+            using (var ts = new TestServer(Server.DefaultHttpPort))
+            {
+                string user = TestServer.NewUser("hrf");
+                ts.Server.AddUser(user, "pw");
+                var c = new SessionClient(TESecurity.ConnectionMode.HTTP);
+                c.Connect(ts.Server, user, "wrong");
+                Assert.True(c.LoginCmd.WaitOne(SessionClient.Wait), "no evLoginCmd");
+
+                // A poll now finds no session and would be answered with reply kind 0.
+                Assert.False(c.Lost.WaitOne(TimeSpan.FromSeconds(5)), "still polling");
+            }
+        }
+
+        [Fact]
+        public void HttpPostLogoutInPacketHandler_PollsNoMore()
+        {
+            using (var ts = new TestServer(Server.DefaultHttpPort))
+            {
+                string user = TestServer.NewUser("hlo");
+                int id = ts.Server.AddUser(user, "pw");
+                var c = new SessionClient(TESecurity.ConnectionMode.HTTP);
+                c.Tes.evPacketReceived += p => c.Tes.PostLogout();
+                c.Connect(ts.Server, user, "pw");
+                Assert.True(c.LoginOk.WaitOne(SessionClient.Wait), "no evLoginOk");
+                Assert.True(ts.Server.Send(id, Server.MakePayload(0, 2040, new byte[] { 1 })));
+                Assert.NotNull(c.NextPacket(SessionClient.Wait));
+
+                Assert.True(ts.Server.Send(id, Server.MakePayload(0, 2040, new byte[] { 2 })));
+                Assert.Null(c.NextPacket(TimeSpan.FromSeconds(5)));
+            }
+        }
+
+        /// <summary>A packet out of sequence shuts the session down; a reply of kind 0 (a session
+        /// the server no longer knows, here one replaced by a new login) ends it. Each raises
+        /// evLostConnection once and stops the polling.</summary>
+        [Fact]
+        public void HttpOutOfSequenceOrUnknownSession_RaisesLostOnce()
+        {
+            using (var ts = new TestServer(Server.DefaultHttpPort))
+            {
+                string user = TestServer.NewUser("hls");
+                int id = ts.Server.AddUser(user, "pw");
+                int lost = 0, replacedLost = 0;
+                var c = new SessionClient(TESecurity.ConnectionMode.HTTP);
+                c.Tes.evLostConnection += () => Interlocked.Increment(ref lost);
+                c.Connect(ts.Server, user, "pw");
+                Assert.True(c.LoginOk.WaitOne(SessionClient.Wait), "no evLoginOk");
+                Assert.True(ts.Server.SendOutOfSequence(id, Server.MakePayload(0, 2040, new byte[] { 1 })));
+                Assert.True(c.Lost.WaitOne(SessionClient.Wait), "no evLostConnection after the shutdown");
+
+                var replaced = new SessionClient(TESecurity.ConnectionMode.HTTP);
+                replaced.Tes.evLostConnection += () => Interlocked.Increment(ref replacedLost);
+                replaced.Connect(ts.Server, user, "pw");
+                Assert.True(replaced.LoginOk.WaitOne(SessionClient.Wait), "no evLoginOk");
+                var again = new SessionClient(TESecurity.ConnectionMode.HTTP);
+                again.Connect(ts.Server, user, "pw");
+                Assert.True(again.LoginOk.WaitOne(SessionClient.Wait), "no evLoginOk");
+                // Sending brings the poll interval back to 2 s.
+                replaced.Tes.sendPacket(Server.MakePayload(id, 1040, new byte[] { 1 }));
+                Assert.True(replaced.Lost.WaitOne(SessionClient.Wait), "no evLostConnection after reply kind 0");
+                Thread.Sleep(5000);
+                Assert.Equal(1, lost);
+                Assert.Equal(1, replacedLost);
+                again.Tes.PostLogout();
             }
         }
     }

@@ -194,6 +194,29 @@ namespace SolmeVik.Tests
         }
     }
 
+    public class SessionLogoutDuringReconnectTests
+    {
+        [Fact]
+        public void PostLogoutWhileWaitingToReconnect_NoReconnect()
+        {
+            using (var ts = new TestServer())
+            {
+                string user = TestServer.NewUser("lwr");
+                int id = ts.Server.AddUser(user, "pw");
+                var c = new SessionClient(TESecurity.ConnectionMode.TCP);
+                c.Connect(ts.Server, user, "pw");
+                Assert.True(c.LoginOk.WaitOne(SessionClient.Wait), "no evLoginOk");
+                Assert.True(ts.Server.Drop(id));
+                Thread.Sleep(500);
+
+                c.Tes.PostLogout();
+
+                Assert.False(c.LoginFailed.WaitOne(TimeSpan.FromSeconds(20)), "the reconnect ran");
+                Assert.False(ts.Server.IsOnline(id));
+            }
+        }
+    }
+
     public class SessionLostTests
     {
         /// <summary>
