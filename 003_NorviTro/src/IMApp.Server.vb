@@ -159,23 +159,25 @@ Partial Class IMApp
                         iAllContacts.Add(it)
                         imc = it.GetIMC
                     End If
-                ElseIf objType = 153 Then
-                    Dim sms As New IMSMSContact
-                    sms.iParent = Me
-                    sms.InitContact(params)
-                    imc = iAllContacts.Item2(sms.id, IMNetworkType.IMNetworkTypeSMS)
-                    If imc Is Nothing Then
-                        iAllContacts.Add(sms, IMNetworkType.IMNetworkTypeSMS)
-                        imc = sms.GetIMC
-                    End If
                 Else
-                    Dim fed As New IMFedContact
-                    fed.iParent = Me
-                    fed.InitContact(id, params)
-                    imc = iAllContacts.Item2(fed.id, IMNetworkType.IMNetworkTypeFederate)
+                    Dim made As _IMContactInterface
+                    Dim network As IMNetworkType = IMNetworkType.IMNetworkTypeFederate
+                    If objType = 153 Then
+                        Dim sms As New IMSMSContact
+                        sms.iParent = Me
+                        sms.InitContact(params)
+                        made = sms
+                        network = IMNetworkType.IMNetworkTypeSMS
+                    Else
+                        Dim fed As New IMFedContact
+                        fed.iParent = Me
+                        fed.InitContact(id, params)
+                        made = fed
+                    End If
+                    imc = iAllContacts.Item2(made.id, network)
                     If imc Is Nothing Then
-                        iAllContacts.Add(fed, IMNetworkType.IMNetworkTypeFederate)
-                        imc = fed.GetIMC
+                        iAllContacts.Add(made, network)
+                        imc = made.GetIMC
                     End If
                 End If
                 If iMyContacts.Item2(imc.Username, imc.NetworkType) Is Nothing Then

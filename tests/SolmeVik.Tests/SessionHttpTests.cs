@@ -39,9 +39,7 @@ namespace SolmeVik.Tests
             {
                 string user = TestServer.NewUser("hpk");
                 int id = ts.Server.AddUser(user, "pw");
-                var c = new SessionClient(TESecurity.ConnectionMode.HTTP);
-                c.Connect(ts.Server, user, "pw");
-                Assert.True(c.LoginOk.WaitOne(SessionClient.Wait), "no evLoginOk");
+                var c = ts.Connected(TESecurity.ConnectionMode.HTTP, user);
 
                 // Two packets wait for the first poll, which brings them in one reply of kind 100.
                 byte[] down1 = Server.MakePayload(0, 2040, new byte[] { 1, 2, 3 });
@@ -89,10 +87,8 @@ namespace SolmeVik.Tests
             {
                 string user = TestServer.NewUser("hlo");
                 int id = ts.Server.AddUser(user, "pw");
-                var c = new SessionClient(TESecurity.ConnectionMode.HTTP);
+                var c = ts.Connected(TESecurity.ConnectionMode.HTTP, user);
                 c.Tes.evPacketReceived += p => c.Tes.PostLogout();
-                c.Connect(ts.Server, user, "pw");
-                Assert.True(c.LoginOk.WaitOne(SessionClient.Wait), "no evLoginOk");
                 Assert.True(ts.Server.Send(id, Server.MakePayload(0, 2040, new byte[] { 1 })));
                 Assert.NotNull(c.NextPacket(SessionClient.Wait));
 
@@ -112,20 +108,14 @@ namespace SolmeVik.Tests
                 string user = TestServer.NewUser("hls");
                 int id = ts.Server.AddUser(user, "pw");
                 int lost = 0, replacedLost = 0;
-                var c = new SessionClient(TESecurity.ConnectionMode.HTTP);
+                var c = ts.Connected(TESecurity.ConnectionMode.HTTP, user);
                 c.Tes.evLostConnection += () => Interlocked.Increment(ref lost);
-                c.Connect(ts.Server, user, "pw");
-                Assert.True(c.LoginOk.WaitOne(SessionClient.Wait), "no evLoginOk");
                 Assert.True(ts.Server.SendOutOfSequence(id, Server.MakePayload(0, 2040, new byte[] { 1 })));
                 Assert.True(c.Lost.WaitOne(SessionClient.Wait), "no evLostConnection after the shutdown");
 
-                var replaced = new SessionClient(TESecurity.ConnectionMode.HTTP);
+                var replaced = ts.Connected(TESecurity.ConnectionMode.HTTP, user);
                 replaced.Tes.evLostConnection += () => Interlocked.Increment(ref replacedLost);
-                replaced.Connect(ts.Server, user, "pw");
-                Assert.True(replaced.LoginOk.WaitOne(SessionClient.Wait), "no evLoginOk");
-                var again = new SessionClient(TESecurity.ConnectionMode.HTTP);
-                again.Connect(ts.Server, user, "pw");
-                Assert.True(again.LoginOk.WaitOne(SessionClient.Wait), "no evLoginOk");
+                var again = ts.Connected(TESecurity.ConnectionMode.HTTP, user);
                 // Sending brings the poll interval back to 2 s.
                 replaced.Tes.sendPacket(Server.MakePayload(id, 1040, new byte[] { 1 }));
                 Assert.True(replaced.Lost.WaitOne(SessionClient.Wait), "no evLostConnection after reply kind 0");

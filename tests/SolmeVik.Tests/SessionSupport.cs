@@ -4,6 +4,7 @@ using System.Diagnostics;
 using System.Threading;
 using ChatServer;
 using SolmeVik;
+using Xunit;
 
 namespace SolmeVik.Tests
 {
@@ -108,6 +109,15 @@ namespace SolmeVik.Tests
         public static string NewUser(string prefix)
         {
             return prefix + Guid.NewGuid().ToString("N").Substring(0, 8);
+        }
+
+        /// <summary>A new client of that mode, logged in as user with password "pw".</summary>
+        public SessionClient Connected(TESecurity.ConnectionMode mode, string user)
+        {
+            var c = new SessionClient(mode);
+            c.Connect(Server, user, "pw");
+            Assert.True(c.LoginOk.WaitOne(SessionClient.Wait), "no evLoginOk");
+            return c;
         }
 
         public Tuple<int, byte[]> NextReceived(TimeSpan timeout)

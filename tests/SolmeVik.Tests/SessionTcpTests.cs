@@ -92,9 +92,7 @@ namespace SolmeVik.Tests
             {
                 string user = TestServer.NewUser("pk");
                 int id = ts.Server.AddUser(user, "pw");
-                var c = new SessionClient(TESecurity.ConnectionMode.TCP);
-                c.Connect(ts.Server, user, "pw");
-                Assert.True(c.LoginOk.WaitOne(SessionClient.Wait), "no evLoginOk");
+                var c = ts.Connected(TESecurity.ConnectionMode.TCP, user);
 
                 for (int i = 0; i < 3; i++)
                 {
@@ -124,9 +122,7 @@ namespace SolmeVik.Tests
             {
                 string user = TestServer.NewUser("seq");
                 int id = ts.Server.AddUser(user, "pw");
-                var c = new SessionClient(TESecurity.ConnectionMode.TCP);
-                c.Connect(ts.Server, user, "pw");
-                Assert.True(c.LoginOk.WaitOne(SessionClient.Wait), "no evLoginOk");
+                var c = ts.Connected(TESecurity.ConnectionMode.TCP, user);
 
                 Assert.True(ts.Server.SendOutOfSequence(id, Server.MakePayload(0, 2040, new byte[] { 1, 2, 3 })));
 
@@ -144,9 +140,7 @@ namespace SolmeVik.Tests
             {
                 string user = TestServer.NewUser("out");
                 int id = ts.Server.AddUser(user, "pw");
-                var c = new SessionClient(TESecurity.ConnectionMode.TCP);
-                c.Connect(ts.Server, user, "pw");
-                Assert.True(c.LoginOk.WaitOne(SessionClient.Wait), "no evLoginOk");
+                var c = ts.Connected(TESecurity.ConnectionMode.TCP, user);
 
                 c.Tes.PostLogout();
 
@@ -171,9 +165,7 @@ namespace SolmeVik.Tests
             {
                 string user = TestServer.NewUser("rc");
                 int id = ts.Server.AddUser(user, "pw");
-                var c = new SessionClient(TESecurity.ConnectionMode.TCP);
-                c.Connect(ts.Server, user, "pw");
-                Assert.True(c.LoginOk.WaitOne(SessionClient.Wait), "no evLoginOk");
+                var c = ts.Connected(TESecurity.ConnectionMode.TCP, user);
 
                 Assert.True(ts.Server.Drop(id));
                 // Give the client time to see the close and start queueing.
@@ -203,9 +195,7 @@ namespace SolmeVik.Tests
             {
                 string user = TestServer.NewUser("lwr");
                 int id = ts.Server.AddUser(user, "pw");
-                var c = new SessionClient(TESecurity.ConnectionMode.TCP);
-                c.Connect(ts.Server, user, "pw");
-                Assert.True(c.LoginOk.WaitOne(SessionClient.Wait), "no evLoginOk");
+                var c = ts.Connected(TESecurity.ConnectionMode.TCP, user);
                 Assert.True(ts.Server.Drop(id));
                 Thread.Sleep(500);
 
@@ -232,9 +222,7 @@ namespace SolmeVik.Tests
                 ts.Server.ReconnectWindow = TimeSpan.FromSeconds(2);
                 string user = TestServer.NewUser("lost");
                 int id = ts.Server.AddUser(user, "pw");
-                var c = new SessionClient(TESecurity.ConnectionMode.TCP);
-                c.Connect(ts.Server, user, "pw");
-                Assert.True(c.LoginOk.WaitOne(SessionClient.Wait), "no evLoginOk");
+                var c = ts.Connected(TESecurity.ConnectionMode.TCP, user);
 
                 Assert.True(ts.Server.Drop(id));
 
