@@ -120,6 +120,9 @@ namespace SolmeVik {
 
 
                         } else {
+                            // A loss while the reconnect waits ends it: nothing reconnects after
+                            // evConnectionLost.
+                            tmrReconexion.Enabled = false;
                             // Throws if no handler is subscribed to evConnectionLost.
                             f();
                         }

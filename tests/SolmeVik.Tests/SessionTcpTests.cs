@@ -207,6 +207,34 @@ namespace SolmeVik.Tests
         }
     }
 
+    public class SessionSecondLossTests
+    {
+        /// <summary>
+        /// A send that fails while the reconnect waits calls shutDown(true) a second time, which
+        /// raises evLostConnection: the pending reconnect must not log in again after that.
+        /// </summary>
+        [Fact]
+        public void SecondLossWhileWaitingToReconnect_NoReconnect()
+        {
+            using (var ts = new TestServer())
+            {
+                string user = TestServer.NewUser("sl");
+                int id = ts.Server.AddUser(user, "pw");
+                var c = ts.Connected(TESecurity.ConnectionMode.TCP, user);
+                Assert.True(ts.Server.Drop(id));
+                Thread.Sleep(500);
+
+                object conexion = typeof(TESecurity).GetField("conexion",
+                    System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).GetValue(c.Tes);
+                conexion.GetType().GetMethod("shutDown").Invoke(conexion, new object[] { true });
+
+                Assert.True(c.Lost.WaitOne(0), "no evLostConnection");
+                Assert.False(c.LoginFailed.WaitOne(TimeSpan.FromSeconds(20)), "the reconnect ran");
+                Assert.False(ts.Server.IsOnline(id));
+            }
+        }
+    }
+
     public class SessionLostTests
     {
         /// <summary>
