@@ -30,16 +30,20 @@ namespace SolmeVik {
         }
 
         public static int LocalIP(int indexNum) {
-            // indexNum selects among whatever addresses the host reports; an out-of-range index
-            // throws, and an IPv6 entry would be packed from its first four bytes.
-            byte[] parsedIP = System.Net.Dns.GetHostAddresses(System.Net.Dns.GetHostName())[indexNum].GetAddressBytes();
+            // indexNum selects among the IPv4 addresses the host reports; an out-of-range index
+            // throws.
+            byte[] parsedIP = Array.FindAll(System.Net.Dns.GetHostAddresses(System.Net.Dns.GetHostName()), IsIPv4)[indexNum].GetAddressBytes();
             return parsedIP[0] + (parsedIP[1] << 8) + (parsedIP[2] << 16) + (parsedIP[3] << 24);
         }
 
         public static int ResolveIP(string address) {
-            // Takes the first resolved address only; with no result the index throws.
-            byte[] parsedIP = System.Net.Dns.GetHostAddresses(address)[0].GetAddressBytes();
+            // Takes the first resolved IPv4 address only; with none the index throws.
+            byte[] parsedIP = Array.FindAll(System.Net.Dns.GetHostAddresses(address), IsIPv4)[0].GetAddressBytes();
             return parsedIP[0] + (parsedIP[1] << 8) + (parsedIP[2] << 16) + (parsedIP[3] << 24);
+        }
+
+        private static bool IsIPv4(IPAddress a) {
+            return a.AddressFamily == System.Net.Sockets.AddressFamily.InterNetwork;
         }
 
         public static string Hex2Str(byte[] HexData) {

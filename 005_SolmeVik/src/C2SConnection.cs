@@ -109,14 +109,14 @@ namespace SolmeVik {
                         if (bPuedoReconectar) {
                             tmrReconexion.Enabled = true;
 
+                            // Replaced before the timer fires so only packets from this outage are
+                            // replayed, and before Reconectando so that no send finds it missing.
+                            qPaquetesPendientes = new Queue<byte[]>();
+
                             // Set after Apagando so that sends from now on are queued by
                             // addHeaderAndSend instead of going to the closed socket.
                             estado = Estados.Reconectando;
                             bPuedoReconectar = false;
-
-                            // Replaced before the timer fires so only packets from this outage are
-                            // replayed.
-                            qPaquetesPendientes = new Queue<byte[]>();
 
 
                         } else {
@@ -151,8 +151,8 @@ namespace SolmeVik {
 
         private void envioEncolados() {
 
-            // Count is read outside the lock; only one drainer runs here, called from the receive
-            // callback before the state leaves Reconectando.
+            // Called under SyncCola from the receive callback before the state leaves Reconectando,
+            // so no send can queue behind the last packet drained.
             while (qPaquetesPendientes.Count > 0) {
                 byte[] data;
 
@@ -170,8 +170,8 @@ namespace SolmeVik {
 
             try {
                 // After shutDown the socket is closed, so a pending callback must not call
-                // EndReceive on it.
-                if (estado != Estados.Apagando)
+                // EndReceive on it: in Apagando, or in Reconectando while the reconnect waits.
+                if (estado != Estados.Apagando && !(estado == Estados.Reconectando && tmrReconexion.Enabled))
                     length = s.EndReceive(ia);
                 else
                     return;
@@ -233,8 +233,10 @@ namespace SolmeVik {
 
                                 // Queued packets are sent before the state leaves Reconectando, so
                                 // new sends queue behind them and order is kept.
-                                envioEncolados();
-                                estado = Estados.RecibiendoCabezal;
+                                lock (SyncCola) {
+                                    envioEncolados();
+                                    estado = Estados.RecibiendoCabezal;
+                                }
 
                             } else {
                                 bPuedoReconectar = false;
@@ -369,6 +371,7 @@ namespace SolmeVik {
                 } catch (Exception e) {
                     AuxUtils.TENet2TraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} Error sending reconnection packet {1}", cRef, e);
                     shutDown(true);
+                    return;
                 }
                 try {
                     recBuf = new byte[3];
@@ -428,20 +431,21 @@ namespace SolmeVik {
             p.addByte(cmd);
             p.addBA(data);
 
-            if (estado != Estados.Reconectando) {
-                try {
-                    // Sent at once: under Mono a BeginSend still queued when disconnect closes the
-                    // socket is dropped, and the logout's last packet was lost that way.
-                    s.Send(sendData, 0, sendData.Length, SocketFlags.None);
-                } catch (Exception e) {
-                    AuxUtils.TENet2TraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} Error sending data to bellevan server {1}", cRef, e);
-                    shutDown(true);
-                    return;
-                }
-            } else {
-                lock (SyncCola) {
+            // The state is read under SyncCola, which the reconnect holds while it drains the
+            // queue and leaves Reconectando.
+            lock (SyncCola) {
+                if (estado != Estados.Reconectando) {
+                    try {
+                        // Sent at once: under Mono a BeginSend still queued when disconnect closes the
+                        // socket is dropped, and the logout's last packet was lost that way.
+                        s.Send(sendData, 0, sendData.Length, SocketFlags.None);
+                    } catch (Exception e) {
+                        AuxUtils.TENet2TraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} Error sending data to bellevan server {1}", cRef, e);
+                        shutDown(true);
+                        return;
+                    }
+                } else {
                     qPaquetesPendientes.Enqueue(sendData);
-
                 }
             }
         }

@@ -187,15 +187,24 @@ namespace SolmeVik
         {
             //A 100 le mandamos:
             //IDSesionDevuelto + CantPaquetes + TamPaquete x CantPaquetes
-            byte[] pedido = new byte[5000];
-            PacketUtil pu = new PacketUtil(pedido);
-            pu.addLong(this.idSesion);
-            pu.addInt((short)paquetesPendientes.Count);
-            while (paquetesPendientes.Count > 0)
+            byte[] pedido;
+            PacketUtil pu;
+            // sendPacket enqueues from the caller's thread while this runs on the timer's.
+            lock (paquetesPendientes)
             {
-                byte[] miPaquete = paquetesPendientes.Dequeue();
-                pu.addInt((short)miPaquete.Length);
-                pu.addBA(miPaquete);
+                int tam = 6;
+                foreach (byte[] p in paquetesPendientes)
+                    tam += 2 + p.Length;
+                pedido = new byte[tam];
+                pu = new PacketUtil(pedido);
+                pu.addLong(this.idSesion);
+                pu.addInt((short)paquetesPendientes.Count);
+                while (paquetesPendientes.Count > 0)
+                {
+                    byte[] miPaquete = paquetesPendientes.Dequeue();
+                    pu.addInt((short)miPaquete.Length);
+                    pu.addBA(miPaquete);
+                }
             }
             Array.Resize(ref pedido, pu.getCursor());
             EnviarPaquete(100, pedido);
@@ -232,14 +241,34 @@ namespace SolmeVik
             AuxUtils.TENet2TraceSource.TraceInformation("Ref: {0} HTTP Response", cref);
             System.Net.HttpWebRequest request = (System.Net.HttpWebRequest)asynchronousResult.AsyncState;
 
-            System.Net.WebResponse response = request.EndGetResponse(asynchronousResult);
-            //Get the Stream object from the response.
-            System.IO.Stream tmp = response.GetResponseStream();
-            System.IO.StreamReader reader = new System.IO.StreamReader(tmp);
-            string datos = reader.ReadToEnd();
-            // Closed before DatosRecibidos, which may post the next request: an open response
-            // holds one of the two connections allowed per server, and the third post then hangs.
-            response.Close();
+            string datos;
+            try
+            {
+                System.Net.WebResponse response = request.EndGetResponse(asynchronousResult);
+                //Get the Stream object from the response.
+                System.IO.Stream tmp = response.GetResponseStream();
+                System.IO.StreamReader reader = new System.IO.StreamReader(tmp);
+                datos = reader.ReadToEnd();
+                // Closed before DatosRecibidos, which may post the next request: an open response
+                // holds one of the two connections allowed per server, and the third post then hangs.
+                response.Close();
+            }
+            catch (System.Net.WebException ex)
+            {
+                // An error status or a network failure ends the session as a failed post does.
+                puedoContinuar = false;
+                AuxUtils.TENet2TraceSource.TraceEvent(System.Diagnostics.TraceEventType.Error, 0,
+                    "Ref: {0} System.Net.WebException in the response {1}", cref, ex.Message);
+                if (estado != Estados.Conectado)
+                {
+                    onConnectionFailed();
+                }
+                else
+                {
+                    onConnectionLost();
+                }
+                return;
+            }
             DatosRecibidos(datos);
         }
 
@@ -295,7 +324,10 @@ namespace SolmeVik
             {
                 this.timerSendHttp.Interval = 2000;
             }
-            paquetesPendientes.Enqueue(data);
+            lock (paquetesPendientes)
+            {
+                paquetesPendientes.Enqueue(data);
+            }
         }
 
         public void disconnect()

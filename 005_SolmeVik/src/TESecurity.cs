@@ -78,8 +78,6 @@ namespace SolmeVik
 		private byte[] clavePublica = new byte[128];
 		private byte[] clavePrivada = new byte[128];
 		private byte[] claveSesion = new byte[128];
-		private static byte[] sSessionKey;
-		private static byte[] sPublicKey;
         private static string sHDD;
         private byte[] claveServer = new byte[128];
 		private int inSeq;
@@ -336,25 +334,15 @@ namespace SolmeVik
 					AuxUtils.TENet2TraceSource.TraceEvent( System.Diagnostics.TraceEventType.Error, 0,
 						"Ref: {0} Exception invoking evConnectionFailed {1}", cRef, e );
 				}
+				return;
             }
             this.udpPort = udpPort;
+			// Every login makes its own key pair and session key, and so its own sequence numbers.
 			lock ( sLock )
 			{
-				if ( sSessionKey == null )
-				{
-					Diffie.GetRandomPrivateKey( clavePrivada );
-					Diffie.ComputeSendKey( clavePublica, clavePrivada );
-					Diffie.GetSecretKey( claveSesion, claveServer, clavePrivada );
-					sSessionKey = new byte[128];
-					Array.Copy( claveSesion, sSessionKey, 128 );
-					sPublicKey = new byte[128];
-					Array.Copy( clavePublica, sPublicKey, 128 );
-				}
-				else
-				{
-					Array.Copy( sSessionKey, claveSesion, 128 );
-					Array.Copy( sPublicKey, clavePublica, 128 );
-				}
+				Diffie.GetRandomPrivateKey( clavePrivada );
+				Diffie.ComputeSendKey( clavePublica, clavePrivada );
+				Diffie.GetSecretKey( claveSesion, claveServer, clavePrivada );
 			}
 			inSeq = claveSesion[ 0 ] + ( claveSesion[ 1 ] << 8 ) + ( claveSesion[ 2 ] << 16 );
 			outSeq = inSeq;
@@ -406,10 +394,11 @@ namespace SolmeVik
 			try
 			{
 				string cltKey;
-				System.IO.StreamReader f = new System.IO.StreamReader( netPath + @"\net.dll" );
-				cltKey = f.ReadLine( );
-				Diffie.String2Hex( cltKey, claveServer );
-				f.Close( );
+				using ( System.IO.StreamReader f = new System.IO.StreamReader( netPath + @"\net.dll" ) )
+				{
+					cltKey = f.ReadLine( );
+					Diffie.String2Hex( cltKey, claveServer );
+				}
 			}
 			catch ( Exception e )
 			{

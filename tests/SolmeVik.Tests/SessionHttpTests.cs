@@ -60,6 +60,12 @@ namespace SolmeVik.Tests
                 Assert.Equal(id, got.Item1);
                 Assert.Equal(up, got.Item2);
                 Assert.Equal(down3, c.NextPacket(SessionClient.Wait));
+
+                // Packets queued between two polls may come to more than 5000 bytes.
+                for (int i = 0; i < 3; i++)
+                    c.Tes.sendPacket(Server.MakePayload(id, 1040, new byte[2000]));
+                for (int i = 0; i < 3; i++)
+                    Assert.NotNull(ts.NextReceived(SessionClient.Wait));
                 c.Tes.PostLogout();
             }
         }
@@ -123,6 +129,45 @@ namespace SolmeVik.Tests
                 Assert.Equal(1, lost);
                 Assert.Equal(1, replacedLost);
                 again.Tes.PostLogout();
+            }
+        }
+    
+        /// <summary>A poll answered with an HTTP error ends the session with evLostConnection.</summary>
+        [Fact]
+        public void HttpErrorStatus_RaisesLost()
+        {
+            var failing = new FailingServer();
+            using (var ts = new TestServer(0, failing))
+            {
+                string user = TestServer.NewUser("her");
+                ts.Server.AddUser(user, "pw");
+                var c = ts.Connected(TESecurity.ConnectionMode.HTTP, user);
+
+                failing.Fail = true;
+                // Sending brings the poll interval back to 2 s.
+                c.Tes.sendPacket(Server.MakePayload(ts.Server.GetUserId(user), 1040, new byte[] { 1 }));
+
+                Assert.True(c.Lost.WaitOne(TimeSpan.FromSeconds(25)), "no evLostConnection");
+            }
+        }
+
+        private sealed class FailingServer : Server
+        {
+            public volatile bool Fail;
+
+            public FailingServer() : base(0, DefaultHttpPort) { }
+
+            protected override bool OnWebRequest(System.Net.HttpListenerContext ctx)
+            {
+                if (Fail)
+                {
+                    // The request is read whole and posted, so only its response fails.
+                    new System.IO.StreamReader(ctx.Request.InputStream).ReadToEnd();
+                    Thread.Sleep(500);
+                    ctx.Response.StatusCode = 500;
+                    ctx.Response.Close();
+                }
+                return Fail;
             }
         }
     }

@@ -79,6 +79,14 @@ namespace SolmeVik.Tests
             return buf;
         }
 
+        /// <summary>The connection's shutDown(true), as a failed send or keep-alive calls it.</summary>
+        public void LoseConnection()
+        {
+            object conexion = typeof(TESecurity).GetField("conexion",
+                System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).GetValue(Tes);
+            conexion.GetType().GetMethod("shutDown").Invoke(conexion, new object[] { true });
+        }
+
         /// <summary>Waits for one packet from the server; null when none came in time.</summary>
         public byte[] NextPacket(TimeSpan timeout)
         {
@@ -96,9 +104,9 @@ namespace SolmeVik.Tests
         public readonly Server Server;
         public readonly BlockingCollection<Tuple<int, byte[]>> Received = new BlockingCollection<Tuple<int, byte[]>>();
 
-        public TestServer(int httpPort = 0)
+        public TestServer(int httpPort = 0, Server server = null)
         {
-            Server = new Server(0, httpPort);
+            Server = server ?? new Server(0, httpPort);
             Server.PacketReceived += (s, p) => Received.Add(Tuple.Create(s.UserId, p));
             if (Environment.GetEnvironmentVariable("CHATSERVER_LOG") != null)
                 Server.Log = Console.Error;

@@ -27,6 +27,13 @@ namespace SolmeVik.Tests
                 Assert.Equal(ts.Server.WebServer, c.WebServer);
                 Assert.Equal(AuxUtils.String2IP("127.0.0.1"), c.LocalIP);
                 Assert.True(ts.Server.IsOnline(id));
+
+                // Each login makes its own keys, so another session in this process has another key.
+                string user2 = TestServer.NewUser("ok");
+                ts.Server.AddUser(user2, "pw");
+                var c2 = ts.Connected(TESecurity.ConnectionMode.TCP, user2);
+                Assert.NotEqual(c.Tes.claSes4(), c2.Tes.claSes4());
+                c2.Tes.PostLogout();
                 c.Tes.PostLogout();
             }
         }
@@ -224,13 +231,39 @@ namespace SolmeVik.Tests
                 Assert.True(ts.Server.Drop(id));
                 Thread.Sleep(500);
 
-                object conexion = typeof(TESecurity).GetField("conexion",
-                    System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).GetValue(c.Tes);
-                conexion.GetType().GetMethod("shutDown").Invoke(conexion, new object[] { true });
+                c.LoseConnection();
 
                 Assert.True(c.Lost.WaitOne(0), "no evLostConnection");
                 Assert.False(c.LoginFailed.WaitOne(TimeSpan.FromSeconds(20)), "the reconnect ran");
                 Assert.False(ts.Server.IsOnline(id));
+            }
+        }
+    }
+
+    public class SessionLossSeenBySendTests
+    {
+        /// <summary>
+        /// A send that fails calls shutDown(true) while a receive is still pending on the socket
+        /// that it closes: that is the first loss, so the one reconnect resumes the session.
+        /// </summary>
+        [Fact]
+        public void LossSeenBySend_Reconnects()
+        {
+            using (var ts = new TestServer())
+            {
+                string user = TestServer.NewUser("ls");
+                int id = ts.Server.AddUser(user, "pw");
+                var c = ts.Connected(TESecurity.ConnectionMode.TCP, user);
+
+                c.LoseConnection();
+                byte[] up = Server.MakePayload(id, 1040, new byte[] { 3, 3 });
+                c.Tes.sendPacket(up);
+
+                var got = ts.NextReceived(TimeSpan.FromSeconds(25));
+                Assert.NotNull(got);
+                Assert.Equal(up, got.Item2);
+                Assert.False(c.Lost.WaitOne(0), "evLostConnection on the first loss");
+                c.Tes.PostLogout();
             }
         }
     }
