@@ -63,8 +63,8 @@ Imports SolmeVik
       ' Sends "V:" plus up to 8 characters, matching the 8-character keys in IMSettings.
       Name = Left(iName, 10)
     ElseIf VarType(Value) = (VariantType.Array Or VariantType.Byte) Then
-      ' Keeps the caller's array itself, not a copy.
-      iData = CType(Value, Byte())
+      ' Keeps a copy, so later changes to the caller's array do not reach the stored bytes.
+      iData = CType(CType(Value, Byte()).Clone, Byte())
       Name = Left(iName, 8)
     Else
       ' A value that is not a byte array on a raw setting is ignored, and nothing is sent.
@@ -109,8 +109,8 @@ Imports SolmeVik
   Friend Sub InitSetting(ByVal name As String, ByVal data As Object)
     ' aca guardo la data como variant
     iName = name
-    ' Starts with 401 bytes and is trimmed to the serialized length.
-    ReDim iData(400)
+    ' Starts with 4001 bytes, as EnviarAlServer does, and is trimmed to the serialized length.
+    ReDim iData(4000)
     With New PacketUtil(iData)
       .addVariant(data)
       ReDim Preserve iData(.getCursor - 1)
@@ -121,7 +121,7 @@ Imports SolmeVik
     iParent.Settings.Remove(iName)
   End Sub
   Public Overrides Function [ToString]() As String
-    Return iData.ToString
+    Return Name
   End Function
 
   ''' <summary>

@@ -115,7 +115,7 @@ Imports SolmeVik
     Dim data() As Byte
     nome = "V:" + UCase(Left(Name, 8))
 
-    ReDim data(400)
+    ReDim data(4000)
     Dim pu2 As New PacketUtil(data)
     pu2.addVariant(Value)
     ReDim Preserve data(pu2.getCursor - 1)
@@ -135,8 +135,6 @@ Imports SolmeVik
     Dim sett As IMSetting
     sett = Item(namei)
 
-    AddInternal = Nothing
-
     If sett Is Nothing Then
       sett = New IMSetting
       sett.Parent = iParent
@@ -144,6 +142,7 @@ Imports SolmeVik
       ' If a new entry gets a non-byte-array value, it stays with 401 zero bytes.
       iSettings.Add(namei, sett)
     End If
+    AddInternal = sett
 
     If VarType(Value) = VariantType.Object Then
       sett.Value = (Value)

@@ -113,6 +113,7 @@ Public Class SessionTests
     Public Sub SettingsReachTheServerAndComeBackAtTheNextLogin()
         Using chat As New Chat
             Dim ann = chat.Connect("ann")
+            ann.App.Settings.Add("Motto", New String("m"c, 500))
             ann.App.Settings.Add("Color", "blue")
             ann.App.Settings.Add("Shape", "round").Value = "square"
             ann.App.Settings.Item("Color").Remove()
@@ -120,6 +121,7 @@ Public Class SessionTests
             Dim again = chat.Connect("ann")
             Assert.Equal("square", again.App.Settings.Item("Shape").Value)
             Assert.Null(again.App.Settings.Item("Color"))
+            Assert.Equal(New String("m"c, 500), again.App.Settings.Item("Motto").Value)
         End Using
     End Sub
 
