@@ -32,7 +32,8 @@ Friend Class IMITContact
                 iParent.ErrorInvalidCall()
                 ' Err.Raise throws at once, and the Catch below only traces it. The caller is not
                 ' told, and the Exit Sub after it never runs. Every guard in this class that uses
-                ' Err.Raise inside a Try works the same way.
+                ' Err.Raise inside a Try works the same way, except in SendMessage and SendData,
+                ' whose Catch throws the error on to the caller.
                 Err.Raise(iParent.LastError, , iParent.LastErrorMsg)
                 Exit Sub
             End If
@@ -607,7 +608,9 @@ Friend Class IMITContact
             IMContactInterface_AddToAllContacts()
 
             Dim Missg() As Byte
-            Missg = New Byte(10500) {}
+            ' Room for the longest message: the kind, the 10000-character text and its zero, the
+            ' tick, and the UTF-16LE copy with its length, 1 + 10001 + 4 + 4 + 20000 bytes.
+            Missg = New Byte(30009) {}
             Dim Bl As New SolmeVik.PacketUtil(Missg)
             ' The cap is counted in characters, not bytes. The text that is sent and the text that
             ' is logged are both the cut-down version.
@@ -636,6 +639,8 @@ Friend Class IMITContact
 
         Catch ae As System.Exception
             NorviTroTraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} {1}", iParent.cRef.ToString, ae)
+            ' The caller is told that the message was not sent.
+            Throw
         End Try
     End Sub
 
@@ -694,6 +699,8 @@ Friend Class IMITContact
             Me.iParent.SendMsgVariant(Me.iID, "SDK", 1, missg, Store)
         Catch ae As System.Exception
             NorviTroTraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} {1}", iParent.cRef.ToString, ae)
+            ' The caller is told that the data was not sent.
+            Throw
         End Try
     End Sub
 
