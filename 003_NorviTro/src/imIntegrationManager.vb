@@ -426,7 +426,6 @@ Friend Class IMIntegrationManager
                 Else
                     MyApp.RaisePublicNetworkConnectionFailed(IMNetworkType.IMNetworkTypeMSN, IMErrorCode.IMErrorCode_NotValidUsername, "Invalid username")
                 End If
-                result = True
             Case IMNetworkType.IMNetworkTypeJabber
                 m_szJABUserName = szUsername
                 bLostJAB = False
@@ -813,7 +812,7 @@ Friend Class IMIntegrationManager
 
 #End Region
     ''' <summary>
-    ''' The timer is switched off on entry and switched back on only at the end. This means a slow
+    ''' The timer is switched off on entry and switched back on as the tick ends. This means a slow
     ''' CheckForEvents never overlaps the next tick, which a System.Timers.Timer would otherwise
     ''' fire on another pool thread. TerminateManager takes the same lock, so a connection cannot be
     ''' disconnected and set to Nothing while it is being polled.
@@ -851,9 +850,10 @@ Friend Class IMIntegrationManager
                 End If
             End SyncLock
         Catch ex As Exception
-            ' An exception ends the tick before the timer is re-enabled, so polling stops until
-            ' CreateManager enables it again.
+            ' An exception ends the tick early. The timer is switched back on, so the next tick
+            ' polls again; with no connection left, that tick leaves it off.
             Types.NorviTroTraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} {1}", MyApp.cRef.ToString, ex)
+            If Not (Me.myTimer Is Nothing) Then myTimer.Enabled = True
         End Try
     End Sub
 
@@ -2150,7 +2150,7 @@ Friend Class IMIntegrationManager
     ''' When the text contains an &lt;a href ...&gt; tag anywhere, the whole message is replaced by
     ''' the text between the first pair of double quotes, wrapped in brackets, and everything else
     ''' is dropped. For example, say &lt;a href="x"&gt;here&lt;/a&gt; becomes [x]. Text without such
-    ''' a tag is returned unchanged.
+    ''' a tag, or without a double quote, is returned unchanged.
     ''' </summary>
     Private Function ConvertirLinksHTML(ByVal msg As String) As String
         Dim href() As String
@@ -2162,7 +2162,7 @@ Friend Class IMIntegrationManager
 
         If Regex.Match(msg, "<a href([^>]*)>", RegexOptions.IgnoreCase).Success Then
             href = msg.Split(temp)
-            finalMsg = "[" + href(1) + "]"
+            If href.Length > 1 Then finalMsg = "[" + href(1) + "]"
         End If
 
         Return finalMsg
