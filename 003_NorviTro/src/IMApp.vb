@@ -928,10 +928,11 @@ Public Class IMApp
     ''' <summary>
     ''' With Store set, the message goes as 1041 (or 1061 in SendMsgVariant2) instead of 1040 (or
     ''' 1060). SendMsg and SendMsgVariant address the receiver by id, and SendMsgVariant2 by
-    ''' username. Header and payload must fit the 11001-byte buffer.
+    ''' username. Header and payload must fit the buffer: 11001 bytes, or 30101 in SendMsg, which
+    ''' carries the longest text message with its UTF-16 copy.
     ''' </summary>
     Friend Sub SendMsg(ByRef id As Integer, ByRef PlugName As String, ByRef CmdNum As Short, ByRef Data() As Byte, Optional ByRef Store As Boolean = False)
-        Dim BufOut(11000) As Byte
+        Dim BufOut(30100) As Byte
         Dim p As New PacketUtil(BufOut)
         p.addLong(id)
         p.addString(PlugName)
@@ -2132,12 +2133,13 @@ Public Class IMApp
     End Sub
 
     ''' <summary>
-    ''' Nothing is sent unless the "REC" setting exists. The entry goes out as command 120.
+    ''' Nothing is sent unless the "REC" setting exists. The entry goes out as command 120. The
+    ''' buffer holds the longest text message as description, with its UTF-16 copy.
     ''' </summary>
     Friend Sub SaveToLog(ByRef objType As Int16, ByRef ObjID As Int32, ByRef Username As String, ByRef Title As String, ByRef Description As String, ByRef Sent As Byte)
         Dim sss As IMSetting = iSettings.Item("REC")
         If Not sss Is Nothing Then
-            Dim BufOut(10000) As Byte
+            Dim BufOut(30100) As Byte
             Dim p As New PacketUtil(BufOut)
             p.addInt(objType)
             p.addLong(ObjID)

@@ -13,7 +13,7 @@ Public Class MessagingTests
             Assert.Equal("hello € there", got(1))
             Assert.False(CBool(got(2)))
             ann.WaitFor("MessageAckReceived")
-            Dim wide As New String("€"c, 3600)
+            Dim wide As New String("€"c, 10000)
             toBob.SendMessage(wide)
             Assert.Equal(wide, bob.WaitFor("MessageReceived", 2)(1))
             Dim toAnn = bob.App.MyContacts.Item("ann")
