@@ -76,6 +76,7 @@ Module AudioVideoStuff
         Dim bytes(3) As Byte
         Dim rng As New System.Security.Cryptography.RNGCryptoServiceProvider()
         rng.GetBytes(bytes)
+        rng.Dispose()
         ' Clearing the sign bit keeps the suffix in 0 to 2147483647, so no "-" ever reaches an id.
         Return System.BitConverter.ToInt32(bytes, 0) And &H7FFFFFFF
     End Function
@@ -101,7 +102,7 @@ Module AudioVideoStuff
         End If
 
         Dim url As New System.Text.StringBuilder
-        If Not mIM.WebSer.Contains("http://") Then
+        If Not mIM.WebSer.Contains("://") Then
             url.Append("http://")
         End If
         url.Append(mIM.WebSer)

@@ -80,7 +80,7 @@ Imports System.Drawing
         writer.Write("Connection: close" & vbCrLf)
         Dim boundry As String = "NextPart_45454512332_fdasdfablabla"
         ' The start parameter must equal the SOAP part's Content-ID below; change both together.
-        writer.Write("Content-Type: multipart/related; boundary=""" + boundry + """ type=text/xml; start=""</jp-200102/mm7-submit>""")
+        writer.Write("Content-Type: multipart/related; boundary=""" + boundry + """; type=text/xml; start=""</jp-200102/mm7-submit>""")
         writer.Write(vbCrLf & "SOAPAction: " & vbCrLf)
         'CUERPO:
         'il mandamos el soap
@@ -107,16 +107,16 @@ Imports System.Drawing
         WriterSOAP.Write("<Recipients>" & vbCrLf)
         WriterSOAP.Write("<To>" & vbCrLf)
         If (isPhone) Then
-            WriterSOAP.Write("<Number>" & recipient & "</Number>" & vbCrLf)
+            WriterSOAP.Write("<Number>" & System.Security.SecurityElement.Escape(recipient) & "</Number>" & vbCrLf)
         Else
-            WriterSOAP.Write("<email>" & recipient & "</email>" & vbCrLf)
+            WriterSOAP.Write("<email>" & System.Security.SecurityElement.Escape(recipient) & "</email>" & vbCrLf)
         End If
         WriterSOAP.Write("</To>" & vbCrLf)
         WriterSOAP.Write("</Recipients>" & vbCrLf)
         WriterSOAP.Write("<MessageClass>Informational</MessageClass>" & vbCrLf)
         WriterSOAP.Write("<DeliveryReport>true</DeliveryReport>" & vbCrLf)
         WriterSOAP.Write("<Priority> Normal </Priority>" & vbCrLf)
-        WriterSOAP.Write("<Subject>" & subject & "</Subject>" & vbCrLf)
+        WriterSOAP.Write("<Subject>" & System.Security.SecurityElement.Escape(subject) & "</Subject>" & vbCrLf)
         WriterSOAP.Write("<ChargedParty>Sender</ChargedParty>" & vbCrLf)
         WriterSOAP.Write("<DistributionIndicator>true</DistributionIndicator>" & vbCrLf)
         ' This cid must match the Content-ID on the multipart/mixed part that follows.
@@ -156,6 +156,7 @@ Imports System.Drawing
                     If (aux2.Length < maxSize) Then
                         Exit While
                     End If
+                    newImg.Dispose()
                     max *= 0.5 '50% menos cada vez
                 End While
                 img = newImg
@@ -211,10 +212,10 @@ Imports System.Drawing
 
     ''' <summary>
     ''' Packet layout: TID as a long, then &amp;H425 with store-and-forward or &amp;H424 without,
-    ''' then the username, then ba. ba2 starts at 1001 bytes and is cut to getCursor bytes.
+    ''' then the username, then ba. ba2 is sized to hold exactly these, so getCursor fills it.
     ''' </summary>
     Public Sub SendMessageInternal(ByRef Username As String, ByRef ba() As Byte, Optional ByRef bStoreAndForward As Boolean = False)
-        Dim ba2(1000) As Byte
+        Dim ba2(6 + Len(Username) + ba.Length) As Byte
         Dim p As New PacketUtil(ba2)
 
         p.addLong(Parent.GetTID)

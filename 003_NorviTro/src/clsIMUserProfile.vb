@@ -285,14 +285,14 @@ Public Class IMUserProfile
         szP = ""
         Me.GetPublicNetworkAccount(NetworkType, szU, szP, bE, bA)
 
-        ' Fields are compared in the order enabled, username, password. Username and password
-        ' are both compared ignoring letter case, so values that differ only in case count as
-        ' the same.
+        ' Fields are compared in the order enabled, username, password. The username is
+        ' compared ignoring letter case, the password exactly, so a password that differs only
+        ' in case counts as a change.
         If bE <> bEnabled Then
             IsDifferent = True
         ElseIf LCase(szU) <> LCase(szUsername) Then
             IsDifferent = True
-        ElseIf LCase(szP) <> LCase(szPassword) Then
+        ElseIf szP <> szPassword Then
             IsDifferent = True
         Else
             IsDifferent = False
@@ -503,6 +503,7 @@ Public Class IMUserProfile
             szNAM = "JAB"
         End If
 
+        RemovePublicNetworkAccount = Me.iParent.Settings.Exists(szNAM)
         Me.iParent.Settings.Remove(szNAM)
         Me.iParent.Settings.Remove(szNAM & "ENABL")
 
@@ -691,14 +692,17 @@ Public Class IMUserProfile
                 ' Only pictures larger than 96 in either dimension are scaled and cropped to
                 ' 96x96. Smaller pictures are uploaded at their own size, re-encoded as JPEG.
                 If picture.Width > 96 Or picture.Height > 96 Then
-                    picture = Resize(picture)
-                    picture = Crop(picture, 96, 96, AnchorPosition.Center)
+                    Dim resized As Image = Resize(picture)
+                    picture.Dispose()
+                    picture = Crop(resized, 96, 96, AnchorPosition.Center)
+                    resized.Dispose()
                 End If
 
                 ' The picture is written to the request stream, and the stream is closed
                 ' before BeginGetResponse. The response is then handled on a callback, so this
                 ' method returns without waiting for the upload result.
                 picture.Save(os, System.Drawing.Imaging.ImageFormat.Jpeg)
+                picture.Dispose()
                 os.Dispose()
 
                 req.BeginGetResponse(New AsyncCallback(AddressOf FinPostearImagen), req)
@@ -738,12 +742,18 @@ Public Class IMUserProfile
     End Sub
 
     ''' <summary>
-    ''' The response is only closed, and its content is not read.
+    ''' The response is only closed, and its content is not read. An HTTP error or a network
+    ''' failure is logged here, since nothing above this pool-thread callback could catch it.
     ''' </summary>
     Private Sub FinPostearImagen(ByVal asynchronousResult As IAsyncResult)
         Dim request As System.Net.HttpWebRequest = CType(asynchronousResult.AsyncState, System.Net.HttpWebRequest)
-        Dim response As System.Net.HttpWebResponse = CType(request.EndGetResponse(asynchronousResult), System.Net.HttpWebResponse)
-        response.Close()
+        Try
+            Dim response As System.Net.HttpWebResponse = CType(request.EndGetResponse(asynchronousResult), System.Net.HttpWebResponse)
+            response.Close()
+        Catch ex As System.Net.WebException
+            If Not ex.Response Is Nothing Then ex.Response.Close()
+            NorviTroTraceSource.TraceEvent(TraceEventType.Error, 0, "{0}", ex)
+        End Try
     End Sub
 
     Public ReadOnly Property DisplayPictureType() As DisplayPictureType

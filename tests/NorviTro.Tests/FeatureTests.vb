@@ -88,6 +88,16 @@ Public Class FeatureTests
                 Graphics.FromImage(picture).Clear(Color.Red)
                 picture.Save(path, Imaging.ImageFormat.Png)
             End Using
+            ' An upload the web server answers with an error is logged, not thrown on the pool thread.
+            Dim log As New IO.StringWriter, listener As New TextWriterTraceListener(log)
+            NorviTroTraceSource.Listeners.Add(listener)
+            NorviTroTraceSource.Switch.Level = NorviTroTraceSource.Switch.Level Or SourceLevels.Error
+            Dim web As String = ann.App.WebSer
+            ann.App.WebSer = web & "/gone"
+            ann.App.ConnectedUserProfile.SetDisplayPicture(DisplayPictureType.Photo, path)
+            Chat.Until(Function() log.ToString.Contains("(400)"), "the refused upload")
+            NorviTroTraceSource.Listeners.Remove(listener)
+            ann.App.WebSer = web
             ann.App.ConnectedUserProfile.SetDisplayPicture(DisplayPictureType.Photo, path)
             IO.File.Delete(path)
             Dim seen = CType(bob.WaitFor("DisplayPictureChanged")(0), IMContact)
@@ -113,16 +123,16 @@ Public Class FeatureTests
             Dim ann As Client = Nothing, bob As Client = Nothing
             Dim toBob = chat.Friends(ann, bob)
             Dim internal = ann.App.GetInternalObject
-            Dim text(100) As Byte
+            Dim text(2100) As Byte
             Dim t As New PacketUtil(text)
             t.addString("Mensajes")
             t.addInt(1)
             t.addByte(10)
-            t.addString("by name")
+            t.addString("by name " & New String("."c, 2000))
             t.addLong(0)
             ReDim Preserve text(t.getCursor - 1)
             internal.SendMessageInternal("bob", text)
-            Assert.Equal("by name", bob.WaitFor("MessageReceived")(1))
+            Assert.Equal("by name " & New String("."c, 2000), bob.WaitFor("MessageReceived")(1))
             internal.AddInternalSetting("Skin", New Byte() {7})
             Chat.Until(Function() chat.Server.GetSetting("ann", "SKIN") IsNot Nothing, "the setting")
             Assert.Equal(CRC32.AddCrc32("bob"), internal.GetInternalId(toBob))
@@ -133,13 +143,18 @@ Public Class FeatureTests
                         photo.SetPixel(x, y, Color.FromArgb(r.Next(256), r.Next(256), r.Next(256)))
                     Next
                 Next
-                internal.SendMMS("ann", "5551234", True, "Hello", "See this", photo)
+                internal.SendMMS("ann", "5551234", True, "Tom & Jerry <3", "See this", photo)
             End Using
             Chat.Until(Function() chat.Server.MmsStore("ann").Count = 1, "the MMS")
             Dim request As String = System.Text.Encoding.UTF8.GetString(chat.Server.MmsStore("ann")(0))
             Dim length As String = request.Split({"Content-Length: "}, StringSplitOptions.None)(1).Split(CChar(vbCr))(0)
             Assert.Equal(CInt(length), request.Length - request.IndexOf(vbCrLf & vbCrLf, request.IndexOf("Content-Length")) - 4)
             Assert.Contains("<Number>5551234</Number>", request)
+            Dim contentType As String = request.Split({"Content-Type: "}, StringSplitOptions.None)(1).Split(CChar(vbCr))(0)
+            Assert.All(contentType.Split(";"c).Skip(1), Sub(p) Assert.Matches("^ \w+=(""[^""]*""|[^ ""]+)$", p))
+            Dim soap As New Xml.XmlDocument
+            soap.LoadXml(request.Substring(request.IndexOf("<?xml"), request.IndexOf("</env:Envelope>") + 15 - request.IndexOf("<?xml")))
+            Assert.Equal("Tom & Jerry <3", soap.GetElementsByTagName("Subject")(0).InnerText)
             Assert.Contains("See this", request)
             Dim image64 As String = request.Split({"Content-Transfer-Encoding: base64" & vbCrLf & vbCrLf}, StringSplitOptions.None)(1).Split(CChar(vbCr))(0)
             Assert.InRange(Convert.FromBase64String(image64).Length, 1, 10240)

@@ -29,8 +29,9 @@ Public Class PublicNetworkTests
             Assert.True(profile.GetPublicNetworkAccount(IMNetworkType.IMNetworkTypeYHO, user, password, enabled, auth))
             Assert.Equal({"ann", "secret"}, {user, password})
             Assert.True(enabled)
-            profile.RemovePublicNetworkAccount(IMNetworkType.IMNetworkTypeYHO)
+            Assert.True(profile.RemovePublicNetworkAccount(IMNetworkType.IMNetworkTypeYHO))
             Chat.Until(Function() chat.Server.GetSetting("ann", "YHOENABL") Is Nothing AndAlso chat.Server.GetSetting("ann", "YHO") Is Nothing, "the removal")
+            Assert.False(profile.RemovePublicNetworkAccount(IMNetworkType.IMNetworkTypeYHO))
         End Using
     End Sub
 End Class
