@@ -59,6 +59,11 @@ Class FolderRemover2
         Try
             Me.timer2.Enabled = False
 
+            ' An empty list ends the run with the timer left off.
+            If usrs.Count = 0 Then
+                Exit Sub
+            End If
+
             Dim usrs2 As New List(Of IMContact)
             Dim user As IMContact = Nothing
 
@@ -111,5 +116,6 @@ Class FolderRemover2
             End If
         Next
         Me.timer2.Interval = 100
+        Me.timer2.Enabled = True
     End Sub
 End Class

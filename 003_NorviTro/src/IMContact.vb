@@ -340,13 +340,17 @@ Public Class IMContact
     ''' <param name="GroupName">Name of the new group.</param>
     ''' <param name="szFromGroup">Optional. Name of a preexisting group in the remote contact list. By default AllGroups is passed and it means the contact will be removed from All Groups to which it belonged.</param>
     Public Sub MoveToGroup(ByVal GroupName As String, Optional ByVal szFromGroup As String = " AllGroups ")
-        ' Order matters. The call fails if the contact is already in the target group. The group
-        ' is then obtained, the remote move is sent, and the contact is taken out of the source
-        ' group locally before it is put into the target.
+        ' Order matters. The call fails if the contact is already in the target group, or if a
+        ' named source group is unknown or does not hold the contact. The group is then obtained,
+        ' the remote move is sent, and the contact is taken out of the source group locally before
+        ' it is put into the target.
         ValidateAction()
         If myGroups.ContainsKey(GroupName) Then
             myContact.ParentApp.ErrorUserAlreadyInMyList()
             Err.Raise(myContact.ParentApp.LastError, , myContact.ParentApp.LastErrorMsg)
+        End If
+        If szFromGroup <> " AllGroups " Then
+            If Not myContact.ParentApp.VerifyInGroupOrRaiseError(Me, szFromGroup) Then Exit Sub
         End If
 
         Dim G As IMGroup = myContact.ParentApp.AddGroup(GroupName)
@@ -518,7 +522,11 @@ Public Class IMContact
 
     Friend Sub RemoveFromGroup(ByRef grp As IMGroup)
         If Not bCleaning Then
-            myGroups.Remove(grp.GroupName)
+            If grp.GroupName Is Nothing Then
+                myGroups.Remove("")
+            Else
+                myGroups.Remove(grp.GroupName)
+            End If
         End If
     End Sub
 

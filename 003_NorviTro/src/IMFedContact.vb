@@ -111,6 +111,9 @@ Friend Class IMFedContact
             ' When the contact is not in the named source group, the move stops before anything
             ' changes.
             If Not iParent.VerifyInGroupOrRaiseError(GetIMC, szFromGroup) Then Exit Sub
+        Else
+            ' With the default source, this throws before the contact is added to the target.
+            Throw New InvalidCallException("You cannot move a contact from AllGroups")
         End If
 
         ' bMoved is set only when the target group did not exist before AddToGroup.
@@ -119,11 +122,6 @@ Friend Class IMFedContact
         End If
         AddToGroup(GroupName)
 
-        ' With the default source, the contact has already been added to the target when this
-        ' throws.
-        If szFromGroup = " AllGroups " Then
-            Throw New InvalidCallException("You cannot move a contact from AllGroups")
-        End If
         RemoveFromGroup(szFromGroup)      'remove from group
     End Sub
 
@@ -193,9 +191,9 @@ Friend Class IMFedContact
             End If
             ' The server gets "username|nick" cut to 41 characters, while iNick keeps the full
             ' value. For example, a 10-character username and a 40-character nick make 51
-            ' characters, so only the first 30 nick characters are sent.
+            ' characters, so only the first 30 nick characters are sent. An empty nick is refused.
             Dim szData As String = iUsername & "|" & value
-            If Len(szData) > 0 Then
+            If Len(value) > 0 Then
                 If Len(szData) > 41 Then szData = Left(szData, 41)
                 ' Len+7 bytes (indexes 0 to Len+6) hold the type, the id and the string, and the
                 ' buffer is sent untrimmed.

@@ -157,7 +157,15 @@ Public Class IMGroup
 	End Function
 
 	Friend Sub SetGroupName(ByRef NewName As String)
+		Dim cCont As IMContact
+		' Each contact keeps its groups by name, so its entry for this group moves to the new name.
+		For Each cCont In AllUsers.Values
+			cCont.RemoveFromGroup(Me)
+		Next
 		szGroupName = NewName
+		For Each cCont In AllUsers.Values
+			cCont.AddToGroup(Me)
+		Next
 	End Sub
 
 	Public Sub DeleteGroup()

@@ -136,9 +136,9 @@ Friend Class IMSMSContact
         Err.Raise(iParent.LastError, , iParent.LastErrorMsg)
       End If
 
-      ' The "|" separator means the string is never empty.
+      ' An empty nick is refused.
       a = iUsername + "|" + Value
-      If Len(a) > 0 Then
+      If Len(Value) > 0 Then
         ' The whole string is capped at 41 characters. For example, a 10-character username leaves
         ' 30 characters for the nick.
         If Len(a) > 41 Then a = Left(a, 41)
@@ -230,7 +230,7 @@ Friend Class IMSMSContact
 
   ''' <summary>
   ''' " AllGroups ", spaces included, means no source group. In that case the contact is added to
-  ''' the target but removed from nothing.
+  ''' the target and removed from every other group it is in.
   ''' </summary>
   Private Sub IMContactInterface_MoveToGroup(ByRef szGroupName As String, Optional ByRef szFromGroup As String = " AllGroups ") Implements _IMContactInterface.MoveToGroup
     Dim toFolder As IMGroup
@@ -253,7 +253,9 @@ Friend Class IMSMSContact
     ' Adds to the target before removing from the source.
     IMContactInterface_AddToGroup(szGroupName)
     If szFromGroup = " AllGroups " Then
-      Debug.Assert(False)
+      For Each grupo As IMGroup In iParent.UserGroupsLocal(Me.GetIMC)
+        If grupo.GroupName <> szGroupName Then IMContactInterface_RemoveFromGroup(grupo.GroupName)
+      Next
     Else
       IMContactInterface_RemoveFromGroup(szFromGroup)
     End If

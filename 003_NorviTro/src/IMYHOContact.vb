@@ -115,7 +115,8 @@ Implements _IMContactInterface
     End Property
 
     Public Function IsItTyping() As Boolean Implements _IMContactInterface.IsItTyping
-        IsItTyping = typingTimer.Enabled
+        ' The timer is only created by the first typing notice.
+        IsItTyping = typingTimer IsNot Nothing AndAlso typingTimer.Enabled
     End Function
 
     Public ReadOnly Property LastName() As String Implements _IMContactInterface.LastName

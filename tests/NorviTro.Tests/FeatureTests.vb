@@ -46,9 +46,13 @@ Public Class FeatureTests
             Assert.Equal("calling", got(1))
             Assert.Same(phone, ann.Seen("ContactReceivedToMyContacts").Single()(0))
             Assert.Single(ann.Seen("ContactReceivedToGroup"))
+            ann.App.AddGroup("Home")
+            ann.WaitFor("GroupReceived", 2)
+            phone.MoveToGroup("Home")
 
             chat.Server.SetFunc("ann", ImServer.DefaultFunc And Not 268435456)
             Dim refused = chat.Connect("ann")
+            Assert.Equal({"Home"}, refused.Seen("ContactReceivedToGroup").Select(Function(e) CStr(e(1))))
             Assert.ThrowsAny(Of Exception)(Sub() refused.App.AddContact("5559999", IMNetworkType.IMNetworkTypeSMS))
             Assert.Equal(CInt(IMErrorCode.IMErrorCode_NetworkPolicy), Err.Number)
         End Using
@@ -75,6 +79,10 @@ Public Class FeatureTests
             Dim got = ann.WaitFor("MessageReceived")
             Assert.Same(zoe, got(0))
             Assert.Equal("hi ann", got(1))
+            ann.App.AddGroup("Home")
+            ann.WaitFor("GroupReceived", 2)
+            Assert.ThrowsAny(Of Exception)(Sub() zoe.MoveToGroup("Home"))
+            Assert.False(zoe.InGroup("Home"))
         End Using
     End Sub
 

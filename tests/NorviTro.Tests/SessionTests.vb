@@ -145,12 +145,15 @@ Public Class SessionTests
             Dim work = ann.App.AddGroup("Work")
             ann.WaitFor("GroupReceived", 2)
             Dim bob = ann.App.MyContacts.Item("bob")
-            bob.CopyToGroup("Work")
-            Chat.Until(Function() chat.Server.IsInGroup("ann", "bob", "Work"), "the copy")
+            bob.MoveToGroup("Work", "Friends")
+            Chat.Until(Function() Not chat.Server.IsInGroup("ann", "bob", "Friends"), "the move")
+            Dim unknownSource = Assert.ThrowsAny(Of Exception)(Sub() bob.MoveToGroup("Friends", "Nowhere"))
+            Assert.Equal(ann.App.LastErrorMsg, unknownSource.Message)
             work.GroupName = "Job"
             Chat.Until(Function() chat.Server.HasGroup("ann", "Job"), "the rename")
-            bob.MoveToGroup("Job", "Friends")
-            Chat.Until(Function() Not chat.Server.IsInGroup("ann", "bob", "Friends"), "the move")
+            Assert.ThrowsAny(Of Exception)(Sub() bob.MoveToGroup("Job"))
+            bob.CopyToGroup("Friends")
+            Chat.Until(Function() chat.Server.IsInGroup("ann", "bob", "Friends"), "the copy")
             For Each g As IMGroup In ann.App.AllGroups
                 If g.GroupName = "Friends" Then g.DeleteGroup()
             Next
