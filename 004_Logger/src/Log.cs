@@ -16,7 +16,7 @@ namespace Logger
         public static readonly Log Instance = new Log();
 
         private object lockLog;
-        private Timer tnf;
+        private Timer newFileTimer;
         private string path;
         private string logFileName;
         private string progID;
@@ -77,7 +77,7 @@ namespace Logger
                         logFile = new StreamWriter(logFileName);
 
                         // start timer
-                        tnf = new Timer(newFile, null, closeFileTime * 60000, closeFileTime * 60000);
+                        newFileTimer = new Timer(newFile, null, closeFileTime * 60000, closeFileTime * 60000);
                     }
                 }
                 catch (Exception) { }
