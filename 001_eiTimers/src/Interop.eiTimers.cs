@@ -11,7 +11,7 @@ namespace eiTimers
     [ComImportAttribute()]
     [GuidAttribute("C2DA7FAD-4DEC-11D4-9F1C-0000E8205AE0")]
     [ClassInterfaceAttribute(ClassInterfaceType.None)]
-    [TypeLibTypeAttribute((short)2)]
+    [TypeLibTypeAttribute(TypeLibTypeFlags.FCanCreate)]
     public class Collection2Class : _Collection2, Collection2
     {
         [DispIdAttribute(1610809348)]
@@ -44,7 +44,7 @@ namespace eiTimers
     /// </summary>
     [ComImportAttribute()]
     [GuidAttribute("C2DA7FAC-4DEC-11D4-9F1C-0000E8205AE0")]
-    [TypeLibTypeAttribute((short)0x10D0)]
+    [TypeLibTypeAttribute(TypeLibTypeFlags.FDispatchable | TypeLibTypeFlags.FNonExtensible | TypeLibTypeFlags.FDual | TypeLibTypeFlags.FHidden)]
     public interface _Collection2
     {
         [DispIdAttribute(1610809348)]
@@ -78,7 +78,7 @@ namespace eiTimers
     [ComImportAttribute()]
     [GuidAttribute("3CC73BB5-4D12-11D4-9F1B-0000E8205AE0")]
     [InterfaceTypeAttribute(ComInterfaceType.InterfaceIsIDispatch)]
-    [TypeLibTypeAttribute((short)0x1090)]
+    [TypeLibTypeAttribute(TypeLibTypeFlags.FDispatchable | TypeLibTypeFlags.FNonExtensible | TypeLibTypeFlags.FHidden)]
     public interface __eiCountdown
     {
         /// <summary>
@@ -218,7 +218,7 @@ namespace eiTimers
     /// </summary>
     [ComImportAttribute()]
     [GuidAttribute("3CC73BB4-4D12-11D4-9F1B-0000E8205AE0")]
-    [TypeLibTypeAttribute((short)0x10D0)]
+    [TypeLibTypeAttribute(TypeLibTypeFlags.FDispatchable | TypeLibTypeFlags.FNonExtensible | TypeLibTypeFlags.FDual | TypeLibTypeFlags.FHidden)]
     public interface _eiCountdown
     {
         [DispIdAttribute(1745027074)]
@@ -254,7 +254,7 @@ namespace eiTimers
     [GuidAttribute("59599E15-4C53-11D4-9F1B-0000E8205AE0")]
     [ClassInterfaceAttribute(ClassInterfaceType.None)]
     [ComSourceInterfacesAttribute("eiTimers.__eiCountdown\0\0")]
-    [TypeLibTypeAttribute((short)2)]
+    [TypeLibTypeAttribute(TypeLibTypeFlags.FCanCreate)]
     public partial class eiCountdownClass : _eiCountdown, eiCountdown, __eiCountdown_Event
     {
         [DispIdAttribute(1745027074)]
@@ -285,7 +285,7 @@ namespace eiTimers
     [ComImportAttribute()]
     [GuidAttribute("3CC73BB3-4D12-11D4-9F1B-0000E8205AE0")]
     [InterfaceTypeAttribute(ComInterfaceType.InterfaceIsIDispatch)]
-    [TypeLibTypeAttribute((short)0x1090)]
+    [TypeLibTypeAttribute(TypeLibTypeFlags.FDispatchable | TypeLibTypeFlags.FNonExtensible | TypeLibTypeFlags.FHidden)]
     public interface __eiTimer
     {
         [PreserveSig]
@@ -423,7 +423,7 @@ namespace eiTimers
     /// </summary>
     [ComImportAttribute()]
     [GuidAttribute("3CC73BB2-4D12-11D4-9F1B-0000E8205AE0")]
-    [TypeLibTypeAttribute((short)0x10D0)]
+    [TypeLibTypeAttribute(TypeLibTypeFlags.FDispatchable | TypeLibTypeFlags.FNonExtensible | TypeLibTypeFlags.FDual | TypeLibTypeFlags.FHidden)]
     public interface _eiTimer
     {
         [DispIdAttribute(1745027073)]
@@ -454,7 +454,7 @@ namespace eiTimers
     [GuidAttribute("59599E12-4C53-11D4-9F1B-0000E8205AE0")]
     [ClassInterfaceAttribute(ClassInterfaceType.None)]
     [ComSourceInterfacesAttribute("eiTimers.__eiTimer\0\0")]
-    [TypeLibTypeAttribute((short)2)]
+    [TypeLibTypeAttribute(TypeLibTypeFlags.FCanCreate)]
     public partial class eiTimerClass : _eiTimer, eiTimer, __eiTimer_Event
     {
         [DispIdAttribute(1745027073)]
