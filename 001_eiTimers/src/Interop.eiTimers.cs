@@ -125,11 +125,11 @@ namespace eiTimers
             // event interface that this sink implements.
             Guid tmp_uuid = new Guid(new byte[] {0xB5, 0x3B, 0xC7, 0x3C, 0x12, 0x4D, 0xD4, 0x11, 0x9F, 0x1B, 0x00, 0x00, 0xE8, 0x20, 0x5A, 0xE0});
             m_ConnectionPointContainer.FindConnectionPoint(ref tmp_uuid, out tmp_ConnectionPoint);
-            m_ConnectionPoint = (System.Runtime.InteropServices.ComTypes.IConnectionPoint) tmp_ConnectionPoint;
+            m_ConnectionPoint = tmp_ConnectionPoint;
             m_aEventSinkHelpers = new System.Collections.ArrayList();
             return;
         }
-        public void add_Timer(__eiCountdown_TimerEventHandler obj)
+        public void add_Timer(__eiCountdown_TimerEventHandler value)
         {
             // Add and remove lock on the provider so the list, the cookies and the connection
             // point change together.
@@ -149,12 +149,12 @@ namespace eiTimers
                 // The cookie from Advise is the only handle remove_Timer has for Unadvise, so it
                 // must be kept with its helper.
                 tmp_SinkHelper.m_dwCookie = dwCookie;
-                tmp_SinkHelper.m_TimerDelegate = (__eiCountdown_TimerEventHandler) obj;
+                tmp_SinkHelper.m_TimerDelegate = value;
                 m_aEventSinkHelpers.Add(tmp_SinkHelper);
                 return;
             }
         }
-        public void remove_Timer(__eiCountdown_TimerEventHandler obj)
+        public void remove_Timer(__eiCountdown_TimerEventHandler value)
         {
             lock (this)
             {
@@ -167,11 +167,11 @@ namespace eiTimers
                         do
                         {
                             __eiCountdown_SinkHelper tmp_SinkHelper = (__eiCountdown_SinkHelper) m_aEventSinkHelpers[tmp_i];
-                            // Only the first sink whose delegate equals obj is removed, so a
+                            // Only the first sink whose delegate equals value is removed, so a
                             // handler added twice needs two removals. Delegate equality compares
                             // target and method, so a new delegate for the same method still
                             // matches.
-                            if (tmp_SinkHelper.m_TimerDelegate != null && ((System.Delegate) tmp_SinkHelper.m_TimerDelegate).Equals(obj))
+                            if (tmp_SinkHelper.m_TimerDelegate != null && tmp_SinkHelper.m_TimerDelegate.Equals(value))
                             {
                                 // The helper is taken out of the list before Unadvise. If Unadvise
                                 // throws, the helper is already gone from the list and its cookie
@@ -197,11 +197,11 @@ namespace eiTimers
                 return;
             }
         }
-        public __eiCountdown_EventProvider(object obj)
+        public __eiCountdown_EventProvider(object connectionPointContainerObject)
         {
             // The cast throws if the object does not expose connection points. Nothing is advised
             // until the first add_Timer.
-            m_ConnectionPointContainer = (System.Runtime.InteropServices.ComTypes.IConnectionPointContainer) obj;
+            m_ConnectionPointContainer = (System.Runtime.InteropServices.ComTypes.IConnectionPointContainer) connectionPointContainerObject;
             return;
         }
         public void Dispose()
@@ -330,11 +330,11 @@ namespace eiTimers
             // event interface that this sink implements.
             Guid tmp_uuid = new Guid(new byte[] {0xB3, 0x3B, 0xC7, 0x3C, 0x12, 0x4D, 0xD4, 0x11, 0x9F, 0x1B, 0x00, 0x00, 0xE8, 0x20, 0x5A, 0xE0});
             m_ConnectionPointContainer.FindConnectionPoint(ref tmp_uuid, out tmp_ConnectionPoint);
-            m_ConnectionPoint = (System.Runtime.InteropServices.ComTypes.IConnectionPoint) tmp_ConnectionPoint;
+            m_ConnectionPoint = tmp_ConnectionPoint;
             m_aEventSinkHelpers = new System.Collections.ArrayList();
             return;
         }
-        public void add_Timer(__eiTimer_TimerEventHandler obj)
+        public void add_Timer(__eiTimer_TimerEventHandler value)
         {
             // Add and remove lock on the provider so the list, the cookies and the connection
             // point change together.
@@ -354,12 +354,12 @@ namespace eiTimers
                 // The cookie from Advise is the only handle remove_Timer has for Unadvise, so it
                 // must be kept with its helper.
                 tmp_SinkHelper.m_dwCookie = dwCookie;
-                tmp_SinkHelper.m_TimerDelegate = (__eiTimer_TimerEventHandler) obj;
+                tmp_SinkHelper.m_TimerDelegate = value;
                 m_aEventSinkHelpers.Add(tmp_SinkHelper);
                 return;
             }
         }
-        public void remove_Timer(__eiTimer_TimerEventHandler obj)
+        public void remove_Timer(__eiTimer_TimerEventHandler value)
         {
             lock (this)
             {
@@ -372,11 +372,11 @@ namespace eiTimers
                         do
                         {
                             __eiTimer_SinkHelper tmp_SinkHelper = (__eiTimer_SinkHelper) m_aEventSinkHelpers[tmp_i];
-                            // Only the first sink whose delegate equals obj is removed, so a
+                            // Only the first sink whose delegate equals value is removed, so a
                             // handler added twice needs two removals. Delegate equality compares
                             // target and method, so a new delegate for the same method still
                             // matches.
-                            if (tmp_SinkHelper.m_TimerDelegate != null && ((System.Delegate) tmp_SinkHelper.m_TimerDelegate).Equals(obj))
+                            if (tmp_SinkHelper.m_TimerDelegate != null && tmp_SinkHelper.m_TimerDelegate.Equals(value))
                             {
                                 // The helper is taken out of the list before Unadvise. If Unadvise
                                 // throws, the helper is already gone from the list and its cookie
@@ -402,11 +402,11 @@ namespace eiTimers
                 return;
             }
         }
-        public __eiTimer_EventProvider(object obj)
+        public __eiTimer_EventProvider(object connectionPointContainerObject)
         {
             // The cast throws if the object does not expose connection points. Nothing is advised
             // until the first add_Timer.
-            m_ConnectionPointContainer = (System.Runtime.InteropServices.ComTypes.IConnectionPointContainer) obj;
+            m_ConnectionPointContainer = (System.Runtime.InteropServices.ComTypes.IConnectionPointContainer) connectionPointContainerObject;
             return;
         }
         public void Dispose()
