@@ -29,12 +29,12 @@ namespace MultiNetATLLib
             IConnectionPoint pCP = null;
             // The GUID is the interface ID of the event interface whose connection point is
             // requested from the container.
-            Guid tmpGuid = new Guid(new Byte[] { (Byte)212, (Byte)36, (Byte)17, (Byte)107, (Byte)210, (Byte)139, (Byte)81, (Byte)65, (Byte)138, (Byte)103, (Byte)178, (Byte)45, (Byte)164, (Byte)22, (Byte)32, (Byte)12 });
+            Guid tmpGuid = new Guid(new Byte[] { 212, 36, 17, 107, 210, 139, 81, 65, 138, 103, 178, 45, 164, 22, 32, 12 });
             // Interop turns a failing HRESULT, such as the container not exposing this interface,
             // into an exception. In that case neither field is set, and the next add call tries
             // Init again.
             m_ConnectionPointContainer.FindConnectionPoint(ref tmpGuid, out pCP);
-            m_ConnectionPoint = (IConnectionPoint)pCP;
+            m_ConnectionPoint = pCP;
             m_aEventSinkHelpers = new ArrayList();
         }
         
