@@ -89,19 +89,19 @@ namespace MultiNetATLLib {
         }
 
         /// <summary>
-        /// Parameters are named a, b, c and so on, so their meaning comes only from the matching
-        /// handler delegate type; argument order is passed through unchanged.
+        /// Parameters carry the names of the event interface; argument order is passed through
+        /// unchanged.
         /// </summary>
-        public void GroupReceived(string a) {
+        public void GroupReceived(string sGroupName) {
             if ((m_GroupReceivedDelegate != null)) {
-                m_GroupReceivedDelegate(a);
+                m_GroupReceivedDelegate(sGroupName);
                 return;
             }
         }
 
-        public void AuthorizationRequestReceived(string a, string b) {
+        public void AuthorizationRequestReceived(string sWho, string sFriendlyName) {
             if ((m_AuthorizationRequestReceivedDelegate != null)) {
-                m_AuthorizationRequestReceivedDelegate(a, b);
+                m_AuthorizationRequestReceivedDelegate(sWho, sFriendlyName);
                 return;
             }
         }
@@ -110,23 +110,23 @@ namespace MultiNetATLLib {
         /// The int argument is handed to the handler as received; this class gives it no meaning
         /// and does not check its range.
         /// </summary>
-        public void LostConnection(int a) {
+        public void LostConnection(int iReason) {
             if ((m_LostConnectionDelegate != null)) {
-                m_LostConnectionDelegate(a);
+                m_LostConnectionDelegate(iReason);
                 return;
             }
         }
 
-        public void IMChatReceived(string a, string b, string c) {
+        public void IMChatReceived(string sChatId, string sWho, string sMsg) {
             if ((m_IMChatReceivedDelegate != null)) {
-                m_IMChatReceivedDelegate(a, b, c);
+                m_IMChatReceivedDelegate(sChatId, sWho, sMsg);
                 return;
             }
         }
 
-        public void IMUserReceived(string a, string b) {
+        public void IMUserReceived(string sWho, string sMsg) {
             if ((m_IMUserReceivedDelegate != null)) {
-                m_IMUserReceivedDelegate(a, b);
+                m_IMUserReceivedDelegate(sWho, sMsg);
                 return;
             }
         }
@@ -135,65 +135,65 @@ namespace MultiNetATLLib {
         /// Argument order here is string, int, string, string and must match the handler delegate
         /// exactly, because COM dispatch binds by position.
         /// </summary>
-        public void StatusChanged(string a, int b, string c, string d) {
+        public void StatusChanged(string sWho, int iNewStatus, string sMessage, string sFriendlyName) {
             if ((m_StatusChangedDelegate != null)) {
-                m_StatusChangedDelegate(a, b, c, d);
+                m_StatusChangedDelegate(sWho, iNewStatus, sMessage, sFriendlyName);
                 return;
             }
         }
 
-        public void UserJoinedChatReceived(string a, string b) {
+        public void UserJoinedChatReceived(string sChatId, string sWho) {
             if ((m_UserJoinedChatReceivedDelegate != null)) {
-                m_UserJoinedChatReceivedDelegate(a, b);
+                m_UserJoinedChatReceivedDelegate(sChatId, sWho);
                 return;
             }
         }
 
-        public void UserLeftChatReceived(string a, string b) {
+        public void UserLeftChatReceived(string sChatId, string sWho) {
             if ((m_UserLeftChatReceivedDelegate != null)) {
-                m_UserLeftChatReceivedDelegate(a, b);
+                m_UserLeftChatReceivedDelegate(sChatId, sWho);
                 return;
             }
         }
 
-        public void ContactReceived(string a, string b) {
+        public void ContactReceived(string sWho, string sGroupName) {
             if ((m_ContactReceivedDelegate != null)) {
-                m_ContactReceivedDelegate(a, b);
+                m_ContactReceivedDelegate(sWho, sGroupName);
                 return;
             }
         }
 
-        public void IMUserTypingReceived(string a) {
+        public void IMUserTypingReceived(string sWho) {
             if ((m_IMUserTypingReceivedDelegate != null)) {
-                m_IMUserTypingReceivedDelegate(a);
+                m_IMUserTypingReceivedDelegate(sWho);
                 return;
             }
         }
 
-        public void IMChatTypingReceived(string a, string b) {
+        public void IMChatTypingReceived(string sChatId, string sWho) {
             if ((m_IMChatTypingReceivedDelegate != null)) {
-                m_IMChatTypingReceivedDelegate(a, b);
+                m_IMChatTypingReceivedDelegate(sChatId, sWho);
                 return;
             }
         }
 
-        public void IMInTheirList(string a) {
+        public void IMInTheirList(string sWho) {
             if ((m_IMInTheirListDelegate != null)) {
-                m_IMInTheirListDelegate(a);
+                m_IMInTheirListDelegate(sWho);
                 return;
             }
         }
 
-        public void PictureReceived(string a, string b) {
+        public void PictureReceived(string sWho, string sFilename) {
             if ((m_PictureReceivedDelegate != null)) {
-                m_PictureReceivedDelegate(a, b);
+                m_PictureReceivedDelegate(sWho, sFilename);
                 return;
             }
         }
 
-        public void GotFriendlyName(string a) {
+        public void GotFriendlyName(string sFriendlyName) {
             if ((m_GotFriendlyNameDelegate != null)) {
-                m_GotFriendlyNameDelegate(a);
+                m_GotFriendlyNameDelegate(sFriendlyName);
                 return;
             }
         }
