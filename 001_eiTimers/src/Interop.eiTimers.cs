@@ -11,7 +11,7 @@ namespace eiTimers
     [ComImportAttribute()]
     [GuidAttribute("C2DA7FAD-4DEC-11D4-9F1C-0000E8205AE0")]
     [ClassInterfaceAttribute(ClassInterfaceType.None)]
-    [TypeLibTypeAttribute((short)2)]
+    [TypeLibTypeAttribute(TypeLibTypeFlags.FCanCreate)]
     public class Collection2Class : _Collection2, Collection2
     {
         [DispIdAttribute(1610809348)]
@@ -44,7 +44,7 @@ namespace eiTimers
     /// </summary>
     [ComImportAttribute()]
     [GuidAttribute("C2DA7FAC-4DEC-11D4-9F1C-0000E8205AE0")]
-    [TypeLibTypeAttribute((short)0x10D0)]
+    [TypeLibTypeAttribute(TypeLibTypeFlags.FDispatchable | TypeLibTypeFlags.FNonExtensible | TypeLibTypeFlags.FDual | TypeLibTypeFlags.FHidden)]
     public interface _Collection2
     {
         [DispIdAttribute(1610809348)]
@@ -78,7 +78,7 @@ namespace eiTimers
     [ComImportAttribute()]
     [GuidAttribute("3CC73BB5-4D12-11D4-9F1B-0000E8205AE0")]
     [InterfaceTypeAttribute(ComInterfaceType.InterfaceIsIDispatch)]
-    [TypeLibTypeAttribute((short)0x1090)]
+    [TypeLibTypeAttribute(TypeLibTypeFlags.FDispatchable | TypeLibTypeFlags.FNonExtensible | TypeLibTypeFlags.FHidden)]
     public interface __eiCountdown
     {
         /// <summary>
@@ -125,11 +125,11 @@ namespace eiTimers
             // event interface that this sink implements.
             Guid tmp_uuid = new Guid(new byte[] {0xB5, 0x3B, 0xC7, 0x3C, 0x12, 0x4D, 0xD4, 0x11, 0x9F, 0x1B, 0x00, 0x00, 0xE8, 0x20, 0x5A, 0xE0});
             m_ConnectionPointContainer.FindConnectionPoint(ref tmp_uuid, out tmp_ConnectionPoint);
-            m_ConnectionPoint = (System.Runtime.InteropServices.ComTypes.IConnectionPoint) tmp_ConnectionPoint;
+            m_ConnectionPoint = tmp_ConnectionPoint;
             m_aEventSinkHelpers = new System.Collections.ArrayList();
             return;
         }
-        public void add_Timer(__eiCountdown_TimerEventHandler obj)
+        public void add_Timer(__eiCountdown_TimerEventHandler value)
         {
             // Add and remove lock on the provider so the list, the cookies and the connection
             // point change together.
@@ -149,12 +149,12 @@ namespace eiTimers
                 // The cookie from Advise is the only handle remove_Timer has for Unadvise, so it
                 // must be kept with its helper.
                 tmp_SinkHelper.m_dwCookie = dwCookie;
-                tmp_SinkHelper.m_TimerDelegate = (__eiCountdown_TimerEventHandler) obj;
+                tmp_SinkHelper.m_TimerDelegate = value;
                 m_aEventSinkHelpers.Add(tmp_SinkHelper);
                 return;
             }
         }
-        public void remove_Timer(__eiCountdown_TimerEventHandler obj)
+        public void remove_Timer(__eiCountdown_TimerEventHandler value)
         {
             lock (this)
             {
@@ -167,11 +167,11 @@ namespace eiTimers
                         do
                         {
                             __eiCountdown_SinkHelper tmp_SinkHelper = (__eiCountdown_SinkHelper) m_aEventSinkHelpers[tmp_i];
-                            // Only the first sink whose delegate equals obj is removed, so a
+                            // Only the first sink whose delegate equals value is removed, so a
                             // handler added twice needs two removals. Delegate equality compares
                             // target and method, so a new delegate for the same method still
                             // matches.
-                            if (tmp_SinkHelper.m_TimerDelegate != null && ((System.Delegate) tmp_SinkHelper.m_TimerDelegate).Equals(obj))
+                            if (tmp_SinkHelper.m_TimerDelegate != null && tmp_SinkHelper.m_TimerDelegate.Equals(value))
                             {
                                 // The helper is taken out of the list before Unadvise. If Unadvise
                                 // throws, the helper is already gone from the list and its cookie
@@ -197,11 +197,11 @@ namespace eiTimers
                 return;
             }
         }
-        public __eiCountdown_EventProvider(object obj)
+        public __eiCountdown_EventProvider(object connectionPointContainerObject)
         {
             // The cast throws if the object does not expose connection points. Nothing is advised
             // until the first add_Timer.
-            m_ConnectionPointContainer = (System.Runtime.InteropServices.ComTypes.IConnectionPointContainer) obj;
+            m_ConnectionPointContainer = (System.Runtime.InteropServices.ComTypes.IConnectionPointContainer) connectionPointContainerObject;
             return;
         }
         public void Dispose()
@@ -218,7 +218,7 @@ namespace eiTimers
     /// </summary>
     [ComImportAttribute()]
     [GuidAttribute("3CC73BB4-4D12-11D4-9F1B-0000E8205AE0")]
-    [TypeLibTypeAttribute((short)0x10D0)]
+    [TypeLibTypeAttribute(TypeLibTypeFlags.FDispatchable | TypeLibTypeFlags.FNonExtensible | TypeLibTypeFlags.FDual | TypeLibTypeFlags.FHidden)]
     public interface _eiCountdown
     {
         [DispIdAttribute(1745027074)]
@@ -254,7 +254,7 @@ namespace eiTimers
     [GuidAttribute("59599E15-4C53-11D4-9F1B-0000E8205AE0")]
     [ClassInterfaceAttribute(ClassInterfaceType.None)]
     [ComSourceInterfacesAttribute("eiTimers.__eiCountdown\0\0")]
-    [TypeLibTypeAttribute((short)2)]
+    [TypeLibTypeAttribute(TypeLibTypeFlags.FCanCreate)]
     public partial class eiCountdownClass : _eiCountdown, eiCountdown, __eiCountdown_Event
     {
         [DispIdAttribute(1745027074)]
@@ -285,7 +285,7 @@ namespace eiTimers
     [ComImportAttribute()]
     [GuidAttribute("3CC73BB3-4D12-11D4-9F1B-0000E8205AE0")]
     [InterfaceTypeAttribute(ComInterfaceType.InterfaceIsIDispatch)]
-    [TypeLibTypeAttribute((short)0x1090)]
+    [TypeLibTypeAttribute(TypeLibTypeFlags.FDispatchable | TypeLibTypeFlags.FNonExtensible | TypeLibTypeFlags.FHidden)]
     public interface __eiTimer
     {
         [PreserveSig]
@@ -330,11 +330,11 @@ namespace eiTimers
             // event interface that this sink implements.
             Guid tmp_uuid = new Guid(new byte[] {0xB3, 0x3B, 0xC7, 0x3C, 0x12, 0x4D, 0xD4, 0x11, 0x9F, 0x1B, 0x00, 0x00, 0xE8, 0x20, 0x5A, 0xE0});
             m_ConnectionPointContainer.FindConnectionPoint(ref tmp_uuid, out tmp_ConnectionPoint);
-            m_ConnectionPoint = (System.Runtime.InteropServices.ComTypes.IConnectionPoint) tmp_ConnectionPoint;
+            m_ConnectionPoint = tmp_ConnectionPoint;
             m_aEventSinkHelpers = new System.Collections.ArrayList();
             return;
         }
-        public void add_Timer(__eiTimer_TimerEventHandler obj)
+        public void add_Timer(__eiTimer_TimerEventHandler value)
         {
             // Add and remove lock on the provider so the list, the cookies and the connection
             // point change together.
@@ -354,12 +354,12 @@ namespace eiTimers
                 // The cookie from Advise is the only handle remove_Timer has for Unadvise, so it
                 // must be kept with its helper.
                 tmp_SinkHelper.m_dwCookie = dwCookie;
-                tmp_SinkHelper.m_TimerDelegate = (__eiTimer_TimerEventHandler) obj;
+                tmp_SinkHelper.m_TimerDelegate = value;
                 m_aEventSinkHelpers.Add(tmp_SinkHelper);
                 return;
             }
         }
-        public void remove_Timer(__eiTimer_TimerEventHandler obj)
+        public void remove_Timer(__eiTimer_TimerEventHandler value)
         {
             lock (this)
             {
@@ -372,11 +372,11 @@ namespace eiTimers
                         do
                         {
                             __eiTimer_SinkHelper tmp_SinkHelper = (__eiTimer_SinkHelper) m_aEventSinkHelpers[tmp_i];
-                            // Only the first sink whose delegate equals obj is removed, so a
+                            // Only the first sink whose delegate equals value is removed, so a
                             // handler added twice needs two removals. Delegate equality compares
                             // target and method, so a new delegate for the same method still
                             // matches.
-                            if (tmp_SinkHelper.m_TimerDelegate != null && ((System.Delegate) tmp_SinkHelper.m_TimerDelegate).Equals(obj))
+                            if (tmp_SinkHelper.m_TimerDelegate != null && tmp_SinkHelper.m_TimerDelegate.Equals(value))
                             {
                                 // The helper is taken out of the list before Unadvise. If Unadvise
                                 // throws, the helper is already gone from the list and its cookie
@@ -402,11 +402,11 @@ namespace eiTimers
                 return;
             }
         }
-        public __eiTimer_EventProvider(object obj)
+        public __eiTimer_EventProvider(object connectionPointContainerObject)
         {
             // The cast throws if the object does not expose connection points. Nothing is advised
             // until the first add_Timer.
-            m_ConnectionPointContainer = (System.Runtime.InteropServices.ComTypes.IConnectionPointContainer) obj;
+            m_ConnectionPointContainer = (System.Runtime.InteropServices.ComTypes.IConnectionPointContainer) connectionPointContainerObject;
             return;
         }
         public void Dispose()
@@ -423,7 +423,7 @@ namespace eiTimers
     /// </summary>
     [ComImportAttribute()]
     [GuidAttribute("3CC73BB2-4D12-11D4-9F1B-0000E8205AE0")]
-    [TypeLibTypeAttribute((short)0x10D0)]
+    [TypeLibTypeAttribute(TypeLibTypeFlags.FDispatchable | TypeLibTypeFlags.FNonExtensible | TypeLibTypeFlags.FDual | TypeLibTypeFlags.FHidden)]
     public interface _eiTimer
     {
         [DispIdAttribute(1745027073)]
@@ -454,7 +454,7 @@ namespace eiTimers
     [GuidAttribute("59599E12-4C53-11D4-9F1B-0000E8205AE0")]
     [ClassInterfaceAttribute(ClassInterfaceType.None)]
     [ComSourceInterfacesAttribute("eiTimers.__eiTimer\0\0")]
-    [TypeLibTypeAttribute((short)2)]
+    [TypeLibTypeAttribute(TypeLibTypeFlags.FCanCreate)]
     public partial class eiTimerClass : _eiTimer, eiTimer, __eiTimer_Event
     {
         [DispIdAttribute(1745027073)]
