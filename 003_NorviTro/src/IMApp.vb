@@ -1245,7 +1245,7 @@ Public Class IMApp
 
                 ' Result 1 means the federated user does not exist. Other results raise nothing.
                 If res = 1 Then
-                    RaiseEvent AddContactFailed(username, CType(-2147204394, IMErrorCode), username + " does not exist in the network", IMNetworkType.IMNetworkTypeFederate)
+                    RaiseEvent AddContactFailed(username, IMErrorCode.IMErrorCode_UserDoesNotExist, username + " does not exist in the network", IMNetworkType.IMNetworkTypeFederate)
                 End If
             Case 2702
                 Dim origin As String = P.getString
@@ -1292,7 +1292,7 @@ Public Class IMApp
             SearchUsers.Remove(unam)
 
             If id = 0 Then
-                RaiseAddFailed(unam, CType(-2147204394, IMErrorCode), unam + " does not exist in the current network", IMNetworkType.IMNetworkTypePrivate)
+                RaiseAddFailed(unam, IMErrorCode.IMErrorCode_UserDoesNotExist, unam + " does not exist in the current network", IMNetworkType.IMNetworkTypePrivate)
             Else
                 imc.IMContactInterface_AddToGroup(ng)
             End If
@@ -1333,7 +1333,7 @@ Public Class IMApp
             SearchUsers.Remove(unam)
 
             If id = 0 Then
-                RaiseAddFailed(unam, CType(-2147204394, IMErrorCode), unam + " does not exist", IMNetworkType.IMNetworkTypePrivate)
+                RaiseAddFailed(unam, IMErrorCode.IMErrorCode_UserDoesNotExist, unam + " does not exist", IMNetworkType.IMNetworkTypePrivate)
             Else
                 imc.IMContactInterface_AddToGroup(ng)
             End If
@@ -1432,7 +1432,7 @@ Public Class IMApp
         p.addLong(ObjID)
         p.addString(Params)
         ReDim Preserve BufOut(p.getCursor - 1)
-        CmdSend(1201, BufOut)
+        CmdSend(CCMD_OBJADD, BufOut)
     End Sub
     Friend Sub RemoveFolderInternal(ByRef FolderName As String)
         iAllGroupsByName.Remove(FolderName)
@@ -1469,7 +1469,7 @@ Public Class IMApp
         p.addLong(ObjID)
         p.addString(NewName)
         ReDim Preserve BufOut(p.getCursor - 1)
-        CmdSend(1203, BufOut)
+        CmdSend(CCMD_OBJRENAME, BufOut)
     End Sub
 
     Friend Sub RemoveObject(ByRef parentId As Int32, ByRef objType As Int16, ByRef ObjID As Int32)
@@ -1483,7 +1483,7 @@ Public Class IMApp
         p.addInt(objType)
         p.addLong(ObjID)
         ReDim Preserve BufOut(p.getCursor - 1)
-        CmdSend(1202, BufOut)
+        CmdSend(CCMD_OBJREMOVE, BufOut)
     End Sub
 
     ''' <summary>
@@ -1608,7 +1608,7 @@ Public Class IMApp
                     ret = imci.GetIMC
                 End If
             Else 'No es un formato valido
-                RaiseEvent AddContactFailed(Username, CType(-2147204392, IMErrorCode), Username + " is not a valid username", IMNetworkType.IMNetworkTypeMSN)
+                RaiseEvent AddContactFailed(Username, IMErrorCode.IMErrorCode_NotValidUsername, Username + " is not a valid username", IMNetworkType.IMNetworkTypeMSN)
 
             End If
 
@@ -2300,7 +2300,7 @@ Public Class IMApp
                 iAllContacts.GetContact(Username, IMNetworkType.IMNetworkTypePrivate).Authorize()
                 PendientesAutorizacion.Remove(Username.ToLower)
             End If
-            CmdSend(1224, bData)
+            CmdSend(USERINFO_NAME, bData)
         ElseIf contactType = IMNetworkType.IMNetworkTypeSMS Then
             imc.InitContact(Username + "|" + Username)
             imc.iParent = Me

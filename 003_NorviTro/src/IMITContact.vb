@@ -84,7 +84,7 @@ Friend Class IMITContact
                 gpid = gp.id
                 ' 101 is the object type used for a contact wherever contacts are added to or
                 ' removed from a group or the root folder.
-                iParent.AddObject(gpid, 101, iID, iNick)
+                iParent.AddObject(gpid, TEUSER, iID, iNick)
             Else
                 gp.AddPendingContact(Me.GetIMC)
             End If
@@ -275,11 +275,11 @@ Friend Class IMITContact
                 Dim pkt(Len(bNick) + 6) As Byte
                 Dim ob As New SolmeVik.PacketUtil(pkt)
                 With ob
-                    .addInt(101)
+                    .addInt(TEUSER)
                     .addLong(iID)
                     .addString(bNick)
                 End With
-                iParent.CmdSend(1203, pkt, -1)
+                iParent.CmdSend(CCMD_OBJRENAME, pkt, -1)
                 ' The local nick changes only after CmdSend returns without throwing.
                 iNick = bNick
             Catch ae As System.Exception
@@ -483,7 +483,7 @@ Friend Class IMITContact
             g = iParent.GetGroup(GroupName)
             ' A group name that is not found is ignored, and no error is raised.
             If g IsNot Nothing Then
-                iParent.RemoveObject(g.id, 101, iID)
+                iParent.RemoveObject(g.id, TEUSER, iID)
             End If
         Catch ae As System.Exception
             NorviTroTraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} {1}", iParent.cRef.ToString, ae)
@@ -524,7 +524,7 @@ Friend Class IMITContact
             Dim ob As New SolmeVik.PacketUtil(pkt)
             ob.addLong(iID)
 
-            iParent.CmdSend(1226, pkt, -1)
+            iParent.CmdSend(CANCELAUTH, pkt, -1)
         Catch ae As System.Exception
             NorviTroTraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} {1}", iParent.cRef.ToString, ae)
         End Try
@@ -568,7 +568,7 @@ Friend Class IMITContact
                 Exit Sub
             End If
             If Not InMyContacts() Then
-                iParent.AddObject(iParent.PersonasRoot, 101, Me.iID, Me.iUsername)
+                iParent.AddObject(iParent.PersonasRoot, TEUSER, Me.iID, Me.iUsername)
             End If
         Catch ae As System.Exception
             NorviTroTraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} {1}", iParent.cRef.ToString, ae)
@@ -635,7 +635,7 @@ Friend Class IMITContact
             ReDim Preserve Missg(Bl.getCursor - 1)
             iParent.SendMsg(iID, "Mensajes", 1, Missg, True)
 
-            iParent.SaveToLog(101, id, Username, "Message Sent", Message, 1)
+            iParent.SaveToLog(TEUSER, id, Username, "Message Sent", Message, 1)
 
         Catch ae As System.Exception
             NorviTroTraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} {1}", iParent.cRef.ToString, ae)
@@ -910,7 +910,7 @@ Friend Class IMITContact
             iParent.SendMsg(iID, "VideoChatP", 1, missg, False)
             ' The log entry is written after SendMsg returns. It does not confirm that the peer
             ' received the request.
-            iParent.SaveToLog(101, id, Username, "VideoChat", "Video Chat Request Sent", 1)
+            iParent.SaveToLog(TEUSER, id, Username, "VideoChat", "Video Chat Request Sent", 1)
         Catch ae As System.Exception
             NorviTroTraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} {1}", iParent.cRef.ToString, ae)
         End Try
@@ -962,7 +962,7 @@ Friend Class IMITContact
             End With
             ReDim Preserve missg(msgData.getCursor - 1)
             iParent.SendMsg(iID, "VoiceChatP", 1, missg, False)
-            iParent.SaveToLog(101, id, Username, "VoiceChat", "Voice Chat Request Sent", 1)
+            iParent.SaveToLog(TEUSER, id, Username, "VoiceChat", "Voice Chat Request Sent", 1)
         Catch ae As System.Exception
             NorviTroTraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} {1}", iParent.cRef.ToString, ae)
         End Try
@@ -1042,7 +1042,7 @@ Friend Class IMITContact
             End With
             ReDim Preserve missg(msgData.getCursor - 1)
             iParent.SendMsg(iID, "MultiChatP", 1, missg, False)
-            iParent.SaveToLog(101, id, Username, "MultiNetworkChat", "MultiNetwork Chat Request Sent", 1)
+            iParent.SaveToLog(TEUSER, id, Username, "MultiNetworkChat", "MultiNetwork Chat Request Sent", 1)
         Else
             Throw New NotAllowedException("MultiPerson Chat is not allowed in your network")
         End If

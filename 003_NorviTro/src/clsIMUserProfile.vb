@@ -546,7 +546,7 @@ Public Class IMUserProfile
         ReDim Preserve buf(PGU.getCursor - 1)
 
         ' The whole profile is sent with command 1222 on every Save.
-        Me.iParent.CmdSend(1222, buf, -1)
+        Me.iParent.CmdSend(CHANGEPROFILE, buf, -1)
     End Sub
 
     Friend Sub SetAuth(ByRef reqAuth As Short)
