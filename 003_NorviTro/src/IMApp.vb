@@ -1402,14 +1402,12 @@ Public Class IMApp
         Dim ng As IMGroup
         Dim c1 As New List(Of IMGroup)
         Dim ing As IMGroups = New IMGroups
-        Dim ing2 As IMGroups = New IMGroups
         For Each ng In iAllGroups.Values
             If ng.HasUser(contact.id, contact.NetworkType) Then
                 c1.Add(ng)
             End If
         Next
-        ing2.SetCollection(c1)
-        ing = ing2
+        ing.SetCollection(c1)
         Return ing
     End Function
 
@@ -1542,7 +1540,7 @@ Public Class IMApp
             Case IMNetworkType.IMNetworkTypeAOLICQ
                 Dim imac As IMAOLContact
                 If AllContacts.Exists(Username, IMNetworkType.IMNetworkTypeAOLICQ) Then
-                    imac = CType(CType(AllContacts, IMContacts).GetContact(Username, IMNetworkType.IMNetworkTypeAOLICQ), IMContact).GetIMCI
+                    imac = AllContacts.GetContact(Username, IMNetworkType.IMNetworkTypeAOLICQ).GetIMCI
                 Else
                     imac = New IMAOLContact
                     imac.SetParent(iIntegrationManager)
@@ -1554,7 +1552,7 @@ Public Class IMApp
             Case IMNetworkType.IMNetworkTypeMSN
                 Dim mc As IMMSNContact
                 If AllContacts.Exists(Username, IMNetworkType.IMNetworkTypeMSN) Then
-                    mc = CType(CType(AllContacts, IMContacts).GetContact(Username, IMNetworkType.IMNetworkTypeMSN), IMContact).GetIMCI
+                    mc = AllContacts.GetContact(Username, IMNetworkType.IMNetworkTypeMSN).GetIMCI
                 Else
                     mc = New IMMSNContact
                     mc.SetParent(iIntegrationManager)
@@ -1568,7 +1566,7 @@ Public Class IMApp
             Case IMNetworkType.IMNetworkTypeJabber 'Jabber
                 Dim imjc As IMJabberContact
                 If AllContacts.Exists(Username, IMNetworkType.IMNetworkTypeJabber) Then
-                    imjc = CType(CType(AllContacts, IMContacts).GetContact(Username, IMNetworkType.IMNetworkTypeJabber), IMContact).GetIMCI
+                    imjc = AllContacts.GetContact(Username, IMNetworkType.IMNetworkTypeJabber).GetIMCI
                 Else
                     imjc = New IMJabberContact
                     imjc.SetParent(iIntegrationManager)
@@ -1582,7 +1580,7 @@ Public Class IMApp
             Case IMNetworkType.IMNetworkTypeYHO
                 Dim yc As IMYHOContact
                 If AllContacts.Exists(Username, IMNetworkType.IMNetworkTypeYHO) Then
-                    yc = CType(CType(AllContacts, IMContacts).GetContact(Username, IMNetworkType.IMNetworkTypeYHO), IMContact).GetIMCI
+                    yc = AllContacts.GetContact(Username, IMNetworkType.IMNetworkTypeYHO).GetIMCI
                 Else
                     yc = New IMYHOContact
                     yc.SetParent(iIntegrationManager)
@@ -2525,7 +2523,7 @@ Public Class IMApp
     Friend Function cMyContacts(ByVal userOrId As Object, ByVal ntw As IMNetworkType) As _IMContactInterface
         cMyContacts = Nothing
         If Not MyContacts.Item2(userOrId, ntw) Is Nothing Then
-            cMyContacts = CType(MyContacts, IMContacts).Item2(userOrId, ntw).GetIMCI
+            cMyContacts = MyContacts.Item2(userOrId, ntw).GetIMCI
         End If
     End Function
 

@@ -194,12 +194,9 @@ Public Class IMFileTransfer
 
         iStatus = FileTransferStatus.FileTransferStatusDenied
 
-        Dim vmS As Object
-        vmS = msg
         ' Deny goes out as kind 2, Accept as kind 3 and Cancel as kind 4, all on
         ' "SecureFileTransfer".
-        iParent.SendMsgVariant(iFromID, "SecureFileTransfer", 2, vmS, False)
-        msg = CType(vmS, Byte())
+        iParent.SendMsgVariant(iFromID, "SecureFileTransfer", 2, msg, False)
     End Sub
 
     Public Sub Accept(ByVal filePath As String)
@@ -213,10 +210,7 @@ Public Class IMFileTransfer
         iStatus = FileTransferStatus.FileTransferStatusAccepted
         ' Receiving is set up before the peer is told about the acceptance.
         StartReceive()
-        Dim vmS As Object
-        vmS = msg
-        iParent.SendMsgVariant(iFromID, "SecureFileTransfer", 3, vmS, False)
-        msg = CType(vmS, Byte())
+        iParent.SendMsgVariant(iFromID, "SecureFileTransfer", 3, msg, False)
 
     End Sub
 
@@ -251,10 +245,7 @@ Public Class IMFileTransfer
 
         ReDim Preserve msg(ms.getCursor() - 1)
 
-        Dim vmS As Object
-        vmS = msg
-        iParent.SendMsgVariant(iFromID, "SecureFileTransfer", 4, vmS, False)
-        msg = CType(vmS, Byte())
+        iParent.SendMsgVariant(iFromID, "SecureFileTransfer", 4, msg, False)
     End Sub
 
 #End Region

@@ -75,16 +75,15 @@ Friend Class IMITContact
                 Exit Sub
             End If
 
-            Dim gp As IMGroup, gpid As Integer
+            Dim gp As IMGroup
 
             gp = iParent.AddGroup(GroupName)
             ' The group id is used as a Boolean. A group the server has not numbered yet keeps the
             ' contact pending, and adds it once its id arrives.
             If gp.id Then
-                gpid = gp.id
                 ' 101 is the object type used for a contact wherever contacts are added to or
                 ' removed from a group or the root folder.
-                iParent.AddObject(gpid, TEUSER, iID, iNick)
+                iParent.AddObject(gp.id, TEUSER, iID, iNick)
             Else
                 gp.AddPendingContact(Me.GetIMC)
             End If
@@ -737,7 +736,7 @@ Friend Class IMITContact
             If file Is Nothing Then Exit Function
 
             ft = New IMFileTransfer
-            ft.Init(iParent, iID, file.Name, file.Size, GetTickCount(), CType(iParent.FTMngr, _CFTMgr).GetRandomKey, "", False, filePath, IMNetworkType.IMNetworkTypePrivate)
+            ft.Init(iParent, iID, file.Name, file.Size, GetTickCount(), iParent.FTMngr.GetRandomKey, "", False, filePath, IMNetworkType.IMNetworkTypePrivate)
             Me.IMContactInterface_AddToAllContacts()
 
 
