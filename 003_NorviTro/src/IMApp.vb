@@ -1223,15 +1223,15 @@ Public Class IMApp
                 ' on the same contact. An unknown number becomes an SMS contact with "phone|phone"
                 ' parameters before the message is logged and raised.
                 Dim id As Int32 = CRC32.AddCrc32(phone, -1)
-                Dim x As IMSMSContact = cAllContacts(id, IMNetworkType.IMNetworkTypeSMS)
-                If x Is Nothing Then
-                    x = New IMSMSContact
-                    x.iParent = Me
-                    x.InitContact(phone + "|" + phone)
-                    AllContacts.Add(x, IMNetworkType.IMNetworkTypeSMS)
+                Dim smsContact As IMSMSContact = cAllContacts(id, IMNetworkType.IMNetworkTypeSMS)
+                If smsContact Is Nothing Then
+                    smsContact = New IMSMSContact
+                    smsContact.iParent = Me
+                    smsContact.InitContact(phone + "|" + phone)
+                    AllContacts.Add(smsContact, IMNetworkType.IMNetworkTypeSMS)
                 End If
-                SaveToLog(153, x.id, x.Username, "Message Received", body, 0)
-                RaiseMessageReceived(x.GetIMC, body, False, Now)
+                SaveToLog(153, smsContact.id, smsContact.Username, "Message Received", body, 0)
+                RaiseMessageReceived(smsContact.GetIMC, body, False, Now)
         End Select
     End Sub
 
@@ -1441,22 +1441,22 @@ Public Class IMApp
     ''' is the object type this class uses for groups.
     ''' </summary>
     Friend Sub RemoveFolder(ByVal FolderName As String)
-        Dim GrpBUO As IMGroup = Nothing
+        Dim grp As IMGroup = Nothing
         If iAllGroupsByName.ContainsKey(LCase(FolderName)) Then
-            GrpBUO = iAllGroupsByName.Item(LCase(FolderName))
+            grp = iAllGroupsByName.Item(LCase(FolderName))
         End If
-        If Not GrpBUO Is Nothing Then
-            If Not GrpBUO.id = iPersonasRoot Then
-                RemoveObject(iPersonasRoot, 103, GrpBUO.id)
+        If Not grp Is Nothing Then
+            If Not grp.id = iPersonasRoot Then
+                RemoveObject(iPersonasRoot, 103, grp.id)
                 iAllGroupsByName.Remove(LCase(FolderName))
-                iAllGroups.Remove(GrpBUO.id)
+                iAllGroups.Remove(grp.id)
             End If
         End If
         Dim FR As New FolderRemover2(Me)
-        FR.group = GrpBUO
-        FR.RemoveGroup(GrpBUO, iIntegrationManager)
+        FR.group = grp
+        FR.RemoveGroup(grp, iIntegrationManager)
         FR = Nothing
-        GrpBUO = Nothing
+        grp = Nothing
     End Sub
 
     Friend Sub RenameObject(ByRef objType As Int16, ByRef ObjID As Int32, ByRef NewName As String)
@@ -1491,7 +1491,7 @@ Public Class IMApp
     ''' iAllGroups at once.
     ''' </summary>
     Public Function AddGroup(ByVal GroupName As String) As IMGroup
-        Dim GrpBUO As IMGroup = Nothing
+        Dim grp As IMGroup = Nothing
         If Not bUnconnected Then
             If Not iConnected Then
                 ErrorNotConnected()
@@ -1500,24 +1500,24 @@ Public Class IMApp
             End If
         End If
         If iAllGroupsByName.ContainsKey(LCase(GroupName)) Then
-            GrpBUO = iAllGroupsByName.Item(LCase(GroupName))
-            Return GrpBUO
+            grp = iAllGroupsByName.Item(LCase(GroupName))
+            Return grp
         End If
 
-        GrpBUO = New IMGroup
-        GrpBUO.Parent = Me
-        GrpBUO.SetGroupName(GroupName)
+        grp = New IMGroup
+        grp.Parent = Me
+        grp.SetGroupName(GroupName)
         If bUnconnected Then
-            GrpBUO.SetID(GetTickCount)
+            grp.SetID(GetTickCount)
         End If
-        iAllGroupsByName.Add(LCase(GroupName), GrpBUO)
+        iAllGroupsByName.Add(LCase(GroupName), grp)
         If Not bUnconnected Then
             AddObject(iPersonasRoot, 103, 0, GroupName)
         Else
-            iAllGroups.Add(GetUniqueId(GrpBUO.GroupName, -1), GrpBUO)
+            iAllGroups.Add(GetUniqueId(grp.GroupName, -1), grp)
         End If
         iIntegrationManager.CreateGroup(GroupName)
-        Return GrpBUO
+        Return grp
     End Function
 
     ''' <summary>
@@ -1648,8 +1648,8 @@ Public Class IMApp
         ' completes only when bit 32 is set there or bit 2 is set in the key's ExtraInfo.
         ' Otherwise the host gets ConnectionFailed with ServerRefused and the session is torn
         ' down. Example: a FUNC value of 33 contains 32, so Connected is raised.
-        Dim i As IMSetting = iSettings.Item("FUNC")
-        Dim p As New PacketUtil(CType(i.Value, Byte()))
+        Dim funcSetting As IMSetting = iSettings.Item("FUNC")
+        Dim p As New PacketUtil(CType(funcSetting.Value, Byte()))
         Dim funcValue As Integer = p.getLong
         ' iConnected is set before the FUNC check because the refusal branch calls Disconnect.
         ' Disconnect throws InvalidOperationException unless the session counts as connected or
@@ -1825,7 +1825,7 @@ Public Class IMApp
             policy = PublicNetworkAccountPolicy.FullAccess
         End If
         If policy <> PublicNetworkAccountPolicy.Disabled Then
-            Dim SgBUO As New IMGroup
+            Dim rootGroup As New IMGroup
             If Not bUsingMSP Then
                 If Not bUnconnected Then
                     If Status = IMUserStatus.IMUserStatusOffline Then
@@ -1843,10 +1843,10 @@ Public Class IMApp
                     End If
                 Else
                     If Not iAllGroupsByName.ContainsKey("") Then
-                        SgBUO.Parent = Me
-                        SgBUO.SetGroupName("")
-                        iAllGroupsByName.Add("", SgBUO)
-                        iAllGroups.Add(GetUniqueId(SgBUO.GroupName, -1), SgBUO)
+                        rootGroup.Parent = Me
+                        rootGroup.SetGroupName("")
+                        iAllGroupsByName.Add("", rootGroup)
+                        iAllGroups.Add(GetUniqueId(rootGroup.GroupName, -1), rootGroup)
                     End If
                 End If
             End If
@@ -2135,8 +2135,8 @@ Public Class IMApp
     ''' buffer holds the longest text message as description, with its UTF-16 copy.
     ''' </summary>
     Friend Sub SaveToLog(ByRef objType As Int16, ByRef ObjID As Int32, ByRef Username As String, ByRef Title As String, ByRef Description As String, ByRef Sent As Byte)
-        Dim sss As IMSetting = iSettings.Item("REC")
-        If Not sss Is Nothing Then
+        Dim recSetting As IMSetting = iSettings.Item("REC")
+        If Not recSetting Is Nothing Then
             Dim BufOut(30100) As Byte
             Dim p As New PacketUtil(BufOut)
             p.addInt(objType)
@@ -2150,12 +2150,12 @@ Public Class IMApp
             ' "€" adds the Long 2 and then the bytes AC 20.
             If esDoubleByte(Title) Or esDoubleByte(Description) Then
                 Dim enc As System.Text.Encoding = System.Text.Encoding.Unicode
-                Dim ddd As Byte() = enc.GetBytes(Title)
-                p.addLong(ddd.Length)
-                p.addBA(ddd)
-                Dim ddd2 As Byte() = enc.GetBytes(Description)
-                p.addLong(ddd2.Length)
-                p.addBA(ddd2)
+                Dim titleBytes As Byte() = enc.GetBytes(Title)
+                p.addLong(titleBytes.Length)
+                p.addBA(titleBytes)
+                Dim descriptionBytes As Byte() = enc.GetBytes(Description)
+                p.addLong(descriptionBytes.Length)
+                p.addBA(descriptionBytes)
             End If
 
             ReDim Preserve BufOut(p.getCursor - 1)
@@ -2170,14 +2170,14 @@ Public Class IMApp
     Private Function esDoubleByte(ByVal unicodeString As String) As Boolean
         Dim myEncoder As System.Text.Encoding = System.Text.Encoding.Unicode
         Dim bdata As Byte() = myEncoder.GetBytes(unicodeString)
-        Dim a As Integer
-        a = 1
-        Dim flag As Boolean = False
-        While a < bdata.Length And flag = False
-            If bdata(a) <> 0 Then flag = True
-            a = a + 2
+        Dim pos As Integer
+        pos = 1
+        Dim isDoubleByte As Boolean = False
+        While pos < bdata.Length And isDoubleByte = False
+            If bdata(pos) <> 0 Then isDoubleByte = True
+            pos = pos + 2
         End While
-        Return flag
+        Return isDoubleByte
     End Function
 
 #Region "AddContact (generales)"
@@ -2574,10 +2574,10 @@ Public Class IMApp
     ''' </summary>
     Friend Sub SaveRenamed(ByRef imc As _IMContactInterface)
         Dim col As Dictionary(Of Integer, String) = Nothing
-        Dim cmd As Int16
+        Dim objType As Int16
         Select Case imc.NetworkType
             Case IMNetworkType.IMNetworkTypeAOLICQ
-                cmd = 50
+                objType = 50
                 If IsNumeric(imc.Username) Then
                     col = ICQRenamedCol
                 Else
@@ -2585,25 +2585,25 @@ Public Class IMApp
                 End If
 
             Case IMNetworkType.IMNetworkTypeMSN
-                cmd = 51
+                objType = 51
                 col = MSNRenamedCol
 
             Case IMNetworkType.IMNetworkTypeYHO
-                cmd = 61
+                objType = 61
                 col = YHORenamedCol
 
             Case IMNetworkType.IMNetworkTypeJabber
-                cmd = 71
+                objType = 71
                 col = JABRenamedCol
         End Select
         Dim id As Integer = GetInternalObject.GetInternalId(imc.GetIMC)
         Dim s As String = imc.DisplayName
         If col.ContainsKey(id) Then
-            RenameObject(cmd, id, s)
+            RenameObject(objType, id, s)
             ' Removed here so that the Add below never meets an existing key.
             col.Remove(id)
         Else
-            AddObject(iPersonasRoot, cmd, id, s)
+            AddObject(iPersonasRoot, objType, id, s)
         End If
         col.Add(id, s)
     End Sub
@@ -2867,16 +2867,16 @@ Public Class IMApp
     ''' serverless mode, and the integration manager is told as well.
     ''' </summary>
     Friend Sub RenameFolder(ByVal OldName As String, ByVal NewName As String)
-        Dim GrpBUO As IMGroup = Nothing
+        Dim grp As IMGroup = Nothing
         If iAllGroupsByName.ContainsKey(LCase(OldName)) Then
-            GrpBUO = iAllGroupsByName.Item(LCase(OldName))
+            grp = iAllGroupsByName.Item(LCase(OldName))
         End If
-        If Not GrpBUO Is Nothing Then
-            iAllGroupsByName.Add(LCase(NewName), GrpBUO)
+        If Not grp Is Nothing Then
+            iAllGroupsByName.Add(LCase(NewName), grp)
             iAllGroupsByName.Remove(LCase(OldName))
-            GrpBUO.SetGroupName(NewName)
+            grp.SetGroupName(NewName)
             If Not bUnconnected Then
-                RenameObject(103, GrpBUO.id, NewName)
+                RenameObject(103, grp.id, NewName)
             End If
             If Not iIntegrationManager Is Nothing Then
                 iIntegrationManager.RenameFolder(OldName, NewName)
