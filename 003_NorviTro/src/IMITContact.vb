@@ -259,28 +259,28 @@ Friend Class IMITContact
                     Err.Raise(iParent.LastError, , iParent.LastErrorMsg)
                     Exit Property
                 End If
-                Dim bNick As String
+                Dim newNick As String
 
-                bNick = value
+                newNick = value
 
                 ' An empty nick falls back to the username. Longer names are cut to 41 characters.
                 If Len(value) = 0 Then
-                    bNick = iUsername
+                    newNick = iUsername
                 End If
-                If Len(bNick) > 41 Then
-                    bNick = Microsoft.VisualBasic.Left$(bNick, 41)
+                If Len(newNick) > 41 Then
+                    newNick = Microsoft.VisualBasic.Left$(newNick, 41)
                 End If
 
-                Dim pkt(Len(bNick) + 6) As Byte
+                Dim pkt(Len(newNick) + 6) As Byte
                 Dim ob As New SolmeVik.PacketUtil(pkt)
                 With ob
                     .addInt(TEUSER)
                     .addLong(iID)
-                    .addString(bNick)
+                    .addString(newNick)
                 End With
                 iParent.CmdSend(CCMD_OBJRENAME, pkt, -1)
                 ' The local nick changes only after CmdSend returns without throwing.
-                iNick = bNick
+                iNick = newNick
             Catch ae As System.Exception
                 NorviTroTraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} {1}", iParent.cRef.ToString, ae)
             End Try
@@ -443,11 +443,11 @@ Friend Class IMITContact
                 If Not iParent.VerifyInGroupOrRaiseError(Me.GetIMC, szFromGroup) Then Exit Sub
             End If
 
-            Dim g, g2 As IMGroup
-            g2 = iParent.GetGroup(szGroupName)
+            Dim g, targetGroup As IMGroup
+            targetGroup = iParent.GetGroup(szGroupName)
             ' bMoved is set only when the target group does not exist yet and AddToGroup is about
             ' to create it.
-            If g2 Is Nothing Then
+            If targetGroup Is Nothing Then
                 Me.bMoved = True
             End If
             ' The contact is added to the target before it leaves any group, so it is never left
@@ -610,28 +610,28 @@ Friend Class IMITContact
             ' Room for the longest message: the kind, the 10000-character text and its zero, the
             ' tick, and the UTF-16LE copy with its length, 1 + 10001 + 4 + 4 + 20000 bytes.
             Missg = New Byte(30009) {}
-            Dim Bl As New SolmeVik.PacketUtil(Missg)
+            Dim msgData As New SolmeVik.PacketUtil(Missg)
             ' The cap is counted in characters, not bytes. The text that is sent and the text that
             ' is logged are both the cut-down version.
             If Len(Message) > 10000 Then
                 Message = Microsoft.VisualBasic.Left$(Message, 10000)
             End If
-            Bl.addByte(10)
-            Bl.addString(Message)
-            Bl.addLong(GetTickCount)
+            msgData.addByte(10)
+            msgData.addString(Message)
+            msgData.addLong(GetTickCount)
             ' Text with wide characters also gets its raw UTF-16LE bytes, length first, after the
             ' timestamp. A receiver that reads only the first string still gets the other fields
             ' in the same place.
             If esDoubleByte(Message) Then
 
                 Dim bEncoding As System.Text.Encoding = System.Text.Encoding.Unicode
-                Dim mESkey2() As Byte = bEncoding.GetBytes(Message)
+                Dim unicodeBytes() As Byte = bEncoding.GetBytes(Message)
 
-                Bl.addLong(mESkey2.Length)
-                Bl.addBA(mESkey2)
+                msgData.addLong(unicodeBytes.Length)
+                msgData.addBA(unicodeBytes)
             End If
             ' The buffer is cut down to the bytes actually written, so only that length is sent.
-            ReDim Preserve Missg(Bl.getCursor - 1)
+            ReDim Preserve Missg(msgData.getCursor - 1)
             iParent.SendMsg(iID, "Mensajes", 1, Missg, True)
 
             iParent.SaveToLog(TEUSER, id, Username, "Message Sent", Message, 1)
