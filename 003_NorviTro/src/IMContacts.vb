@@ -114,12 +114,12 @@ Public Class IMContacts
     ''' </summary>
     Friend Sub Add(ByVal imc2 As _IMContactInterface, Optional ByVal netType As IMNetworkType = IMNetworkType.IMNetworkTypePrivate)
         Dim imc As IMContact = ConvertContact(imc2)
-        Dim idid As String = netType & ":" & imc.id
+        Dim idKey As String = netType & ":" & imc.id
         Dim key As String = netType & ":" & imc.Username
-        If Not iContactsById.ContainsKey(idid) Then
-            iContactsById.Add(idid, imc)
+        If Not iContactsById.ContainsKey(idKey) Then
+            iContactsById.Add(idKey, imc)
         Else
-            iContactsById(idid) = imc
+            iContactsById(idKey) = imc
         End If
         If Not iContacts.ContainsKey(key) Then
             iContacts.Add(key, imc)

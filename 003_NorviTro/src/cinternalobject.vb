@@ -72,8 +72,8 @@ Imports System.Drawing
         Dim message = New MemoryStream()
         ' UTF8Encoding() writes no byte-order mark, so the request starts at byte 0 and
         ' Content-Length counts only text.
-        Dim ascii As New System.Text.UTF8Encoding()
-        Dim writer As New StreamWriter(message, ascii)
+        Dim utf8 As New System.Text.UTF8Encoding()
+        Dim writer As New StreamWriter(message, utf8)
         'CABEZAL:
         writer.Write("POST /mm7/jp1=123 HTTP/1.1" & vbCrLf)
         writer.Write("Host: " & "mms.example" & vbCrLf)
@@ -85,7 +85,7 @@ Imports System.Drawing
         'CUERPO:
         'il mandamos el soap
         Dim MensajeSOAP As New MemoryStream()
-        Dim WriterSOAP As New StreamWriter(MensajeSOAP, ascii)
+        Dim WriterSOAP As New StreamWriter(MensajeSOAP, utf8)
         WriterSOAP.Write(vbCrLf + "--" + boundry + vbCrLf)
         WriterSOAP.Write("Content-Type:text/xml; charset=""utf-8""" & vbCrLf)
         WriterSOAP.Write("Content-ID: </jp-200102/mm7-submit>" & vbCrLf)
@@ -136,13 +136,13 @@ Imports System.Drawing
         WriterSOAP.Write(vbCrLf)
         WriterSOAP.Write(body & vbCrLf)
         WriterSOAP.Write(vbCrLf)
-        Dim max As Double
+        Dim scale As Double
         Dim maxSize As Integer
         ' A JPEG over 10240 bytes is shrunk by halving the scale each round, always from the
         ' original. For example, 800x600 tries 400x300, then 200x150, until a JPEG comes out under
         ' 10240 bytes.
         If (img Is Nothing = False) Then
-            max = 0.5
+            scale = 0.5
             maxSize = 10 * 1024  ' 10 Kbytes
             Dim aux As MemoryStream = New MemoryStream()
 
@@ -150,14 +150,14 @@ Imports System.Drawing
             If (aux.Length > maxSize) Then
                 Dim newImg As Image = Nothing
                 While (True)
-                    newImg = img.GetThumbnailImage(CInt(img.Width * max), CInt(img.Height * max), Nothing, System.IntPtr.Zero)
+                    newImg = img.GetThumbnailImage(CInt(img.Width * scale), CInt(img.Height * scale), Nothing, System.IntPtr.Zero)
                     Dim aux2 As MemoryStream = New MemoryStream()
                     newImg.Save(aux2, System.Drawing.Imaging.ImageFormat.Jpeg)
                     If (aux2.Length < maxSize) Then
                         Exit While
                     End If
                     newImg.Dispose()
-                    max *= 0.5 '50% menos cada vez
+                    scale *= 0.5 '50% menos cada vez
                 End While
                 img = newImg
             End If

@@ -317,7 +317,7 @@ Public Class IMUserProfile
     Public Sub SetPublicNetworkAccount(ByVal NetworkType As IMNetworkType, ByVal szUsername As String, ByVal szPassword As String, _
                                        ByVal bEnabled As Boolean, Optional ByVal RequireAuthorization As Boolean = False)
         Dim Buffer() As Byte, PacketBuffer As PacketUtil
-        Dim Settings() As Byte
+        Dim enabledFlag() As Byte
         Dim szNAM As String
 
         szUsername = szUsername.ToLower
@@ -386,14 +386,14 @@ Public Class IMUserProfile
         ' single byte (1 or 0) under the prefix followed by "Enabled".
         Me.iParent.Settings.AddInternal(szNAM, Buffer)
 
-        ReDim Settings(0)
+        ReDim enabledFlag(0)
         If bEnabled Then
-            Settings(0) = 1
+            enabledFlag(0) = 1
         Else
-            Settings(0) = 0
+            enabledFlag(0) = 0
         End If
 
-        Me.iParent.Settings.AddInternal(szNAM & "Enabled", Settings)
+        Me.iParent.Settings.AddInternal(szNAM & "Enabled", enabledFlag)
     End Sub
 #End Region
 
@@ -409,7 +409,7 @@ Public Class IMUserProfile
     ''' <returns>'True' si la red está disponible 'False' si no lo está</returns>
     Public Function GetPublicNetworkAccount(ByVal NetworkType As IMNetworkType, ByRef szUsername As String, ByRef szPassword As String, _
                            ByRef bEnabled As Boolean, ByRef RequireAuthorization As Boolean) As Boolean
-        Dim Settings As Byte, Buffer(100) As Byte, Test As Boolean
+        Dim enabledByte As Byte, Buffer(100) As Byte, hasAccount As Boolean
         Dim setting As IMSetting
         Dim strUsername As String
 
@@ -427,7 +427,7 @@ Public Class IMUserProfile
         If setting Is Nothing Then
             Return False
         Else
-            Test = True
+            hasAccount = True
         End If
 
         Dim pValue As Object = setting.Value
@@ -461,20 +461,20 @@ Public Class IMUserProfile
             bEnabled = False
         Else
             PDU = New PacketUtil(CType(settingEnabled.Value, Byte()))
-            Settings = PDU.getByte
+            enabledByte = PDU.getByte
 
             ' A stored byte of 0 or 48 reads as disabled, and any other byte reads as enabled.
             ' When no enabled setting exists, the network is reported as disabled.
-            If Settings = 0 Then
+            If enabledByte = 0 Then
                 bEnabled = False
-            ElseIf Settings = 48 Then
+            ElseIf enabledByte = 48 Then
                 bEnabled = False
             Else
                 bEnabled = True
             End If
         End If
 
-        Return Test
+        Return hasAccount
     End Function
 #End Region
 #Region " Quitar Cuenta de Red "
