@@ -286,12 +286,12 @@ Public Class IMApp
             End If
             Dim ing As New IMGroups
             ing.Parent = Me
-            Dim c1 As New List(Of IMGroup)
+            Dim groupList As New List(Of IMGroup)
             Dim ng As IMGroup
             For Each ng In iAllGroupsByName.Values
-                c1.Add(ng)
+                groupList.Add(ng)
             Next
-            ing.SetCollection(c1)
+            ing.SetCollection(groupList)
             Return ing
         End Get
     End Property
@@ -1400,14 +1400,14 @@ Public Class IMApp
 
     Friend Function UserGroupsLocal(ByRef contact As IMContact) As IMGroups
         Dim ng As IMGroup
-        Dim c1 As New List(Of IMGroup)
+        Dim groupList As New List(Of IMGroup)
         Dim ing As IMGroups = New IMGroups
         For Each ng In iAllGroups.Values
             If ng.HasUser(contact.id, contact.NetworkType) Then
-                c1.Add(ng)
+                groupList.Add(ng)
             End If
         Next
-        ing.SetCollection(c1)
+        ing.SetCollection(groupList)
         Return ing
     End Function
 

@@ -85,7 +85,7 @@ Imports SolmeVik
   ''' </summary>
   Friend Sub Remove(ByVal Name As String)
     Dim outBA() As Byte
-    Dim pu2 As PacketUtil
+    Dim pu As PacketUtil
     Dim namei As String
     If Left(Name, 2) = "V:" Then
       namei = Left(Name, 10)
@@ -99,8 +99,8 @@ Imports SolmeVik
 
       ' The buffer is Len(namei) + 1 bytes.
       ReDim outBA(Len(namei))
-      pu2 = New PacketUtil(outBA)
-      pu2.addString(namei)
+      pu = New PacketUtil(outBA)
+      pu.addString(namei)
       iParent.CmdSend(101, outBA, -1)
 
     End If
@@ -116,9 +116,9 @@ Imports SolmeVik
     nome = "V:" + UCase(Left(Name, 8))
 
     ReDim data(4000)
-    Dim pu2 As New PacketUtil(data)
-    pu2.addVariant(Value)
-    ReDim Preserve data(pu2.getCursor - 1)
+    Dim pu As New PacketUtil(data)
+    pu.addVariant(Value)
+    ReDim Preserve data(pu.getCursor - 1)
     Me.Load(nome, data)
     ' Serializes again and sends the value to the server.
     iSettings.Item(nome).EnviarAlServer(Value)
