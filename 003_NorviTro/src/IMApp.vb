@@ -2236,7 +2236,7 @@ Public Class IMApp
         'Verifica si estoy queriendo agregar 2 veces un mismo contacto si es publico
         'Control para msn y resto se hace mas abajo
         If contactType = IMNetworkType.IMNetworkTypePrivate Then
-            Dim c As IMITContact = iMyContacts.Item3(Username, IMNetworkType.IMNetworkTypePrivate)
+            Dim c As IMITContact = iMyContacts.ItemIMCI(Username, IMNetworkType.IMNetworkTypePrivate)
             If Not c Is Nothing Then
                 ErrorUserAlreadyInMyList()
                 Err.Raise(LastError, , LastErrorMsg)

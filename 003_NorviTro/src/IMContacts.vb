@@ -68,12 +68,12 @@ Public Class IMContacts
             Item = Item2(UsernameOrID, netType)
         End If
     End Function
-    Friend Function Item3(ByVal UsernameOrID As Object, Optional ByVal netType As IMNetworkType = IMNetworkType.IMNetworkTypePrivate) As _IMContactInterface
-        Item3 = Nothing
+    Friend Function ItemIMCI(ByVal UsernameOrID As Object, Optional ByVal netType As IMNetworkType = IMNetworkType.IMNetworkTypePrivate) As _IMContactInterface
+        ItemIMCI = Nothing
         Dim FilteredContact As IMContact
         FilteredContact = Item2(UsernameOrID, netType)
         If Not FilteredContact Is Nothing Then
-            Item3 = FilteredContact.GetIMCI
+            ItemIMCI = FilteredContact.GetIMCI
         End If
     End Function
     Friend Function containsKey(ByVal key As String) As Boolean

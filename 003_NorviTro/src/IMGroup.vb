@@ -220,7 +220,7 @@ Public Class IMGroup
 
 	Friend Sub AddPendingContact(ByRef contact As IMContact)
 		' A contact already pending under the same username and network is ignored.
-		If pendingUsers.Item3(contact.Username, contact.NetworkType) Is Nothing Then
+		If pendingUsers.ItemIMCI(contact.Username, contact.NetworkType) Is Nothing Then
 			pendingUsers.Add(contact.GetIMCI, contact.NetworkType)
                contact.AddToGroup(Me)
            End If
