@@ -1297,15 +1297,15 @@ Public Class IMApp
                 imc.IMContactInterface_AddToGroup(ng)
             End If
         Else
-            Dim imc2 As IMUnknownContact = Nothing
-            iUnContacts.TryGetValue(id, imc2)
-            Dim myobj As Object = Nothing
-            If Not imc2 Is Nothing Then
-                For Each myobj In imc2.PendingStore
-                    Server_PacketReceived(myobj)
+            Dim unknown As IMUnknownContact = Nothing
+            iUnContacts.TryGetValue(id, unknown)
+            Dim parkedPacket As Object = Nothing
+            If Not unknown Is Nothing Then
+                For Each parkedPacket In unknown.PendingStore
+                    Server_PacketReceived(parkedPacket)
                 Next
-                For Each myobj In imc2.Pending
-                    Server_PacketReceived(myobj)
+                For Each parkedPacket In unknown.Pending
+                    Server_PacketReceived(parkedPacket)
                 Next
             End If
         End If
@@ -1338,7 +1338,7 @@ Public Class IMApp
                 imc.IMContactInterface_AddToGroup(ng)
             End If
         Else
-            Dim imc2 As IMUnknownContact = iUnContacts(id)
+            Dim unknown As IMUnknownContact = iUnContacts(id)
 
             ' Messages and data that arrived for this id before its user info are delivered now,
             ' in arrival order, and then discarded. Data entries are {name, value}. Data is
@@ -1917,8 +1917,8 @@ Public Class IMApp
                 Err.Raise(errLastError, , iLastError)
             End If
         Else
-            Dim i As Object = Settings.Item(UCase("AOLEnabled")).Value
-            Dim pu As PacketUtil = New PacketUtil(CType(i, Byte()))
+            Dim enabledValue As Object = Settings.Item(UCase("AOLEnabled")).Value
+            Dim pu As PacketUtil = New PacketUtil(CType(enabledValue, Byte()))
             If pu.getByte() <> 1 Then
                 If bThrow Then
                     ErrorNetworkNotEnabled("AOL/ICQ")
@@ -1951,8 +1951,8 @@ Public Class IMApp
                 Err.Raise(errLastError, , iLastError)
             End If
         Else
-            Dim i As Object = Settings.Item(UCase("MSNEnabled")).Value
-            Dim pu As PacketUtil = New PacketUtil(CType(i, Byte()))
+            Dim enabledValue As Object = Settings.Item(UCase("MSNEnabled")).Value
+            Dim pu As PacketUtil = New PacketUtil(CType(enabledValue, Byte()))
             If pu.getByte() <> 1 Then
                 If bThrow Then
                     ErrorNetworkNotEnabled("MSN")
@@ -1985,8 +1985,8 @@ Public Class IMApp
                 Err.Raise(errLastError, , iLastError)
             End If
         Else
-            Dim i As Object = Settings.Item(UCase("YHOEnabled")).Value
-            Dim pu As PacketUtil = New PacketUtil(CType(i, Byte()))
+            Dim enabledValue As Object = Settings.Item(UCase("YHOEnabled")).Value
+            Dim pu As PacketUtil = New PacketUtil(CType(enabledValue, Byte()))
             If pu.getByte() <> 1 Then
                 If bThrow Then
                     ErrorNetworkNotEnabled("YHO")
@@ -2023,8 +2023,8 @@ Public Class IMApp
                 Err.Raise(errLastError, , iLastError)
             End If
         Else
-            Dim i As Object = Settings.Item(UCase("JABEnabled")).Value
-            Dim pu As PacketUtil = New PacketUtil(CType(i, Byte()))
+            Dim enabledValue As Object = Settings.Item(UCase("JABEnabled")).Value
+            Dim pu As PacketUtil = New PacketUtil(CType(enabledValue, Byte()))
             If pu.getByte() <> 1 Then
                 If bThrow Then
                     ErrorNetworkNotEnabled("JABBER")
