@@ -286,12 +286,12 @@ Public Class IMApp
             End If
             Dim ing As New IMGroups
             ing.Parent = Me
-            Dim c1 As New List(Of IMGroup)
+            Dim groupList As New List(Of IMGroup)
             Dim ng As IMGroup
             For Each ng In iAllGroupsByName.Values
-                c1.Add(ng)
+                groupList.Add(ng)
             Next
-            ing.SetCollection(c1)
+            ing.SetCollection(groupList)
             Return ing
         End Get
     End Property
@@ -1223,15 +1223,15 @@ Public Class IMApp
                 ' on the same contact. An unknown number becomes an SMS contact with "phone|phone"
                 ' parameters before the message is logged and raised.
                 Dim id As Int32 = CRC32.AddCrc32(phone, -1)
-                Dim x As IMSMSContact = cAllContacts(id, IMNetworkType.IMNetworkTypeSMS)
-                If x Is Nothing Then
-                    x = New IMSMSContact
-                    x.iParent = Me
-                    x.InitContact(phone + "|" + phone)
-                    AllContacts.Add(x, IMNetworkType.IMNetworkTypeSMS)
+                Dim smsContact As IMSMSContact = cAllContacts(id, IMNetworkType.IMNetworkTypeSMS)
+                If smsContact Is Nothing Then
+                    smsContact = New IMSMSContact
+                    smsContact.iParent = Me
+                    smsContact.InitContact(phone + "|" + phone)
+                    AllContacts.Add(smsContact, IMNetworkType.IMNetworkTypeSMS)
                 End If
-                SaveToLog(153, x.id, x.Username, "Message Received", body, 0)
-                RaiseMessageReceived(x.GetIMC, body, False, Now)
+                SaveToLog(153, smsContact.id, smsContact.Username, "Message Received", body, 0)
+                RaiseMessageReceived(smsContact.GetIMC, body, False, Now)
         End Select
     End Sub
 
@@ -1245,7 +1245,7 @@ Public Class IMApp
 
                 ' Result 1 means the federated user does not exist. Other results raise nothing.
                 If res = 1 Then
-                    RaiseEvent AddContactFailed(username, CType(-2147204394, IMErrorCode), username + " does not exist in the network", IMNetworkType.IMNetworkTypeFederate)
+                    RaiseEvent AddContactFailed(username, IMErrorCode.IMErrorCode_UserDoesNotExist, username + " does not exist in the network", IMNetworkType.IMNetworkTypeFederate)
                 End If
             Case 2702
                 Dim origin As String = P.getString
@@ -1292,20 +1292,20 @@ Public Class IMApp
             SearchUsers.Remove(unam)
 
             If id = 0 Then
-                RaiseAddFailed(unam, CType(-2147204394, IMErrorCode), unam + " does not exist in the current network", IMNetworkType.IMNetworkTypePrivate)
+                RaiseAddFailed(unam, IMErrorCode.IMErrorCode_UserDoesNotExist, unam + " does not exist in the current network", IMNetworkType.IMNetworkTypePrivate)
             Else
                 imc.IMContactInterface_AddToGroup(ng)
             End If
         Else
-            Dim imc2 As IMUnknownContact = Nothing
-            iUnContacts.TryGetValue(id, imc2)
-            Dim myobj As Object = Nothing
-            If Not imc2 Is Nothing Then
-                For Each myobj In imc2.PendingStore
-                    Server_PacketReceived(myobj)
+            Dim unknown As IMUnknownContact = Nothing
+            iUnContacts.TryGetValue(id, unknown)
+            Dim parkedPacket As Object = Nothing
+            If Not unknown Is Nothing Then
+                For Each parkedPacket In unknown.PendingStore
+                    Server_PacketReceived(parkedPacket)
                 Next
-                For Each myobj In imc2.Pending
-                    Server_PacketReceived(myobj)
+                For Each parkedPacket In unknown.Pending
+                    Server_PacketReceived(parkedPacket)
                 Next
             End If
         End If
@@ -1333,12 +1333,12 @@ Public Class IMApp
             SearchUsers.Remove(unam)
 
             If id = 0 Then
-                RaiseAddFailed(unam, CType(-2147204394, IMErrorCode), unam + " does not exist", IMNetworkType.IMNetworkTypePrivate)
+                RaiseAddFailed(unam, IMErrorCode.IMErrorCode_UserDoesNotExist, unam + " does not exist", IMNetworkType.IMNetworkTypePrivate)
             Else
                 imc.IMContactInterface_AddToGroup(ng)
             End If
         Else
-            Dim imc2 As IMUnknownContact = iUnContacts(id)
+            Dim unknown As IMUnknownContact = iUnContacts(id)
 
             ' Messages and data that arrived for this id before its user info are delivered now,
             ' in arrival order, and then discarded. Data entries are {name, value}. Data is
@@ -1400,16 +1400,14 @@ Public Class IMApp
 
     Friend Function UserGroupsLocal(ByRef contact As IMContact) As IMGroups
         Dim ng As IMGroup
-        Dim c1 As New List(Of IMGroup)
+        Dim groupList As New List(Of IMGroup)
         Dim ing As IMGroups = New IMGroups
-        Dim ing2 As IMGroups = New IMGroups
         For Each ng In iAllGroups.Values
             If ng.HasUser(contact.id, contact.NetworkType) Then
-                c1.Add(ng)
+                groupList.Add(ng)
             End If
         Next
-        ing2.SetCollection(c1)
-        ing = ing2
+        ing.SetCollection(groupList)
         Return ing
     End Function
 
@@ -1432,7 +1430,7 @@ Public Class IMApp
         p.addLong(ObjID)
         p.addString(Params)
         ReDim Preserve BufOut(p.getCursor - 1)
-        CmdSend(1201, BufOut)
+        CmdSend(CCMD_OBJADD, BufOut)
     End Sub
     Friend Sub RemoveFolderInternal(ByRef FolderName As String)
         iAllGroupsByName.Remove(FolderName)
@@ -1443,22 +1441,22 @@ Public Class IMApp
     ''' is the object type this class uses for groups.
     ''' </summary>
     Friend Sub RemoveFolder(ByVal FolderName As String)
-        Dim GrpBUO As IMGroup = Nothing
+        Dim grp As IMGroup = Nothing
         If iAllGroupsByName.ContainsKey(LCase(FolderName)) Then
-            GrpBUO = iAllGroupsByName.Item(LCase(FolderName))
+            grp = iAllGroupsByName.Item(LCase(FolderName))
         End If
-        If Not GrpBUO Is Nothing Then
-            If Not GrpBUO.id = iPersonasRoot Then
-                RemoveObject(iPersonasRoot, 103, GrpBUO.id)
+        If Not grp Is Nothing Then
+            If Not grp.id = iPersonasRoot Then
+                RemoveObject(iPersonasRoot, 103, grp.id)
                 iAllGroupsByName.Remove(LCase(FolderName))
-                iAllGroups.Remove(GrpBUO.id)
+                iAllGroups.Remove(grp.id)
             End If
         End If
         Dim FR As New FolderRemover2(Me)
-        FR.group = GrpBUO
-        FR.RemoveGroup(GrpBUO, iIntegrationManager)
+        FR.group = grp
+        FR.RemoveGroup(grp, iIntegrationManager)
         FR = Nothing
-        GrpBUO = Nothing
+        grp = Nothing
     End Sub
 
     Friend Sub RenameObject(ByRef objType As Int16, ByRef ObjID As Int32, ByRef NewName As String)
@@ -1469,7 +1467,7 @@ Public Class IMApp
         p.addLong(ObjID)
         p.addString(NewName)
         ReDim Preserve BufOut(p.getCursor - 1)
-        CmdSend(1203, BufOut)
+        CmdSend(CCMD_OBJRENAME, BufOut)
     End Sub
 
     Friend Sub RemoveObject(ByRef parentId As Int32, ByRef objType As Int16, ByRef ObjID As Int32)
@@ -1483,7 +1481,7 @@ Public Class IMApp
         p.addInt(objType)
         p.addLong(ObjID)
         ReDim Preserve BufOut(p.getCursor - 1)
-        CmdSend(1202, BufOut)
+        CmdSend(CCMD_OBJREMOVE, BufOut)
     End Sub
 
     ''' <summary>
@@ -1493,7 +1491,7 @@ Public Class IMApp
     ''' iAllGroups at once.
     ''' </summary>
     Public Function AddGroup(ByVal GroupName As String) As IMGroup
-        Dim GrpBUO As IMGroup = Nothing
+        Dim grp As IMGroup = Nothing
         If Not bUnconnected Then
             If Not iConnected Then
                 ErrorNotConnected()
@@ -1502,24 +1500,24 @@ Public Class IMApp
             End If
         End If
         If iAllGroupsByName.ContainsKey(LCase(GroupName)) Then
-            GrpBUO = iAllGroupsByName.Item(LCase(GroupName))
-            Return GrpBUO
+            grp = iAllGroupsByName.Item(LCase(GroupName))
+            Return grp
         End If
 
-        GrpBUO = New IMGroup
-        GrpBUO.Parent = Me
-        GrpBUO.SetGroupName(GroupName)
+        grp = New IMGroup
+        grp.Parent = Me
+        grp.SetGroupName(GroupName)
         If bUnconnected Then
-            GrpBUO.SetID(GetTickCount)
+            grp.SetID(GetTickCount)
         End If
-        iAllGroupsByName.Add(LCase(GroupName), GrpBUO)
+        iAllGroupsByName.Add(LCase(GroupName), grp)
         If Not bUnconnected Then
             AddObject(iPersonasRoot, 103, 0, GroupName)
         Else
-            iAllGroups.Add(GetUniqueId(GrpBUO.GroupName, -1), GrpBUO)
+            iAllGroups.Add(GetUniqueId(grp.GroupName, -1), grp)
         End If
         iIntegrationManager.CreateGroup(GroupName)
-        Return GrpBUO
+        Return grp
     End Function
 
     ''' <summary>
@@ -1542,7 +1540,7 @@ Public Class IMApp
             Case IMNetworkType.IMNetworkTypeAOLICQ
                 Dim imac As IMAOLContact
                 If AllContacts.Exists(Username, IMNetworkType.IMNetworkTypeAOLICQ) Then
-                    imac = CType(CType(AllContacts, IMContacts).GetContact(Username, IMNetworkType.IMNetworkTypeAOLICQ), IMContact).GetIMCI
+                    imac = AllContacts.GetContact(Username, IMNetworkType.IMNetworkTypeAOLICQ).GetIMCI
                 Else
                     imac = New IMAOLContact
                     imac.SetParent(iIntegrationManager)
@@ -1554,7 +1552,7 @@ Public Class IMApp
             Case IMNetworkType.IMNetworkTypeMSN
                 Dim mc As IMMSNContact
                 If AllContacts.Exists(Username, IMNetworkType.IMNetworkTypeMSN) Then
-                    mc = CType(CType(AllContacts, IMContacts).GetContact(Username, IMNetworkType.IMNetworkTypeMSN), IMContact).GetIMCI
+                    mc = AllContacts.GetContact(Username, IMNetworkType.IMNetworkTypeMSN).GetIMCI
                 Else
                     mc = New IMMSNContact
                     mc.SetParent(iIntegrationManager)
@@ -1568,7 +1566,7 @@ Public Class IMApp
             Case IMNetworkType.IMNetworkTypeJabber 'Jabber
                 Dim imjc As IMJabberContact
                 If AllContacts.Exists(Username, IMNetworkType.IMNetworkTypeJabber) Then
-                    imjc = CType(CType(AllContacts, IMContacts).GetContact(Username, IMNetworkType.IMNetworkTypeJabber), IMContact).GetIMCI
+                    imjc = AllContacts.GetContact(Username, IMNetworkType.IMNetworkTypeJabber).GetIMCI
                 Else
                     imjc = New IMJabberContact
                     imjc.SetParent(iIntegrationManager)
@@ -1582,7 +1580,7 @@ Public Class IMApp
             Case IMNetworkType.IMNetworkTypeYHO
                 Dim yc As IMYHOContact
                 If AllContacts.Exists(Username, IMNetworkType.IMNetworkTypeYHO) Then
-                    yc = CType(CType(AllContacts, IMContacts).GetContact(Username, IMNetworkType.IMNetworkTypeYHO), IMContact).GetIMCI
+                    yc = AllContacts.GetContact(Username, IMNetworkType.IMNetworkTypeYHO).GetIMCI
                 Else
                     yc = New IMYHOContact
                     yc.SetParent(iIntegrationManager)
@@ -1608,7 +1606,7 @@ Public Class IMApp
                     ret = imci.GetIMC
                 End If
             Else 'No es un formato valido
-                RaiseEvent AddContactFailed(Username, CType(-2147204392, IMErrorCode), Username + " is not a valid username", IMNetworkType.IMNetworkTypeMSN)
+                RaiseEvent AddContactFailed(Username, IMErrorCode.IMErrorCode_NotValidUsername, Username + " is not a valid username", IMNetworkType.IMNetworkTypeMSN)
 
             End If
 
@@ -1650,8 +1648,8 @@ Public Class IMApp
         ' completes only when bit 32 is set there or bit 2 is set in the key's ExtraInfo.
         ' Otherwise the host gets ConnectionFailed with ServerRefused and the session is torn
         ' down. Example: a FUNC value of 33 contains 32, so Connected is raised.
-        Dim i As IMSetting = iSettings.Item("FUNC")
-        Dim p As New PacketUtil(CType(i.Value, Byte()))
+        Dim funcSetting As IMSetting = iSettings.Item("FUNC")
+        Dim p As New PacketUtil(CType(funcSetting.Value, Byte()))
         Dim funcValue As Integer = p.getLong
         ' iConnected is set before the FUNC check because the refusal branch calls Disconnect.
         ' Disconnect throws InvalidOperationException unless the session counts as connected or
@@ -1827,7 +1825,7 @@ Public Class IMApp
             policy = PublicNetworkAccountPolicy.FullAccess
         End If
         If policy <> PublicNetworkAccountPolicy.Disabled Then
-            Dim SgBUO As New IMGroup
+            Dim rootGroup As New IMGroup
             If Not bUsingMSP Then
                 If Not bUnconnected Then
                     If Status = IMUserStatus.IMUserStatusOffline Then
@@ -1845,10 +1843,10 @@ Public Class IMApp
                     End If
                 Else
                     If Not iAllGroupsByName.ContainsKey("") Then
-                        SgBUO.Parent = Me
-                        SgBUO.SetGroupName("")
-                        iAllGroupsByName.Add("", SgBUO)
-                        iAllGroups.Add(GetUniqueId(SgBUO.GroupName, -1), SgBUO)
+                        rootGroup.Parent = Me
+                        rootGroup.SetGroupName("")
+                        iAllGroupsByName.Add("", rootGroup)
+                        iAllGroups.Add(GetUniqueId(rootGroup.GroupName, -1), rootGroup)
                     End If
                 End If
             End If
@@ -1919,8 +1917,8 @@ Public Class IMApp
                 Err.Raise(errLastError, , iLastError)
             End If
         Else
-            Dim i As Object = Settings.Item(UCase("AOLEnabled")).Value
-            Dim pu As PacketUtil = New PacketUtil(CType(i, Byte()))
+            Dim enabledValue As Object = Settings.Item(UCase("AOLEnabled")).Value
+            Dim pu As PacketUtil = New PacketUtil(CType(enabledValue, Byte()))
             If pu.getByte() <> 1 Then
                 If bThrow Then
                     ErrorNetworkNotEnabled("AOL/ICQ")
@@ -1953,8 +1951,8 @@ Public Class IMApp
                 Err.Raise(errLastError, , iLastError)
             End If
         Else
-            Dim i As Object = Settings.Item(UCase("MSNEnabled")).Value
-            Dim pu As PacketUtil = New PacketUtil(CType(i, Byte()))
+            Dim enabledValue As Object = Settings.Item(UCase("MSNEnabled")).Value
+            Dim pu As PacketUtil = New PacketUtil(CType(enabledValue, Byte()))
             If pu.getByte() <> 1 Then
                 If bThrow Then
                     ErrorNetworkNotEnabled("MSN")
@@ -1987,8 +1985,8 @@ Public Class IMApp
                 Err.Raise(errLastError, , iLastError)
             End If
         Else
-            Dim i As Object = Settings.Item(UCase("YHOEnabled")).Value
-            Dim pu As PacketUtil = New PacketUtil(CType(i, Byte()))
+            Dim enabledValue As Object = Settings.Item(UCase("YHOEnabled")).Value
+            Dim pu As PacketUtil = New PacketUtil(CType(enabledValue, Byte()))
             If pu.getByte() <> 1 Then
                 If bThrow Then
                     ErrorNetworkNotEnabled("YHO")
@@ -2025,8 +2023,8 @@ Public Class IMApp
                 Err.Raise(errLastError, , iLastError)
             End If
         Else
-            Dim i As Object = Settings.Item(UCase("JABEnabled")).Value
-            Dim pu As PacketUtil = New PacketUtil(CType(i, Byte()))
+            Dim enabledValue As Object = Settings.Item(UCase("JABEnabled")).Value
+            Dim pu As PacketUtil = New PacketUtil(CType(enabledValue, Byte()))
             If pu.getByte() <> 1 Then
                 If bThrow Then
                     ErrorNetworkNotEnabled("JABBER")
@@ -2137,8 +2135,8 @@ Public Class IMApp
     ''' buffer holds the longest text message as description, with its UTF-16 copy.
     ''' </summary>
     Friend Sub SaveToLog(ByRef objType As Int16, ByRef ObjID As Int32, ByRef Username As String, ByRef Title As String, ByRef Description As String, ByRef Sent As Byte)
-        Dim sss As IMSetting = iSettings.Item("REC")
-        If Not sss Is Nothing Then
+        Dim recSetting As IMSetting = iSettings.Item("REC")
+        If Not recSetting Is Nothing Then
             Dim BufOut(30100) As Byte
             Dim p As New PacketUtil(BufOut)
             p.addInt(objType)
@@ -2152,12 +2150,12 @@ Public Class IMApp
             ' "€" adds the Long 2 and then the bytes AC 20.
             If esDoubleByte(Title) Or esDoubleByte(Description) Then
                 Dim enc As System.Text.Encoding = System.Text.Encoding.Unicode
-                Dim ddd As Byte() = enc.GetBytes(Title)
-                p.addLong(ddd.Length)
-                p.addBA(ddd)
-                Dim ddd2 As Byte() = enc.GetBytes(Description)
-                p.addLong(ddd2.Length)
-                p.addBA(ddd2)
+                Dim titleBytes As Byte() = enc.GetBytes(Title)
+                p.addLong(titleBytes.Length)
+                p.addBA(titleBytes)
+                Dim descriptionBytes As Byte() = enc.GetBytes(Description)
+                p.addLong(descriptionBytes.Length)
+                p.addBA(descriptionBytes)
             End If
 
             ReDim Preserve BufOut(p.getCursor - 1)
@@ -2172,14 +2170,14 @@ Public Class IMApp
     Private Function esDoubleByte(ByVal unicodeString As String) As Boolean
         Dim myEncoder As System.Text.Encoding = System.Text.Encoding.Unicode
         Dim bdata As Byte() = myEncoder.GetBytes(unicodeString)
-        Dim a As Integer
-        a = 1
-        Dim flag As Boolean = False
-        While a < bdata.Length And flag = False
-            If bdata(a) <> 0 Then flag = True
-            a = a + 2
+        Dim pos As Integer
+        pos = 1
+        Dim isDoubleByte As Boolean = False
+        While pos < bdata.Length And isDoubleByte = False
+            If bdata(pos) <> 0 Then isDoubleByte = True
+            pos = pos + 2
         End While
-        Return flag
+        Return isDoubleByte
     End Function
 
 #Region "AddContact (generales)"
@@ -2238,7 +2236,7 @@ Public Class IMApp
         'Verifica si estoy queriendo agregar 2 veces un mismo contacto si es publico
         'Control para msn y resto se hace mas abajo
         If contactType = IMNetworkType.IMNetworkTypePrivate Then
-            Dim c As IMITContact = iMyContacts.Item3(Username, IMNetworkType.IMNetworkTypePrivate)
+            Dim c As IMITContact = iMyContacts.ItemIMCI(Username, IMNetworkType.IMNetworkTypePrivate)
             If Not c Is Nothing Then
                 ErrorUserAlreadyInMyList()
                 Err.Raise(LastError, , LastErrorMsg)
@@ -2300,7 +2298,7 @@ Public Class IMApp
                 iAllContacts.GetContact(Username, IMNetworkType.IMNetworkTypePrivate).Authorize()
                 PendientesAutorizacion.Remove(Username.ToLower)
             End If
-            CmdSend(1224, bData)
+            CmdSend(USERINFO_NAME, bData)
         ElseIf contactType = IMNetworkType.IMNetworkTypeSMS Then
             imc.InitContact(Username + "|" + Username)
             imc.iParent = Me
@@ -2525,7 +2523,7 @@ Public Class IMApp
     Friend Function cMyContacts(ByVal userOrId As Object, ByVal ntw As IMNetworkType) As _IMContactInterface
         cMyContacts = Nothing
         If Not MyContacts.Item2(userOrId, ntw) Is Nothing Then
-            cMyContacts = CType(MyContacts, IMContacts).Item2(userOrId, ntw).GetIMCI
+            cMyContacts = MyContacts.Item2(userOrId, ntw).GetIMCI
         End If
     End Function
 
@@ -2576,10 +2574,10 @@ Public Class IMApp
     ''' </summary>
     Friend Sub SaveRenamed(ByRef imc As _IMContactInterface)
         Dim col As Dictionary(Of Integer, String) = Nothing
-        Dim cmd As Int16
+        Dim objType As Int16
         Select Case imc.NetworkType
             Case IMNetworkType.IMNetworkTypeAOLICQ
-                cmd = 50
+                objType = 50
                 If IsNumeric(imc.Username) Then
                     col = ICQRenamedCol
                 Else
@@ -2587,25 +2585,25 @@ Public Class IMApp
                 End If
 
             Case IMNetworkType.IMNetworkTypeMSN
-                cmd = 51
+                objType = 51
                 col = MSNRenamedCol
 
             Case IMNetworkType.IMNetworkTypeYHO
-                cmd = 61
+                objType = 61
                 col = YHORenamedCol
 
             Case IMNetworkType.IMNetworkTypeJabber
-                cmd = 71
+                objType = 71
                 col = JABRenamedCol
         End Select
         Dim id As Integer = GetInternalObject.GetInternalId(imc.GetIMC)
         Dim s As String = imc.DisplayName
         If col.ContainsKey(id) Then
-            RenameObject(cmd, id, s)
+            RenameObject(objType, id, s)
             ' Removed here so that the Add below never meets an existing key.
             col.Remove(id)
         Else
-            AddObject(iPersonasRoot, cmd, id, s)
+            AddObject(iPersonasRoot, objType, id, s)
         End If
         col.Add(id, s)
     End Sub
@@ -2869,16 +2867,16 @@ Public Class IMApp
     ''' serverless mode, and the integration manager is told as well.
     ''' </summary>
     Friend Sub RenameFolder(ByVal OldName As String, ByVal NewName As String)
-        Dim GrpBUO As IMGroup = Nothing
+        Dim grp As IMGroup = Nothing
         If iAllGroupsByName.ContainsKey(LCase(OldName)) Then
-            GrpBUO = iAllGroupsByName.Item(LCase(OldName))
+            grp = iAllGroupsByName.Item(LCase(OldName))
         End If
-        If Not GrpBUO Is Nothing Then
-            iAllGroupsByName.Add(LCase(NewName), GrpBUO)
+        If Not grp Is Nothing Then
+            iAllGroupsByName.Add(LCase(NewName), grp)
             iAllGroupsByName.Remove(LCase(OldName))
-            GrpBUO.SetGroupName(NewName)
+            grp.SetGroupName(NewName)
             If Not bUnconnected Then
-                RenameObject(103, GrpBUO.id, NewName)
+                RenameObject(103, grp.id, NewName)
             End If
             If Not iIntegrationManager Is Nothing Then
                 iIntegrationManager.RenameFolder(OldName, NewName)

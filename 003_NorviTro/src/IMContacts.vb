@@ -68,12 +68,12 @@ Public Class IMContacts
             Item = Item2(UsernameOrID, netType)
         End If
     End Function
-    Friend Function Item3(ByVal UsernameOrID As Object, Optional ByVal netType As IMNetworkType = IMNetworkType.IMNetworkTypePrivate) As _IMContactInterface
-        Item3 = Nothing
+    Friend Function ItemIMCI(ByVal UsernameOrID As Object, Optional ByVal netType As IMNetworkType = IMNetworkType.IMNetworkTypePrivate) As _IMContactInterface
+        ItemIMCI = Nothing
         Dim FilteredContact As IMContact
         FilteredContact = Item2(UsernameOrID, netType)
         If Not FilteredContact Is Nothing Then
-            Item3 = FilteredContact.GetIMCI
+            ItemIMCI = FilteredContact.GetIMCI
         End If
     End Function
     Friend Function containsKey(ByVal key As String) As Boolean
@@ -114,12 +114,12 @@ Public Class IMContacts
     ''' </summary>
     Friend Sub Add(ByVal imc2 As _IMContactInterface, Optional ByVal netType As IMNetworkType = IMNetworkType.IMNetworkTypePrivate)
         Dim imc As IMContact = ConvertContact(imc2)
-        Dim idid As String = netType & ":" & imc.id
+        Dim idKey As String = netType & ":" & imc.id
         Dim key As String = netType & ":" & imc.Username
-        If Not iContactsById.ContainsKey(idid) Then
-            iContactsById.Add(idid, imc)
+        If Not iContactsById.ContainsKey(idKey) Then
+            iContactsById.Add(idKey, imc)
         Else
-            iContactsById(idid) = imc
+            iContactsById(idKey) = imc
         End If
         If Not iContacts.ContainsKey(key) Then
             iContacts.Add(key, imc)

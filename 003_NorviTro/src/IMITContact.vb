@@ -75,16 +75,15 @@ Friend Class IMITContact
                 Exit Sub
             End If
 
-            Dim gp As IMGroup, gpid As Integer
+            Dim gp As IMGroup
 
             gp = iParent.AddGroup(GroupName)
             ' The group id is used as a Boolean. A group the server has not numbered yet keeps the
             ' contact pending, and adds it once its id arrives.
             If gp.id Then
-                gpid = gp.id
                 ' 101 is the object type used for a contact wherever contacts are added to or
                 ' removed from a group or the root folder.
-                iParent.AddObject(gpid, 101, iID, iNick)
+                iParent.AddObject(gp.id, TEUSER, iID, iNick)
             Else
                 gp.AddPendingContact(Me.GetIMC)
             End If
@@ -260,28 +259,28 @@ Friend Class IMITContact
                     Err.Raise(iParent.LastError, , iParent.LastErrorMsg)
                     Exit Property
                 End If
-                Dim bNick As String
+                Dim newNick As String
 
-                bNick = value
+                newNick = value
 
                 ' An empty nick falls back to the username. Longer names are cut to 41 characters.
                 If Len(value) = 0 Then
-                    bNick = iUsername
+                    newNick = iUsername
                 End If
-                If Len(bNick) > 41 Then
-                    bNick = Microsoft.VisualBasic.Left$(bNick, 41)
+                If Len(newNick) > 41 Then
+                    newNick = Microsoft.VisualBasic.Left$(newNick, 41)
                 End If
 
-                Dim pkt(Len(bNick) + 6) As Byte
+                Dim pkt(Len(newNick) + 6) As Byte
                 Dim ob As New SolmeVik.PacketUtil(pkt)
                 With ob
-                    .addInt(101)
+                    .addInt(TEUSER)
                     .addLong(iID)
-                    .addString(bNick)
+                    .addString(newNick)
                 End With
-                iParent.CmdSend(1203, pkt, -1)
+                iParent.CmdSend(CCMD_OBJRENAME, pkt, -1)
                 ' The local nick changes only after CmdSend returns without throwing.
-                iNick = bNick
+                iNick = newNick
             Catch ae As System.Exception
                 NorviTroTraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} {1}", iParent.cRef.ToString, ae)
             End Try
@@ -444,11 +443,11 @@ Friend Class IMITContact
                 If Not iParent.VerifyInGroupOrRaiseError(Me.GetIMC, szFromGroup) Then Exit Sub
             End If
 
-            Dim g, g2 As IMGroup
-            g2 = iParent.GetGroup(szGroupName)
+            Dim g, targetGroup As IMGroup
+            targetGroup = iParent.GetGroup(szGroupName)
             ' bMoved is set only when the target group does not exist yet and AddToGroup is about
             ' to create it.
-            If g2 Is Nothing Then
+            If targetGroup Is Nothing Then
                 Me.bMoved = True
             End If
             ' The contact is added to the target before it leaves any group, so it is never left
@@ -483,7 +482,7 @@ Friend Class IMITContact
             g = iParent.GetGroup(GroupName)
             ' A group name that is not found is ignored, and no error is raised.
             If g IsNot Nothing Then
-                iParent.RemoveObject(g.id, 101, iID)
+                iParent.RemoveObject(g.id, TEUSER, iID)
             End If
         Catch ae As System.Exception
             NorviTroTraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} {1}", iParent.cRef.ToString, ae)
@@ -524,7 +523,7 @@ Friend Class IMITContact
             Dim ob As New SolmeVik.PacketUtil(pkt)
             ob.addLong(iID)
 
-            iParent.CmdSend(1226, pkt, -1)
+            iParent.CmdSend(CANCELAUTH, pkt, -1)
         Catch ae As System.Exception
             NorviTroTraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} {1}", iParent.cRef.ToString, ae)
         End Try
@@ -568,7 +567,7 @@ Friend Class IMITContact
                 Exit Sub
             End If
             If Not InMyContacts() Then
-                iParent.AddObject(iParent.PersonasRoot, 101, Me.iID, Me.iUsername)
+                iParent.AddObject(iParent.PersonasRoot, TEUSER, Me.iID, Me.iUsername)
             End If
         Catch ae As System.Exception
             NorviTroTraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} {1}", iParent.cRef.ToString, ae)
@@ -611,31 +610,31 @@ Friend Class IMITContact
             ' Room for the longest message: the kind, the 10000-character text and its zero, the
             ' tick, and the UTF-16LE copy with its length, 1 + 10001 + 4 + 4 + 20000 bytes.
             Missg = New Byte(30009) {}
-            Dim Bl As New SolmeVik.PacketUtil(Missg)
+            Dim msgData As New SolmeVik.PacketUtil(Missg)
             ' The cap is counted in characters, not bytes. The text that is sent and the text that
             ' is logged are both the cut-down version.
             If Len(Message) > 10000 Then
                 Message = Microsoft.VisualBasic.Left$(Message, 10000)
             End If
-            Bl.addByte(10)
-            Bl.addString(Message)
-            Bl.addLong(GetTickCount)
+            msgData.addByte(10)
+            msgData.addString(Message)
+            msgData.addLong(GetTickCount)
             ' Text with wide characters also gets its raw UTF-16LE bytes, length first, after the
             ' timestamp. A receiver that reads only the first string still gets the other fields
             ' in the same place.
             If esDoubleByte(Message) Then
 
                 Dim bEncoding As System.Text.Encoding = System.Text.Encoding.Unicode
-                Dim mESkey2() As Byte = bEncoding.GetBytes(Message)
+                Dim unicodeBytes() As Byte = bEncoding.GetBytes(Message)
 
-                Bl.addLong(mESkey2.Length)
-                Bl.addBA(mESkey2)
+                msgData.addLong(unicodeBytes.Length)
+                msgData.addBA(unicodeBytes)
             End If
             ' The buffer is cut down to the bytes actually written, so only that length is sent.
-            ReDim Preserve Missg(Bl.getCursor - 1)
+            ReDim Preserve Missg(msgData.getCursor - 1)
             iParent.SendMsg(iID, "Mensajes", 1, Missg, True)
 
-            iParent.SaveToLog(101, id, Username, "Message Sent", Message, 1)
+            iParent.SaveToLog(TEUSER, id, Username, "Message Sent", Message, 1)
 
         Catch ae As System.Exception
             NorviTroTraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} {1}", iParent.cRef.ToString, ae)
@@ -737,7 +736,7 @@ Friend Class IMITContact
             If file Is Nothing Then Exit Function
 
             ft = New IMFileTransfer
-            ft.Init(iParent, iID, file.Name, file.Size, GetTickCount(), CType(iParent.FTMngr, _CFTMgr).GetRandomKey, "", False, filePath, IMNetworkType.IMNetworkTypePrivate)
+            ft.Init(iParent, iID, file.Name, file.Size, GetTickCount(), iParent.FTMngr.GetRandomKey, "", False, filePath, IMNetworkType.IMNetworkTypePrivate)
             Me.IMContactInterface_AddToAllContacts()
 
 
@@ -910,7 +909,7 @@ Friend Class IMITContact
             iParent.SendMsg(iID, "VideoChatP", 1, missg, False)
             ' The log entry is written after SendMsg returns. It does not confirm that the peer
             ' received the request.
-            iParent.SaveToLog(101, id, Username, "VideoChat", "Video Chat Request Sent", 1)
+            iParent.SaveToLog(TEUSER, id, Username, "VideoChat", "Video Chat Request Sent", 1)
         Catch ae As System.Exception
             NorviTroTraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} {1}", iParent.cRef.ToString, ae)
         End Try
@@ -962,7 +961,7 @@ Friend Class IMITContact
             End With
             ReDim Preserve missg(msgData.getCursor - 1)
             iParent.SendMsg(iID, "VoiceChatP", 1, missg, False)
-            iParent.SaveToLog(101, id, Username, "VoiceChat", "Voice Chat Request Sent", 1)
+            iParent.SaveToLog(TEUSER, id, Username, "VoiceChat", "Voice Chat Request Sent", 1)
         Catch ae As System.Exception
             NorviTroTraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} {1}", iParent.cRef.ToString, ae)
         End Try
@@ -1042,7 +1041,7 @@ Friend Class IMITContact
             End With
             ReDim Preserve missg(msgData.getCursor - 1)
             iParent.SendMsg(iID, "MultiChatP", 1, missg, False)
-            iParent.SaveToLog(101, id, Username, "MultiNetworkChat", "MultiNetwork Chat Request Sent", 1)
+            iParent.SaveToLog(TEUSER, id, Username, "MultiNetworkChat", "MultiNetwork Chat Request Sent", 1)
         Else
             Throw New NotAllowedException("MultiPerson Chat is not allowed in your network")
         End If
