@@ -251,7 +251,7 @@ Friend Class IMIntegrationManager
     ''' network not listed below fall through with no call.
     ''' </summary>
     Friend Sub RemoveContactFromGroup(ByRef imc As IMContact, ByRef szGroupName As String)
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} RemoveContactFromGroup {1} {2}", MyApp.cRef.ToString, imc.Username, szGroupName)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} RemoveContactFromGroup {1} {2}", MyApp.cRef.ToString, imc.Username, szGroupName)
 
         Dim myOldGroup As IMGroup
         'Warning, the name of the group could change from options to our own
@@ -367,7 +367,7 @@ Friend Class IMIntegrationManager
     Public Function CreateManager(ByRef network As IMNetworkType, ByRef szUsername As String, ByRef szPassword As String, ByVal status As IMUserStatus) As Boolean
 
         ' The password is written to the trace only as a fixed mask.
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} RemoveContactFromGroup {1} {2} {3}", MyApp.cRef.ToString, network.ToString, szUsername, "********")
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} RemoveContactFromGroup {1} {2} {3}", MyApp.cRef.ToString, network.ToString, szUsername, "********")
 
         Dim result As Boolean = False
         Select Case network
@@ -874,7 +874,7 @@ Friend Class IMIntegrationManager
     ''' is accepted at once.
     ''' </summary>
     Private Sub MSN_AuthorizationRequestReceived(ByVal sWho As String, ByVal sFriendlyName As String) Handles MSN.AuthorizationRequestReceived
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} MSN_AuthorizationRequestReceived swho {1} sFriendlyName {2}", MyApp.cRef.ToString, sWho, sFriendlyName)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} MSN_AuthorizationRequestReceived swho {1} sFriendlyName {2}", MyApp.cRef.ToString, sWho, sFriendlyName)
 
         If sFriendlyName = "" Then sFriendlyName = sWho
 
@@ -925,7 +925,7 @@ Friend Class IMIntegrationManager
         'UN CIRCULO VICIOSO
         'Y EL MISMO SISTEMA, USANDO LAS MSNAddedContacts hay que usarlo con YHO y JABBER
 
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} MSN_AuthorizationRequestReceived swho {1} sGroupName {2}", MyApp.cRef.ToString, sWho, sGroupName)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} MSN_AuthorizationRequestReceived swho {1} sGroupName {2}", MyApp.cRef.ToString, sWho, sGroupName)
 
         Try
             If Not Me.bMSNOnline Then
@@ -1001,14 +1001,14 @@ Friend Class IMIntegrationManager
     End Sub
 
     Private Sub MSN_IMChatReceived(ByVal sChatId As String, ByVal sWho As String, ByVal sMsg As String) Handles MSN.IMChatReceived
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} MSN_IMChatReceived sChatId {1} sWho {2}", MyApp.cRef.ToString, sChatId, sWho)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} MSN_IMChatReceived sChatId {1} sWho {2}", MyApp.cRef.ToString, sChatId, sWho)
 
         'Chat (more than 2 users in a message) for MSN
     End Sub
 
     Private Sub MSN_IMChatTypingReceived(ByVal sChatId As String, ByVal sWho As String) Handles MSN.IMChatTypingReceived
         'No timers lets, I don´t wanna support notifications of typing for a multiuserchat
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} MSN_IMChatTypingReceived sChatId {1} sWho {2}", MyApp.cRef.ToString, sChatId, sWho)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} MSN_IMChatTypingReceived sChatId {1} sWho {2}", MyApp.cRef.ToString, sChatId, sWho)
 
     End Sub
 
@@ -1017,7 +1017,7 @@ Friend Class IMIntegrationManager
     ''' list.
     ''' </summary>
     Private Sub MSN_IMInTheirList(ByVal sWho As String) Handles MSN.IMInTheirList
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} MSN_IMInTheirList sWho {1}", MyApp.cRef.ToString, sWho)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} MSN_IMInTheirList sWho {1}", MyApp.cRef.ToString, sWho)
 
         Dim FoundIMC As IMContact
         'FoundIMC maintains always a reference to the contact...
@@ -1079,7 +1079,7 @@ Friend Class IMIntegrationManager
     ''' </summary>
     Private Sub MSN_IMUserTypingReceived(ByVal sWho As String) Handles MSN.IMUserTypingReceived
 
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} MSN_IMUserTypingReceived sWho {1}", MyApp.cRef.ToString, sWho)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} MSN_IMUserTypingReceived sWho {1}", MyApp.cRef.ToString, sWho)
 
         Dim FoundIMC As IMContact = Nothing
 
@@ -1100,7 +1100,7 @@ Friend Class IMIntegrationManager
     ''' is a network error.
     ''' </summary>
     Private Sub MSN_LostConnection(ByVal iReason As Integer) Handles MSN.LostConnection
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} MSN_LostConnection iReason {1}", MyApp.cRef.ToString, iReason.ToString)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} MSN_LostConnection iReason {1}", MyApp.cRef.ToString, iReason.ToString)
 
         ' Unlike bLostYHO, bLostAOL and bLostJAB, this flag does not stop the timer from polling
         ' MSN.
@@ -1136,7 +1136,7 @@ Friend Class IMIntegrationManager
     ''' </summary>
     Private Sub MSN_Online() Handles MSN.Online
 
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} MSN_Online", MyApp.cRef.ToString)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} MSN_Online", MyApp.cRef.ToString)
 
         If Not Me.bMSNOnline Then
             bMSNOnline = True
@@ -1157,7 +1157,7 @@ Friend Class IMIntegrationManager
         'Este tambien considerar los timers...
         'No timers lets, if you don´t receive that means that nothing changed
 
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} MSN_StatusChanged sWho {1} iNewStatus {2} sMessage {3} sFriendlyName {4}", MyApp.cRef.ToString, sWho, iNewStatus.ToString, sMessage, sFriendlyName)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} MSN_StatusChanged sWho {1} iNewStatus {2} sMessage {3} sFriendlyName {4}", MyApp.cRef.ToString, sWho, iNewStatus.ToString, sMessage, sFriendlyName)
 
         Dim changed As Boolean = False
         Dim FoundIMC As IMContact = Nothing
@@ -1206,12 +1206,12 @@ Friend Class IMIntegrationManager
     End Sub
     Private Sub MSN_UserJoinedChatReceived(ByVal sChatId As String, ByVal sWho As String) Handles MSN.UserJoinedChatReceived
 
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} MSN_UserJoinedChatReceived sChatId {1} swho {2}", MyApp.cRef.ToString, sChatId, sWho)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} MSN_UserJoinedChatReceived sChatId {1} swho {2}", MyApp.cRef.ToString, sChatId, sWho)
 
     End Sub
 
     Private Sub MSN_UserLeftChatReceived(ByVal sChatId As String, ByVal sWho As String) Handles MSN.UserLeftChatReceived
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} MSN_UserLeftChatReceived sChatId {1} swho {2}", MyApp.cRef.ToString, sChatId, sWho)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} MSN_UserLeftChatReceived sChatId {1} swho {2}", MyApp.cRef.ToString, sChatId, sWho)
 
     End Sub
 #End Region
@@ -1287,7 +1287,7 @@ Friend Class IMIntegrationManager
     ''' authorization value.
     ''' </summary>
     Private Sub YHO_AuthorizationRequestReceived(ByVal sWho As String, ByVal sFriendlyName As String) Handles YHO.AuthorizationRequestReceived
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} YHO_AuthorizationRequestReceived swho {1} sFriendlyName {2}", MyApp.cRef.ToString, sWho, sFriendlyName)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} YHO_AuthorizationRequestReceived swho {1} sFriendlyName {2}", MyApp.cRef.ToString, sWho, sFriendlyName)
 
         If sFriendlyName = "" Then sFriendlyName = sWho
 
@@ -1326,7 +1326,7 @@ Friend Class IMIntegrationManager
         'This when we log in or receive the contact list, it's called when the contact it's received from the server
         'to move to a new position
 
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} YHO_ContactReceived swho {1} sGroupName {2}", MyApp.cRef.ToString, sWho, sGroupName)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} YHO_ContactReceived swho {1} sGroupName {2}", MyApp.cRef.ToString, sWho, sGroupName)
 
         Try
 
@@ -1410,17 +1410,17 @@ Friend Class IMIntegrationManager
     ''' On every network, chat messages, typing, joins and leaves are traced and not passed on.
     ''' </summary>
     Private Sub YHO_IMChatReceived(ByVal sChatId As String, ByVal sWho As String, ByVal sMsg As String) Handles YHO.IMChatReceived
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} YHO_IMChatReceived sChatId {1} sWho {2}", MyApp.cRef.ToString, sChatId, sWho)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} YHO_IMChatReceived sChatId {1} sWho {2}", MyApp.cRef.ToString, sChatId, sWho)
 
     End Sub
 
     Private Sub YHO_IMChatTypingReceived(ByVal sChatId As String, ByVal sWho As String) Handles YHO.IMChatTypingReceived
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} YHO_IMChatTypingReceived sChatId {1} sWho {2}", MyApp.cRef.ToString, sChatId, sWho)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} YHO_IMChatTypingReceived sChatId {1} sWho {2}", MyApp.cRef.ToString, sChatId, sWho)
 
     End Sub
 
     Private Sub YHO_IMInTheirList(ByVal sWho As String) Handles YHO.IMInTheirList
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} YHO_IMInTheirList sWho {1}", MyApp.cRef.ToString, sWho)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} YHO_IMInTheirList sWho {1}", MyApp.cRef.ToString, sWho)
 
         Dim FoundIMC As IMContact
 
@@ -1469,7 +1469,7 @@ Friend Class IMIntegrationManager
     End Sub
 
     Private Sub YHO_IMUserTypingReceived(ByVal sWho As String) Handles YHO.IMUserTypingReceived
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} YHO_IMUserTypingReceived sWho {1}", MyApp.cRef.ToString, sWho)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} YHO_IMUserTypingReceived sWho {1}", MyApp.cRef.ToString, sWho)
 
         Dim FoundIMC As IMContact = Nothing
 
@@ -1488,7 +1488,7 @@ Friend Class IMIntegrationManager
     ''' from polling YHO until CreateManager signs on again.
     ''' </summary>
     Private Sub YHO_LostConnection(ByVal iReason As Integer) Handles YHO.LostConnection
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} YHO_LostConnection iReason {1}", MyApp.cRef.ToString, iReason.ToString)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} YHO_LostConnection iReason {1}", MyApp.cRef.ToString, iReason.ToString)
 
         bLostYHO = True
         YHOStatus = IMUserStatus.IMUserStatusOffline
@@ -1517,7 +1517,7 @@ Friend Class IMIntegrationManager
     End Sub
 
     Private Sub YHO_Online() Handles YHO.Online
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} YHO_Online", MyApp.cRef.ToString)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} YHO_Online", MyApp.cRef.ToString)
 
         If Not Me.bYHOOnline Then
             bYHOOnline = True
@@ -1529,7 +1529,7 @@ Friend Class IMIntegrationManager
     End Sub
 
     Private Sub YHO_StatusChanged(ByVal sWho As String, ByVal iNewStatus As Integer, ByVal sMessage As String, ByVal sFriendlyName As String) Handles YHO.StatusChanged
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} YHO_StatusChanged sWho {1} iNewStatus {2} sMessage {3} sFriendlyName {4}", MyApp.cRef.ToString, sWho, iNewStatus.ToString, sMessage, sFriendlyName)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} YHO_StatusChanged sWho {1} iNewStatus {2} sMessage {3} sFriendlyName {4}", MyApp.cRef.ToString, sWho, iNewStatus.ToString, sMessage, sFriendlyName)
 
         Dim changed As Boolean = False
         Dim FoundIMC As IMContact = Nothing
@@ -1571,12 +1571,12 @@ Friend Class IMIntegrationManager
     End Sub
 
     Private Sub YHO_UserJoinedChatReceived(ByVal sChatId As String, ByVal sWho As String) Handles YHO.UserJoinedChatReceived
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} YHO_UserJoinedChatReceived sChatId {1} swho {2}", MyApp.cRef.ToString, sChatId, sWho)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} YHO_UserJoinedChatReceived sChatId {1} swho {2}", MyApp.cRef.ToString, sChatId, sWho)
 
     End Sub
 
     Private Sub YHO_UserLeftChatReceived(ByVal sChatId As String, ByVal sWho As String) Handles YHO.UserLeftChatReceived
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} YHO_UserLeftChatReceived sChatId {1} swho {2}", MyApp.cRef.ToString, sChatId, sWho)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} YHO_UserLeftChatReceived sChatId {1} swho {2}", MyApp.cRef.ToString, sChatId, sWho)
 
     End Sub
 
@@ -1588,7 +1588,7 @@ Friend Class IMIntegrationManager
     ''' given rather than replaced by the username.
     ''' </summary>
     Private Sub AOL_AuthorizationRequestReceived(ByVal sWho As String, ByVal sFriendlyName As String) Handles AOL.AuthorizationRequestReceived
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} AOL_AuthorizationRequestReceived swho {1} sFriendlyName {2}", MyApp.cRef.ToString, sWho, sFriendlyName)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} AOL_AuthorizationRequestReceived swho {1} sFriendlyName {2}", MyApp.cRef.ToString, sWho, sFriendlyName)
 
         Dim FoundIMC As IMContact
 
@@ -1627,7 +1627,7 @@ Friend Class IMIntegrationManager
         'This when we log in or receive the contact list, it's called when the contact it's received from the server
         'to move to a new position
 
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} AOL_ContactReceived swho {1} sGroupName {2}", MyApp.cRef.ToString, sWho, sGroupName)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} AOL_ContactReceived swho {1} sGroupName {2}", MyApp.cRef.ToString, sWho, sGroupName)
 
         Try
 
@@ -1689,17 +1689,17 @@ Friend Class IMIntegrationManager
     End Sub
 
     Private Sub AOL_IMChatReceived(ByVal sChatId As String, ByVal sWho As String, ByVal sMsg As String) Handles AOL.IMChatReceived
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} AOL_IMChatReceived sChatId {1} sWho {2}", MyApp.cRef.ToString, sChatId, sWho)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} AOL_IMChatReceived sChatId {1} sWho {2}", MyApp.cRef.ToString, sChatId, sWho)
 
     End Sub
 
     Private Sub AOL_IMChatTypingReceived(ByVal sChatId As String, ByVal sWho As String) Handles AOL.IMChatTypingReceived
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} AOL_IMChatReceived sChatId {1} sWho {2}", MyApp.cRef.ToString, sChatId, sWho)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} AOL_IMChatReceived sChatId {1} sWho {2}", MyApp.cRef.ToString, sChatId, sWho)
 
     End Sub
 
     Private Sub AOL_IMInTheirList(ByVal sWho As String) Handles AOL.IMInTheirList
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} AOL_IMInTheirList sWho {1}", MyApp.cRef.ToString, sWho)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} AOL_IMInTheirList sWho {1}", MyApp.cRef.ToString, sWho)
 
         Dim FoundIMC As IMContact
 
@@ -1760,7 +1760,7 @@ Friend Class IMIntegrationManager
     End Sub
 
     Private Sub AOL_IMUserTypingReceived(ByVal sWho As String) Handles AOL.IMUserTypingReceived
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} AOL_IMUserTypingReceived sWho {1}", MyApp.cRef.ToString, sWho)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} AOL_IMUserTypingReceived sWho {1}", MyApp.cRef.ToString, sWho)
 
         Dim FoundIMC As IMContact = Nothing
         If MyApp.AllContacts.Exists(sWho, IMNetworkType.IMNetworkTypeAOLICQ) Then
@@ -1778,7 +1778,7 @@ Friend Class IMIntegrationManager
     ''' from polling AOL until CreateManager signs on again.
     ''' </summary>
     Private Sub AOL_LostConnection(ByVal iReason As Integer) Handles AOL.LostConnection
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} AOL_LostConnection iReason {1}", MyApp.cRef.ToString, iReason.ToString)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} AOL_LostConnection iReason {1}", MyApp.cRef.ToString, iReason.ToString)
         bLostAOL = True
         AOLStatus = IMUserStatus.IMUserStatusOffline
 
@@ -1806,7 +1806,7 @@ Friend Class IMIntegrationManager
     End Sub
 
     Private Sub AOL_Online() Handles AOL.Online
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} AOL_Online", MyApp.cRef.ToString)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} AOL_Online", MyApp.cRef.ToString)
 
         If Not Me.bAOLOnline Then
             bAOLOnline = True
@@ -1820,7 +1820,7 @@ Friend Class IMIntegrationManager
     Private Sub AOL_StatusChanged(ByVal sWho As String, ByVal iNewStatus As Integer, ByVal sMessage As String, ByVal sFriendlyName As String) Handles AOL.StatusChanged
         'Este tambien considerar los timers...
         'No timers lets
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} AOL_StatusChanged sWho {1} iNewStatus {2} sMessage {3} sFriendlyName {4}", MyApp.cRef.ToString, sWho, iNewStatus.ToString, sMessage, sFriendlyName)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} AOL_StatusChanged sWho {1} iNewStatus {2} sMessage {3} sFriendlyName {4}", MyApp.cRef.ToString, sWho, iNewStatus.ToString, sMessage, sFriendlyName)
 
         Dim changed As Boolean = False
         Dim FoundIMC As IMContact = Nothing
@@ -1862,12 +1862,12 @@ Friend Class IMIntegrationManager
     End Sub
 
     Private Sub AOL_UserJoinedChatReceived(ByVal sChatId As String, ByVal sWho As String) Handles AOL.UserJoinedChatReceived
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} AOL_UserJoinedChatReceived sChatId {1} swho {2}", MyApp.cRef.ToString, sChatId, sWho)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} AOL_UserJoinedChatReceived sChatId {1} swho {2}", MyApp.cRef.ToString, sChatId, sWho)
 
     End Sub
 
     Private Sub AOL_UserLeftChatReceived(ByVal sChatId As String, ByVal sWho As String) Handles AOL.UserLeftChatReceived
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} AOL_UserLeftChatReceived sChatId {1} swho {2}", MyApp.cRef.ToString, sChatId, sWho)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} AOL_UserLeftChatReceived sChatId {1} swho {2}", MyApp.cRef.ToString, sChatId, sWho)
 
     End Sub
 
@@ -1879,7 +1879,7 @@ Friend Class IMIntegrationManager
     ''' value.
     ''' </summary>
     Private Sub JAB_AuthorizationRequestReceived(ByVal sWho As String, ByVal sFriendlyName As String) Handles JAB.AuthorizationRequestReceived
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} JAB_AuthorizationRequestReceived swho {1} sFriendlyName {2}", MyApp.cRef.ToString, sWho, sFriendlyName)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} JAB_AuthorizationRequestReceived swho {1} sFriendlyName {2}", MyApp.cRef.ToString, sWho, sFriendlyName)
 
         Dim FoundIMC As IMContact
 
@@ -1911,7 +1911,7 @@ Friend Class IMIntegrationManager
         'This when we log in or receive the contact list, it's called when the contact it's received from the server
         'to move to a new position
 
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} JAB_ContactReceived swho {1} sGroupName {2}", MyApp.cRef.ToString, sWho, sGroupName)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} JAB_ContactReceived swho {1} sGroupName {2}", MyApp.cRef.ToString, sWho, sGroupName)
 
         Try
 
@@ -1974,17 +1974,17 @@ Friend Class IMIntegrationManager
     End Sub
 
     Private Sub JAB_IMChatReceived(ByVal sChatId As String, ByVal sWho As String, ByVal sMsg As String) Handles JAB.IMChatReceived
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} JAB_IMChatReceived sChatId {1} sWho {2}", MyApp.cRef.ToString, sChatId, sWho)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} JAB_IMChatReceived sChatId {1} sWho {2}", MyApp.cRef.ToString, sChatId, sWho)
 
     End Sub
 
     Private Sub JAB_IMChatTypingReceived(ByVal sChatId As String, ByVal sWho As String) Handles JAB.IMChatTypingReceived
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} JAB_IMChatTypingReceived sChatId {1} sWho {2}", MyApp.cRef.ToString, sChatId, sWho)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} JAB_IMChatTypingReceived sChatId {1} sWho {2}", MyApp.cRef.ToString, sChatId, sWho)
 
     End Sub
 
     Private Sub JAB_IMInTheirList(ByVal sWho As String) Handles JAB.IMInTheirList
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} JAB_IMInTheirList sWho {1}", MyApp.cRef.ToString, sWho)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} JAB_IMInTheirList sWho {1}", MyApp.cRef.ToString, sWho)
 
         Dim FoundIMC As IMContact
 
@@ -2031,7 +2031,7 @@ Friend Class IMIntegrationManager
     End Sub
 
     Private Sub JAB_IMUserTypingReceived(ByVal sWho As String) Handles JAB.IMUserTypingReceived
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} JAB_IMUserTypingReceived sWho {1}", MyApp.cRef.ToString, sWho)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} JAB_IMUserTypingReceived sWho {1}", MyApp.cRef.ToString, sWho)
 
         Dim FoundIMC As IMContact = Nothing
 
@@ -2049,7 +2049,7 @@ Friend Class IMIntegrationManager
     ''' from polling JAB until CreateManager signs on again.
     ''' </summary>
     Private Sub JAB_LostConnection(ByVal iReason As Integer) Handles JAB.LostConnection
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} JAB_LostConnection iReason {1}", MyApp.cRef.ToString, iReason.ToString)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} JAB_LostConnection iReason {1}", MyApp.cRef.ToString, iReason.ToString)
         bLostJAB = True
         JABStatus = IMUserStatus.IMUserStatusOffline
 
@@ -2077,7 +2077,7 @@ Friend Class IMIntegrationManager
     End Sub
 
     Private Sub JAB_Online() Handles JAB.Online
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} JAB_Online", MyApp.cRef.ToString)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} JAB_Online", MyApp.cRef.ToString)
 
         If Not Me.bJABOnline Then
             bJABOnline = True
@@ -2091,7 +2091,7 @@ Friend Class IMIntegrationManager
     Private Sub JAB_StatusChanged(ByVal sWho As String, ByVal iNewStatus As Integer, ByVal sMessage As String, ByVal sFriendlyName As String) Handles JAB.StatusChanged
         'Este tambien considerar los timers...
         'No timers lets
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} JAB_StatusChanged sWho {1} iNewStatus {2} sMessage {3} sFriendlyName {4}", MyApp.cRef.ToString, sWho, iNewStatus.ToString, sMessage, sFriendlyName)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} JAB_StatusChanged sWho {1} iNewStatus {2} sMessage {3} sFriendlyName {4}", MyApp.cRef.ToString, sWho, iNewStatus.ToString, sMessage, sFriendlyName)
 
         Dim changed As Boolean = False
         Dim FoundIMC As IMContact = Nothing
@@ -2133,12 +2133,12 @@ Friend Class IMIntegrationManager
     End Sub
 
     Private Sub JAB_UserJoinedChatReceived(ByVal sChatId As String, ByVal sWho As String) Handles JAB.UserJoinedChatReceived
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} JAB_UserJoinedChatReceived sChatId {1} swho {2}", MyApp.cRef.ToString, sChatId, sWho)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} JAB_UserJoinedChatReceived sChatId {1} swho {2}", MyApp.cRef.ToString, sChatId, sWho)
 
     End Sub
 
     Private Sub JAB_UserLeftChatReceived(ByVal sChatId As String, ByVal sWho As String) Handles JAB.UserLeftChatReceived
-        Types.NorviTroTraceSource.TraceEvent(8, 0, "Ref: {0} JAB_UserLeftChatReceived sChatId {1} swho {2}", MyApp.cRef.ToString, sChatId, sWho)
+        Types.NorviTroTraceSource.TraceEvent(TraceEventType.Information, 0, "Ref: {0} JAB_UserLeftChatReceived sChatId {1} swho {2}", MyApp.cRef.ToString, sChatId, sWho)
 
     End Sub
 
