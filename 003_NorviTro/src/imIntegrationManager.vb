@@ -232,15 +232,15 @@ Friend Class IMIntegrationManager
     ''' Nothing when none matches.
     ''' </summary>
     Private Function GetMsnGroupFromName(ByRef szGroupName As String) As IMGroup
-        Dim i As IMGroup = Nothing
+        Dim found As IMGroup = Nothing
         For Each group As IMGroup In MSNGroups.Values
             If group.GroupName = szGroupName Then
                 'We found it!
-                i = group
+                found = group
                 Exit For
             End If
         Next
-        Return i
+        Return found
     End Function
 
 #End Region
@@ -389,15 +389,15 @@ Friend Class IMIntegrationManager
 
                 AOL = New PublicNetworkConnectionClass
 
-                Dim newPt As Integer = 0
+                Dim allowBuddiesOnly As Integer = 0
 
                 ' The last SignOn argument is 1 only for AOL, and only when the user's AOL
                 ' authorization value is set. Every other network passes 0.
                 If Me.MyApp.iConnectedUser.GetAuthorizationValue(IMNetworkType.IMNetworkTypeAOLICQ) Then
-                    newPt = 1
+                    allowBuddiesOnly = 1
                 End If
 
-                AOL.SignOn("aim", szUsername, szPassword, newPt)
+                AOL.SignOn("aim", szUsername, szPassword, allowBuddiesOnly)
                 ' The chosen status is applied straight after SignOn. If it is Offline, SetStatus
                 ' calls TerminateManager, and the connection just created is disconnected and
                 ' dropped. SetStatus only changes this ByVal copy.
@@ -761,18 +761,18 @@ Friend Class IMIntegrationManager
         End If
 
         Dim contacts As Generic.Dictionary(Of String, IMContact) = MyApp.AllContacts.iContacts
-        Dim toRemove As New Generic.List(Of IMContact)
+        Dim toClean As New Generic.List(Of IMContact)
 
         ' The contacts are copied to a list first, so the loop does not enumerate the dictionary
         ' while contacts are being cleaned.
         For Each contact As IMContact In contacts.Values
-            toRemove.Add(contact)
+            toClean.Add(contact)
         Next
 
-        For i As Integer = 0 To toRemove.Count - 1
+        For i As Integer = 0 To toClean.Count - 1
 
-            If toRemove.Item(i).NetworkType = network Then
-                toRemove(i).CleanUp()
+            If toClean.Item(i).NetworkType = network Then
+                toClean(i).CleanUp()
             End If
 
         Next i
@@ -2154,14 +2154,14 @@ Friend Class IMIntegrationManager
     ''' </summary>
     Private Function ConvertirLinksHTML(ByVal msg As String) As String
         Dim href() As String
-        Dim temp As Char
+        Dim quote As Char
         Dim finalMsg As String
 
         finalMsg = msg
-        temp = Convert.ToChar(34)
+        quote = ControlChars.Quote
 
         If Regex.Match(msg, "<a href([^>]*)>", RegexOptions.IgnoreCase).Success Then
-            href = msg.Split(temp)
+            href = msg.Split(quote)
             If href.Length > 1 Then finalMsg = "[" + href(1) + "]"
         End If
 
