@@ -283,11 +283,10 @@ Friend Class IMAOLContact
 
     ''' <summary>
     ''' Guard order: unconnected, then policy. Err.Raise ends the call, so nothing is sent when
-    ''' either check fails. Both URLs come from one NuevoChat call with the two sdp values swapped.
+    ''' either check fails. Both URLs come from one NuevoChat call with the two chat ids swapped.
     ''' The peer's URL is sent and the local one is returned.
     ''' </summary>
     Public Function VideoChat() As String Implements _IMContactInterface.VideoChat
-        Dim sdpLocal As String = ""
         If mParent.MyApp.Unconnected Then
             mParent.MyApp.ErrorInvalidCall()
             Err.Raise(mParent.MyApp.LastError, , mParent.MyApp.LastErrorMsg)
@@ -297,26 +296,24 @@ Friend Class IMAOLContact
             Err.Raise(mParent.MyApp.LastError, , mParent.MyApp.LastErrorMsg)
         End If
 
-        Dim sdp As String = ""
-        Dim sdp2 As String = ""
-        Dim chatIdSender As String = ""
-        AudioVideoStuff.NuevoChat(mParent.MyApp.iUsername, mUsername, sdp, sdp2, chatIdSender)
-        Dim MyUrl As String = AudioVideoStuff.GenerarVideoChatUrl(mParent.MyApp, sdp, sdp2, mParent.MyApp.iUsername, mUsername, chatIdSender, False)
-        sdpLocal = MyUrl
-        Dim HisUrl As String = AudioVideoStuff.GenerarVideoChatUrl(mParent.MyApp, sdp2, sdp, mParent.MyApp.iUsername, mUsername, chatIdSender, False)
+        Dim myChatId As String = ""
+        Dim hisChatId As String = ""
+        Dim roomName As String = ""
+        AudioVideoStuff.NuevoChat(mParent.MyApp.iUsername, mUsername, myChatId, hisChatId, roomName)
+        Dim MyUrl As String = AudioVideoStuff.GenerarVideoChatUrl(mParent.MyApp, myChatId, hisChatId, mParent.MyApp.iUsername, mUsername, roomName, False)
+        Dim HisUrl As String = AudioVideoStuff.GenerarVideoChatUrl(mParent.MyApp, hisChatId, myChatId, mParent.MyApp.iUsername, mUsername, roomName, False)
 
         Dim AoL As MultiNetATLLib.IPublicNetworkConnection = mParent.AOL
         AoL.SendIMToUser(mUsername, HisUrl)
         ' The log entry is written only after the send call returns.
         mParent.SaveToLog(150, id, mUsername, "VideoChat", "Video Chat Request Sent", 1)
-        Return sdpLocal
+        Return MyUrl
     End Function
 
     ''' <summary>
     ''' Same flow as VideoChat, built with voice-chat URLs.
     ''' </summary>
     Public Function VoiceChat() As String Implements _IMContactInterface.VoiceChat
-        Dim sdpLocal As String = ""
         If mParent.MyApp.Unconnected Then
             mParent.MyApp.ErrorInvalidCall()
             Err.Raise(mParent.MyApp.LastError, , mParent.MyApp.LastErrorMsg)
@@ -326,18 +323,17 @@ Friend Class IMAOLContact
             Err.Raise(mParent.MyApp.LastError, , mParent.MyApp.LastErrorMsg)
         End If
 
-        Dim sdp As String = ""
-        Dim sdp2 As String = ""
-        Dim chatIdSender As String = ""
-        AudioVideoStuff.NuevoChat(mParent.MyApp.iUsername, mUsername, sdp, sdp2, chatIdSender)
-        Dim MyUrl As String = AudioVideoStuff.GenerarVoiceChatUrl(mParent.MyApp, sdp, sdp2, mParent.MyApp.iUsername, mUsername, chatIdSender, False)
-        sdpLocal = MyUrl
-        Dim HisUrl As String = AudioVideoStuff.GenerarVoiceChatUrl(mParent.MyApp, sdp2, sdp, mParent.MyApp.iUsername, mUsername, chatIdSender, False)
+        Dim myChatId As String = ""
+        Dim hisChatId As String = ""
+        Dim roomName As String = ""
+        AudioVideoStuff.NuevoChat(mParent.MyApp.iUsername, mUsername, myChatId, hisChatId, roomName)
+        Dim MyUrl As String = AudioVideoStuff.GenerarVoiceChatUrl(mParent.MyApp, myChatId, hisChatId, mParent.MyApp.iUsername, mUsername, roomName, False)
+        Dim HisUrl As String = AudioVideoStuff.GenerarVoiceChatUrl(mParent.MyApp, hisChatId, myChatId, mParent.MyApp.iUsername, mUsername, roomName, False)
 
         Dim AoL As MultiNetATLLib.IPublicNetworkConnection = mParent.AOL
         AoL.SendIMToUser(mUsername, HisUrl)
         mParent.SaveToLog(150, id, mUsername, "VoiceChat", "Voice Chat Request Sent", 1)
-        Return sdpLocal
+        Return MyUrl
     End Function
 
 #Region " Friend"

@@ -242,8 +242,8 @@ Friend Class IMJabberContact
     End Property
     Public Function VideoChat() As String Implements _IMContactInterface.VideoChat
         Dim receiverUrl As String = ""
-        Dim shUrl As String
-        Dim rhUrl As String
+        Dim myChatId As String
+        Dim hisChatId As String
         Dim szSessionID As String
         ' Err.Raise leaves the method here, so no session is created when unconnected. Unlike
         ' MultiChat, there is no network-online check.
@@ -256,14 +256,14 @@ Friend Class IMJabberContact
             Err.Raise(mParent.MyApp.LastError, , mParent.MyApp.LastErrorMsg)
         End If
         szSessionID = ""
-        shUrl = ""
-        rhUrl = ""
-        NuevoChat(mParent.MyApp.iUsername, mUsername, shUrl, rhUrl, szSessionID)
-        receiverUrl = GenerarVideoChatUrl(mParent.MyApp, shUrl, rhUrl, mParent.MyApp.iUsername, mUsername, szSessionID, False)
+        myChatId = ""
+        hisChatId = ""
+        NuevoChat(mParent.MyApp.iUsername, mUsername, myChatId, hisChatId, szSessionID)
+        receiverUrl = GenerarVideoChatUrl(mParent.MyApp, myChatId, hisChatId, mParent.MyApp.iUsername, mUsername, szSessionID, False)
         Dim senderUrl As String
-        ' The two host URLs are passed in the opposite order from the returned URL. Keep the swap
+        ' The two chat ids are passed in the opposite order from the returned URL. Keep the swap
         ' so each side gets its own view of the session.
-        senderUrl = GenerarVideoChatUrl(mParent.MyApp, rhUrl, shUrl, mParent.MyApp.iUsername, mUsername, szSessionID, False)
+        senderUrl = GenerarVideoChatUrl(mParent.MyApp, hisChatId, myChatId, mParent.MyApp.iUsername, mUsername, szSessionID, False)
         mParent.JAB.SendIMToUser(mUsername, senderUrl)
         mParent.SaveToLog(165, id, mUsername, "VideoChat", "Video Chat Request Sent", 1)
         Return receiverUrl
@@ -271,8 +271,8 @@ Friend Class IMJabberContact
 
     Public Function VoiceChat() As String Implements _IMContactInterface.VoiceChat
         Dim receiverUrl As String = ""
-        Dim shUrl As String
-        Dim rhUrl As String
+        Dim myChatId As String
+        Dim hisChatId As String
         Dim szSessionID As String
         If mParent.MyApp.Unconnected Then
             mParent.MyApp.ErrorInvalidCall()
@@ -283,13 +283,13 @@ Friend Class IMJabberContact
             Err.Raise(mParent.MyApp.LastError, , mParent.MyApp.LastErrorMsg)
         End If
         szSessionID = ""
-        shUrl = ""
-        rhUrl = ""
-        NuevoChat(mParent.MyApp.iUsername, mUsername, shUrl, rhUrl, szSessionID)
-        receiverUrl = GenerarVoiceChatUrl(mParent.MyApp, shUrl, rhUrl, mParent.MyApp.iUsername, mUsername, szSessionID, False)
+        myChatId = ""
+        hisChatId = ""
+        NuevoChat(mParent.MyApp.iUsername, mUsername, myChatId, hisChatId, szSessionID)
+        receiverUrl = GenerarVoiceChatUrl(mParent.MyApp, myChatId, hisChatId, mParent.MyApp.iUsername, mUsername, szSessionID, False)
         Dim senderUrl As String
-        ' The hosts are swapped, just as in VideoChat.
-        senderUrl = GenerarVoiceChatUrl(mParent.MyApp, rhUrl, shUrl, mParent.MyApp.iUsername, mUsername, szSessionID, False)
+        ' The chat ids are swapped, just as in VideoChat.
+        senderUrl = GenerarVoiceChatUrl(mParent.MyApp, hisChatId, myChatId, mParent.MyApp.iUsername, mUsername, szSessionID, False)
         mParent.JAB.SendIMToUser(mUsername, senderUrl)
         mParent.SaveToLog(165, id, mUsername, "VoiceChat", "Voice Chat Request Sent", 1)
         Return receiverUrl

@@ -229,8 +229,8 @@ Friend Class IMMSNContact
     End Property
     Public Function VideoChat() As String Implements _IMContactInterface.VideoChat
         Dim receiverUrl As String = ""
-        Dim shUrl As String
-        Dim rhUrl As String
+        Dim myChatId As String
+        Dim hisChatId As String
         Dim szSessionID As String
         ' Err.Raise aborts the method before any session is created. There is no check that MSN
         ' itself is online.
@@ -243,14 +243,14 @@ Friend Class IMMSNContact
             Err.Raise(mParent.MyApp.LastError, , mParent.MyApp.LastErrorMsg)
         End If
         szSessionID = ""
-        shUrl = ""
-        rhUrl = ""
-        NuevoChat(mParent.MyApp.iUsername, mUsername, shUrl, rhUrl, szSessionID)
-        receiverUrl = GenerarVideoChatUrl(mParent.MyApp, shUrl, rhUrl, mParent.MyApp.iUsername, mUsername, szSessionID, False)
+        myChatId = ""
+        hisChatId = ""
+        NuevoChat(mParent.MyApp.iUsername, mUsername, myChatId, hisChatId, szSessionID)
+        receiverUrl = GenerarVideoChatUrl(mParent.MyApp, myChatId, hisChatId, mParent.MyApp.iUsername, mUsername, szSessionID, False)
         Dim senderUrl As String
-        ' The host URLs are swapped relative to the returned URL, and the swapped one goes to the
+        ' The chat ids are swapped relative to the returned URL, and the swapped one goes to the
         ' contact.
-        senderUrl = GenerarVideoChatUrl(mParent.MyApp, rhUrl, shUrl, mParent.MyApp.iUsername, mUsername, szSessionID, False)
+        senderUrl = GenerarVideoChatUrl(mParent.MyApp, hisChatId, myChatId, mParent.MyApp.iUsername, mUsername, szSessionID, False)
         mParent.MSN.SendIMToUser(mUsername, senderUrl)
         mParent.SaveToLog(151, id, mUsername, "VideoChat", "Video Chat Request Sent", 1)
         Return receiverUrl
@@ -258,8 +258,8 @@ Friend Class IMMSNContact
 
     Public Function VoiceChat() As String Implements _IMContactInterface.VoiceChat
         Dim receiverUrl As String = ""
-        Dim shUrl As String
-        Dim rhUrl As String
+        Dim myChatId As String
+        Dim hisChatId As String
         Dim szSessionID As String
         If mParent.MyApp.Unconnected Then
             mParent.MyApp.ErrorInvalidCall()
@@ -270,13 +270,13 @@ Friend Class IMMSNContact
             Err.Raise(mParent.MyApp.LastError, , mParent.MyApp.LastErrorMsg)
         End If
         szSessionID = ""
-        shUrl = ""
-        rhUrl = ""
-        NuevoChat(mParent.MyApp.iUsername, mUsername, shUrl, rhUrl, szSessionID)
-        receiverUrl = GenerarVoiceChatUrl(mParent.MyApp, shUrl, rhUrl, mParent.MyApp.iUsername, mUsername, szSessionID, False)
+        myChatId = ""
+        hisChatId = ""
+        NuevoChat(mParent.MyApp.iUsername, mUsername, myChatId, hisChatId, szSessionID)
+        receiverUrl = GenerarVoiceChatUrl(mParent.MyApp, myChatId, hisChatId, mParent.MyApp.iUsername, mUsername, szSessionID, False)
         Dim senderUrl As String
         ' The same swap as in VideoChat.
-        senderUrl = GenerarVoiceChatUrl(mParent.MyApp, rhUrl, shUrl, mParent.MyApp.iUsername, mUsername, szSessionID, False)
+        senderUrl = GenerarVoiceChatUrl(mParent.MyApp, hisChatId, myChatId, mParent.MyApp.iUsername, mUsername, szSessionID, False)
         mParent.MSN.SendIMToUser(mUsername, senderUrl)
         mParent.SaveToLog(151, id, mUsername, "VoiceChat", "Voice Chat Request Sent", 1)
         Return receiverUrl

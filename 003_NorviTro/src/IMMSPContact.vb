@@ -414,7 +414,7 @@ End Function
     End Sub
 
     Private Function IMContactInterface_VideoChat() As String Implements _IMContactInterface.VideoChat
-        Dim cad As String, cad2 As String, cad3 As String
+        Dim myChatId As String, hisChatId As String, roomName As String
         Dim myUrl As String
         Dim yourUrl As String
         Try
@@ -444,19 +444,19 @@ End Function
             ' The contact is added to all contacts before the chat is created.
             IMContactInterface_AddToAllContacts()
 
-            cad2 = ""
-            cad = ""
-            cad3 = ""
-            NuevoChat(iParent.m_szYHOUserName, iUsername, cad, cad2, cad3)
+            hisChatId = ""
+            myChatId = ""
+            roomName = ""
+            NuevoChat(iParent.m_szYHOUserName, iUsername, myChatId, hisChatId, roomName)
 
-            myUrl = GenerarVideoChatUrl(iParent.MyApp, cad, cad2, iParent.m_szYHOUserName, iUsername, cad3)
+            myUrl = GenerarVideoChatUrl(iParent.MyApp, myChatId, hisChatId, iParent.m_szYHOUserName, iUsername, roomName)
 
             IMContactInterface_VideoChat = myUrl
 
-            ' The contact's URL uses the same inputs as myUrl with cad and cad2 swapped, so each
+            ' The contact's URL uses the same inputs as myUrl with the two chat ids swapped, so each
             ' side gets its own view of the session. Only myUrl is returned to the caller, and
             ' yourUrl goes to the contact as a message.
-            yourUrl = GenerarVideoChatUrl(iParent.MyApp, cad2, cad, iParent.m_szYHOUserName, iUsername, cad3)
+            yourUrl = GenerarVideoChatUrl(iParent.MyApp, hisChatId, myChatId, iParent.m_szYHOUserName, iUsername, roomName)
 
             Me.SendMessage(yourUrl)
 
@@ -468,7 +468,7 @@ End Function
     End Function
 
     Private Function IMContactInterface_VoiceChat() As String Implements _IMContactInterface.VoiceChat
-        Dim cad As String, cad2 As String, cad3 As String
+        Dim myChatId As String, hisChatId As String, roomName As String
         Dim myUrl As String
         Dim yourUrl As String
         Try
@@ -491,18 +491,18 @@ End Function
 
             IMContactInterface_AddToAllContacts()
 
-            cad2 = ""
-            cad = ""
-            cad3 = ""
+            hisChatId = ""
+            myChatId = ""
+            roomName = ""
 
-            NuevoChat(iParent.m_szYHOUserName, iUsername, cad, cad2, cad3)
+            NuevoChat(iParent.m_szYHOUserName, iUsername, myChatId, hisChatId, roomName)
 
-            myUrl = GenerarVoiceChatUrl(iParent.MyApp, cad, cad2, iParent.m_szYHOUserName, iUsername, cad3)
+            myUrl = GenerarVoiceChatUrl(iParent.MyApp, myChatId, hisChatId, iParent.m_szYHOUserName, iUsername, roomName)
 
             IMContactInterface_VoiceChat = myUrl
 
-            ' The same swap as in VideoChat: cad2 and cad change places for the contact's URL.
-            yourUrl = GenerarVoiceChatUrl(iParent.MyApp, cad2, cad, iParent.m_szYHOUserName, iUsername, cad3)
+            ' The same swap as in VideoChat: the two chat ids change places for the contact's URL.
+            yourUrl = GenerarVoiceChatUrl(iParent.MyApp, hisChatId, myChatId, iParent.m_szYHOUserName, iUsername, roomName)
 
             Me.SendMessage(yourUrl)
 

@@ -146,14 +146,14 @@ Implements _IMContactInterface
     ''' </summary>
     Public Function MultiChat(ByVal RoomID As Integer) As String Implements _IMContactInterface.MultiChat
         Dim sUrl As String
-        Dim enemy As String
+        Dim sSendUrl As String
         sUrl = ""
         If mParent.bYHOOnline Then
             If Not mParent.MyApp.Unconnected Then
                 If mParent.MyApp.iConnectedPolicy.MultiPersonChat Then
                     sUrl = GenerarMultiChatUrl(mParent.MyApp, mParent.MyApp.Username, RoomID)
-                    enemy = GenerarMultiChatUrl(mParent.MyApp, mUsername, RoomID)
-                    mParent.YHO.SendIMToUser(mUsername, enemy)
+                    sSendUrl = GenerarMultiChatUrl(mParent.MyApp, mUsername, RoomID)
+                    mParent.YHO.SendIMToUser(mUsername, sSendUrl)
                     mParent.SaveToLog(161, id, mUsername, "MultiNetworkChat", "MultiNetwork Chat Request Sent", 1)
                 Else
                     ' Here a policy refusal is a NotAllowedException, while VideoChat and
@@ -263,9 +263,9 @@ Implements _IMContactInterface
 
     Public Function VideoChat() As String Implements _IMContactInterface.VideoChat
         Dim sUrl As String
-        Dim enemy As String
-        Dim me_ As String
-        Dim lTID As String
+        Dim myChatId As String
+        Dim hisChatId As String
+        Dim roomName As String
         sUrl = ""
         ' Unlike MultiChat, this does not check mParent.bYHOOnline.
         If mParent.MyApp.Unconnected Then
@@ -278,25 +278,25 @@ Implements _IMContactInterface
             Err.Raise(mParent.MyApp.LastError, , mParent.MyApp.LastErrorMsg)
         End If
 
-        enemy = ""
-        me_ = ""
-        lTID = ""
-        ' enemy, me_ and lTID go in empty and are read back afterwards.
-        NuevoChat(mParent.MyApp.iUsername, mUsername, enemy, me_, lTID)
-        ' The two calls swap the enemy and me_ arguments. The first URL is returned to the caller,
-        ' and the second, held in enemy, is sent to the contact as an IM.
-        sUrl = GenerarVideoChatUrl(mParent.MyApp, enemy, me_, mParent.MyApp.iUsername, mUsername, lTID, False)
-        enemy = GenerarVideoChatUrl(mParent.MyApp, me_, enemy, mParent.MyApp.iUsername, mUsername, lTID, False)
-        mParent.YHO.SendIMToUser(mUsername, enemy)
+        myChatId = ""
+        hisChatId = ""
+        roomName = ""
+        ' myChatId, hisChatId and roomName go in empty and are read back afterwards.
+        NuevoChat(mParent.MyApp.iUsername, mUsername, myChatId, hisChatId, roomName)
+        ' The two calls swap the chat ids. The first URL is returned to the caller, and the second,
+        ' written back into myChatId, is sent to the contact as an IM.
+        sUrl = GenerarVideoChatUrl(mParent.MyApp, myChatId, hisChatId, mParent.MyApp.iUsername, mUsername, roomName, False)
+        myChatId = GenerarVideoChatUrl(mParent.MyApp, hisChatId, myChatId, mParent.MyApp.iUsername, mUsername, roomName, False)
+        mParent.YHO.SendIMToUser(mUsername, myChatId)
         mParent.SaveToLog(161, id, mUsername, "VideoChat", "Video Chat Request Sent", 1)
         VideoChat = sUrl
     End Function
 
     Public Function VoiceChat() As String Implements _IMContactInterface.VoiceChat
         Dim sUrl As String
-        Dim enemy As String
-        Dim me_ As String
-        Dim lTID As String
+        Dim myChatId As String
+        Dim hisChatId As String
+        Dim roomName As String
         sUrl = ""
         If mParent.MyApp.Unconnected Then
             mParent.MyApp.ErrorInvalidCall()
@@ -308,16 +308,16 @@ Implements _IMContactInterface
             Err.Raise(mParent.MyApp.LastError, , mParent.MyApp.LastErrorMsg)
         End If
 
-        enemy = ""
-        me_ = ""
-        lTID = ""
-        ' enemy, me_ and lTID go in empty and are read back afterwards.
-        NuevoChat(mParent.MyApp.iUsername, mUsername, enemy, me_, lTID)
+        myChatId = ""
+        hisChatId = ""
+        roomName = ""
+        ' myChatId, hisChatId and roomName go in empty and are read back afterwards.
+        NuevoChat(mParent.MyApp.iUsername, mUsername, myChatId, hisChatId, roomName)
         ' As in VideoChat, the swapped arguments give one URL for the caller and one sent to the
         ' contact.
-        sUrl = GenerarVoiceChatUrl(mParent.MyApp, enemy, me_, mParent.MyApp.iUsername, mUsername, lTID, False)
-        enemy = GenerarVoiceChatUrl(mParent.MyApp, me_, enemy, mParent.MyApp.iUsername, mUsername, lTID, False)
-        mParent.YHO.SendIMToUser(mUsername, enemy)
+        sUrl = GenerarVoiceChatUrl(mParent.MyApp, myChatId, hisChatId, mParent.MyApp.iUsername, mUsername, roomName, False)
+        myChatId = GenerarVoiceChatUrl(mParent.MyApp, hisChatId, myChatId, mParent.MyApp.iUsername, mUsername, roomName, False)
+        mParent.YHO.SendIMToUser(mUsername, myChatId)
         mParent.SaveToLog(161, id, mUsername, "VoiceChat", "Voice Chat Request Sent", 1)
         VoiceChat = sUrl
     End Function
