@@ -14,16 +14,16 @@ Module CRC32
 		For iCrc = 0 To 255
 			Dim Crc32Res As Integer = iCrc
 			For jCrc = 0 To 7
-				Dim ShiftLeft As Integer = Crc32Res
+				Dim ShiftRight As Integer = Crc32Res
 				' Clearing bit 0 makes the division exact. Masking bit 31 afterwards turns it into
 				' a logical right shift, so &H80000000 becomes &H40000000, not &HC0000000.
-				ShiftLeft = ShiftLeft And &HFFFFFFFE
-				ShiftLeft = CInt(ShiftLeft \ 2)
-				ShiftLeft = ShiftLeft And &H7FFFFFFF
+				ShiftRight = ShiftRight And &HFFFFFFFE
+				ShiftRight = ShiftRight \ 2
+				ShiftRight = ShiftRight And &H7FFFFFFF
 				If (Crc32Res And &H1) <> 0 Then
-					Crc32Res = ShiftLeft Xor Seed
+					Crc32Res = ShiftRight Xor Seed
 				Else
-					Crc32Res = ShiftLeft
+					Crc32Res = ShiftRight
 				End If
 			Next jCrc
 			Crc32Table(iCrc) = Crc32Res
@@ -45,7 +45,7 @@ Module CRC32
 				' Together with the next two lines, this is a logical right shift of the register
 				' by 8 bits.
 				A1 = A1 And &HFFFFFF00
-				A1 = CInt(A1 \ 256)
+				A1 = A1 \ 256
 				A1 = A1 And &HFFFFFF
 				B1 = Crc32
 				B1 = B1 And &HFF
@@ -74,7 +74,7 @@ Module CRC32
                 Index = CByte(Asc(Mid(Item, Count, 1)))
                 A1 = Crc32
                 A1 = A1 And &HFFFFFF00
-                A1 = CInt(A1 \ 256)
+                A1 = A1 \ 256
                 A1 = A1 And &HFFFFFF
                 B1 = Crc32
                 B1 = B1 And &HFF
