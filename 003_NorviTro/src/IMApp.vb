@@ -1454,7 +1454,7 @@ Public Class IMApp
                 iAllGroups.Remove(GrpBUO.id)
             End If
         End If
-        Dim FR As New FolderRemover2(Me)
+        Dim FR As New FolderRemover(Me)
         FR.group = GrpBUO
         FR.RemoveGroup(GrpBUO, iIntegrationManager)
         FR = Nothing

@@ -1,9 +1,9 @@
 ''' <summary>
-''' Removes a group by taking out one contact at a time, 100 ms apart, using timer1.
+''' Removes a group by taking out one contact at a time, 100 ms apart, using removeTimer.
 ''' </summary>
-Class FolderRemover2
-    Private WithEvents timer1 As New System.Timers.Timer
-    Private WithEvents timer2 As New System.Timers.Timer
+Class FolderRemover
+    Private WithEvents removeTimer As New System.Timers.Timer
+    Private WithEvents moveTimer As New System.Timers.Timer
     Private mgr As IMIntegrationManager
     Private usrs As List(Of IMContact)
     Private gname As String
@@ -19,10 +19,10 @@ Class FolderRemover2
     End Sub
 
 
-    Private Sub timer1_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles timer1.Elapsed
+    Private Sub removeTimer_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles removeTimer.Elapsed
         Try
             ' Stops the timer so the next contact is handled only after this one finishes.
-            Me.timer1.Enabled = False
+            Me.removeTimer.Enabled = False
 
             ' An empty list ends the run with the timer left off.
             If usrs.Count = 0 Then
@@ -34,7 +34,7 @@ Class FolderRemover2
                 Exit Sub
             End If
 
-            Dim usrs2 As New List(Of IMContact)
+            Dim remaining As New List(Of IMContact)
             Dim user As IMContact = Nothing
 
             ' Splits off the first contact and keeps the rest. Example: [a, b, c] handles a and
@@ -43,41 +43,41 @@ Class FolderRemover2
                 If user Is Nothing Then
                     user = u
                 Else
-                    usrs2.Add(u)
+                    remaining.Add(u)
                 End If
             Next
-            usrs = usrs2
+            usrs = remaining
             user.RemoveContact(gname)
-            Me.timer1.Interval = 100
-            Me.timer1.Enabled = True
+            Me.removeTimer.Interval = 100
+            Me.removeTimer.Enabled = True
 
         Catch ex As Exception
             NorviTroTraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} {1}", mIM.cRef.ToString, ex)
         End Try
     End Sub
-    Private Sub timer2_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles timer2.Elapsed
+    Private Sub moveTimer_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles moveTimer.Elapsed
         Try
-            Me.timer2.Enabled = False
+            Me.moveTimer.Enabled = False
 
             ' An empty list ends the run with the timer left off.
             If usrs.Count = 0 Then
                 Exit Sub
             End If
 
-            Dim usrs2 As New List(Of IMContact)
+            Dim remaining As New List(Of IMContact)
             Dim user As IMContact = Nothing
 
             For Each u As IMContact In usrs
                 If user Is Nothing Then
                     user = u
                 Else
-                    usrs2.Add(u)
+                    remaining.Add(u)
                 End If
             Next
-            usrs = usrs2
+            usrs = remaining
             user.MoveToGroup(dname, gname)
-            Me.timer2.Interval = 100
-            Me.timer2.Enabled = True
+            Me.moveTimer.Interval = 100
+            Me.moveTimer.Enabled = True
 
         Catch ex As Exception
             NorviTroTraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} {1}", mIM.cRef.ToString, ex)
@@ -95,8 +95,8 @@ Class FolderRemover2
                     usrs.Add(User)
                 End If
             Next
-            Me.timer1.Interval = 100
-            Me.timer1.Enabled = True
+            Me.removeTimer.Interval = 100
+            Me.removeTimer.Enabled = True
         End If
     End Sub
 
@@ -106,7 +106,7 @@ Class FolderRemover2
         gname = img.GroupName
         dname = NewName
         ' MSN contacts also leave the old folder at once. Each queued contact is moved later by
-        ' timer2_Elapsed, one per tick.
+        ' moveTimer_Elapsed, one per tick.
         For Each User As IMContact In img.contacts
             If User.NetworkType <> IMNetworkType.IMNetworkTypePrivate Then
                 If User.NetworkType = IMNetworkType.IMNetworkTypeMSN Then
@@ -115,7 +115,7 @@ Class FolderRemover2
                 usrs.Add(User)
             End If
         Next
-        Me.timer2.Interval = 100
-        Me.timer2.Enabled = True
+        Me.moveTimer.Interval = 100
+        Me.moveTimer.Enabled = True
     End Sub
 End Class
