@@ -13,14 +13,14 @@ Module AudioVideoStuff
     ''' because Username is passed ByRef down to ReemplazarCaracteresInvalidos.
     ''' </summary>
     Public Function ValidateUsernameForChat(ByRef Username As String) As String
-        Dim spp As String = ""
-        spp = ReemplazarCaracteresInvalidos(Username)
-        If IsNumeric(Left(spp, 1)) = True Then
-            spp = "_" & spp
+        Dim cleaned As String = ""
+        cleaned = ReemplazarCaracteresInvalidos(Username)
+        If IsNumeric(Left(cleaned, 1)) = True Then
+            cleaned = "_" & cleaned
         Else
-            spp = UCase(Left(spp, 1)) & Mid(spp, 2)
+            cleaned = UCase(Left(cleaned, 1)) & Mid(cleaned, 2)
         End If
-        ValidateUsernameForChat = spp
+        ValidateUsernameForChat = cleaned
     End Function
 
     Private Function ReemplazarCaracteresInvalidos(ByRef Username As String) As String
@@ -82,12 +82,12 @@ Module AudioVideoStuff
     End Function
 
     Public Function GenerarVoiceChatUrl(ByRef app As IMApp, ByRef MyChatId As String, ByRef HisChatId As String, ByVal MyName As String, ByVal HisName As String, ByRef roomName As String, Optional ByRef IncludeColors As Boolean = False) As String
-        Dim mode As Short = 1
+        Dim lang As Short = 1
         Dim Ntwrk As String
         Ntwrk = app.GetNtwrk
         ' The voice URL differs from the video one only by its page (ac.html instead of vc.html).
         ' The lang value is always 1.
-        GenerarVoiceChatUrl = "http://" & app.VoiceVideoServer & "/vc/ac.html?mid=" & ValidateUsernameForChat(MyChatId) & "&hid=" & ValidateUsernameForChat(HisChatId) & "&r=" & ValidateUsernameForChat(roomName) & "&SN=" & Ntwrk & "&lang=" & mode
+        GenerarVoiceChatUrl = "http://" & app.VoiceVideoServer & "/vc/ac.html?mid=" & ValidateUsernameForChat(MyChatId) & "&hid=" & ValidateUsernameForChat(HisChatId) & "&r=" & ValidateUsernameForChat(roomName) & "&SN=" & Ntwrk & "&lang=" & lang
     End Function
 
     Friend Function GenerarMultiChatUrl(ByVal mIM As IMApp, ByVal username As String, ByVal roomID As Integer) As String
@@ -114,11 +114,11 @@ Module AudioVideoStuff
     End Function
 
     Public Function GenerarVideoChatUrl(ByRef app As IMApp, ByRef MyChatId As String, ByRef HisChatId As String, ByVal MyName As String, ByVal HisName As String, ByRef roomName As String, Optional ByRef IncludeColors As Boolean = False) As String
-        Dim mode As Short = 1
+        Dim lang As Short = 1
         Dim Ntwrk As String
         Ntwrk = app.GetNtwrk
 
-        Dim Url As String = "http://" & app.VoiceVideoServer & "/vc/vc.html?mid=" & ValidateUsernameForChat(MyChatId) & "&hid=" & ValidateUsernameForChat(HisChatId) & "&r=" & ValidateUsernameForChat(roomName) & "&SN=" & Ntwrk & "&lang=" & mode
+        Dim Url As String = "http://" & app.VoiceVideoServer & "/vc/vc.html?mid=" & ValidateUsernameForChat(MyChatId) & "&hid=" & ValidateUsernameForChat(HisChatId) & "&r=" & ValidateUsernameForChat(roomName) & "&SN=" & Ntwrk & "&lang=" & lang
 
 
         If IncludeColors = True Then
