@@ -57,15 +57,15 @@ Friend Class IMFedContact
         End If
         ' The local group add happens before the id check. Only a nonzero group id is sent to the
         ' server, as object type 155 with "username|nick".
-        Dim G As IMGroup = iParent.AddGroup(GroupName)
+        Dim group As IMGroup = iParent.AddGroup(GroupName)
 
         iParent.AddContactToGroupLocal(GetIMC(), GroupName)
-        If G.id <> 0 Then
-            iParent.AddObject(G.id, 155, iID, iUsername & "|" & iNick)
+        If group.id <> 0 Then
+            iParent.AddObject(group.id, 155, iID, iUsername & "|" & iNick)
         Else
             Throw New InvalidCallException("invalid group")
         End If
-        G = Nothing
+        group = Nothing
     End Sub
 
     Public Function GetIMC() As IMContact Implements _IMContactInterface.GetIMC
@@ -155,10 +155,10 @@ Friend Class IMFedContact
         End If
         ' Removes the contact from every local group and its server-side entry, and only then from
         ' MyContacts.
-        Dim G As IMGroups = iParent.UserGroupsLocal(GetIMC())
-        For Each GG As IMGroup In G
-            GG.RemoveContact(GetIMC())
-            iParent.RemoveObject(GG.id, 155, iID)
+        Dim groups As IMGroups = iParent.UserGroupsLocal(GetIMC())
+        For Each group As IMGroup In groups
+            group.RemoveContact(GetIMC())
+            iParent.RemoveObject(group.id, 155, iID)
         Next
         iParent.MyContacts.Remove(Me, IMNetworkType.IMNetworkTypeFederate)
     End Sub
@@ -197,14 +197,14 @@ Friend Class IMFedContact
                 If Len(szData) > 41 Then szData = Left(szData, 41)
                 ' Len+7 bytes (indexes 0 to Len+6) hold the type, the id and the string, and the
                 ' buffer is sent untrimmed.
-                Dim cad(Len(szData) + 6) As Byte
-                Dim cC As New PacketUtil(cad)
-                With cC
+                Dim buffer(Len(szData) + 6) As Byte
+                Dim packet As New PacketUtil(buffer)
+                With packet
                     .addInt(155)
                     .addLong(iID)
                     .addString(szData)
                 End With
-                iParent.CmdSend(1203, cad, -1)
+                iParent.CmdSend(CCMD_OBJRENAME, buffer, -1)
                 iNick = value
             Else
                 iParent.ErrorInvalidCall()
@@ -331,16 +331,16 @@ Friend Class IMFedContact
         AddToAllContacts()
         ' Messages are cut to 10000 characters, and the 10501-byte buffer is trimmed to the
         ' cursor. The packet holds the username, then the tick count, then the text.
-        Dim cad(10500) As Byte
+        Dim buffer(10500) As Byte
         If Len(Message) > 10000 Then
             Message = Left(Message, 10000)
         End If
-        Dim cC As New PacketUtil(cad)
-        cC.addString(iUsername)
-        cC.addLong(GetTickCount())
-        cC.addString(Message) ' No Nick
-        ReDim Preserve cad(cC.getCursor() - 1)
-        iParent.CmdSend(1703, cad, -1)
+        Dim packet As New PacketUtil(buffer)
+        packet.addString(iUsername)
+        packet.addLong(GetTickCount())
+        packet.addString(Message) ' No Nick
+        ReDim Preserve buffer(packet.getCursor() - 1)
+        iParent.CmdSend(1703, buffer, -1)
         ' The log gets the text after the cut.
         iParent.SaveToLog(155, id, Username, "Message Sent", Message, 1)
     End Sub

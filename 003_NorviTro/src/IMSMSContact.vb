@@ -29,26 +29,26 @@ Friend Class IMSMSContact
   End Sub
 
   Friend Sub IMContactInterface_AddToGroup(ByRef GroupName As String)
-    Dim g As IMGroup
+    Dim group As IMGroup
 
     ' Err.Raise leaves the method, so nothing below runs while disconnected.
     If iParent.isConnected = False Then
       iParent.ErrorNotConnected()
       Err.Raise(iParent.LastError, , iParent.LastErrorMsg)
     End If
-    g = iParent.AddGroup(GroupName)
+    group = iParent.AddGroup(GroupName)
 
     ' Membership is recorded locally before the server call. If the group id is 0, only the local
     ' record exists.
     iParent.AddContactToGroupLocal(Me.GetIMC(), GroupName)
 
-    If g.id <> 0 Then
+    If group.id <> 0 Then
       ' The payload uses the same "username|nick" form that InitContact parses.
-      iParent.AddObject(g.id, 153, iID, iUsername + "|" + iNick)
+      iParent.AddObject(group.id, 153, iID, iUsername + "|" + iNick)
     Else
       Debug.Assert(False)
     End If
-    g = Nothing
+    group = Nothing
   End Sub
 
   ''' <summary>
@@ -129,26 +129,26 @@ Friend Class IMSMSContact
       DisplayName = iNick
     End Get
     Set(ByVal Value As String)
-      Dim a As String
-      Dim o() As Byte
+      Dim szData As String
+      Dim buffer() As Byte
       If iParent.isConnected = False Then
         iParent.ErrorNotConnected()
         Err.Raise(iParent.LastError, , iParent.LastErrorMsg)
       End If
 
       ' An empty nick is refused.
-      a = iUsername + "|" + Value
+      szData = iUsername + "|" + Value
       If Len(Value) > 0 Then
         ' The whole string is capped at 41 characters. For example, a 10-character username leaves
         ' 30 characters for the nick.
-        If Len(a) > 41 Then a = Left(a, 41)
-        ReDim o(Len(a) + 6)
-        With New PacketUtil(o)
+        If Len(szData) > 41 Then szData = Left(szData, 41)
+        ReDim buffer(Len(szData) + 6)
+        With New PacketUtil(buffer)
           .addInt(153)
           .addLong(iID)
-          .addString(a)
+          .addString(szData)
         End With
-        iParent.CmdSend(1203, o, -1)
+        iParent.CmdSend(CCMD_OBJRENAME, buffer, -1)
         ' The full nick is kept locally even when the sent copy was cut.
         iNick = Value
 
@@ -304,14 +304,14 @@ Friend Class IMSMSContact
       iParent.ErrorContactNotFound()
       Err.Raise(iParent.LastError, , iParent.LastErrorMsg)
     End If
-    Dim y As IMGroups
-    Dim x As IMGroup
-    y = iParent.UserGroupsLocal(GetIMC())
+    Dim groups As IMGroups
+    Dim group As IMGroup
+    groups = iParent.UserGroupsLocal(GetIMC())
     ' Removes the contact from every group, locally and on the server, before dropping it from
     ' MyContacts.
-    For Each x In y
-      x.RemoveContact(GetIMC)
-      iParent.RemoveObject(x.id, 153, iID)
+    For Each group In groups
+      group.RemoveContact(GetIMC)
+      iParent.RemoveObject(group.id, 153, iID)
 
     Next
     iParent.MyContacts.Remove((Me), IMNetworkType.IMNetworkTypeSMS)
@@ -343,20 +343,20 @@ Friend Class IMSMSContact
       iParent.ErrorNotConnected()
       Err.Raise(iParent.LastError, , iParent.LastErrorMsg)
     Else
-      Dim o() As Byte
+      Dim buffer() As Byte
 
       IMContactInterface_AddToAllContacts()
 
-      ReDim o(10500)
+      ReDim buffer(10500)
       ' The message is cut to 10000 characters. The 10501-byte buffer is trimmed after writing.
       If Len(Message) > 10000 Then Message = Left(Message, 10000)
-      With New PacketUtil(o)
+      With New PacketUtil(buffer)
         .addString(iUsername)
         .addLong(GetTickCount)
         .addString(Message)
-        ReDim Preserve o(.getCursor - 1)
+        ReDim Preserve buffer(.getCursor - 1)
       End With
-      iParent.CmdSend(1301, o, -1)
+      iParent.CmdSend(1301, buffer, -1)
 
       ' The sent text is logged under type 153.
       iParent.SaveToLog(153, id, Username, "Message Sent", Message, 1)
@@ -381,15 +381,15 @@ Friend Class IMSMSContact
   End Sub
 
   Public Sub InitContact(ByRef Params As String)
-    Dim c As String()
+    Dim parts As String()
     ' Splits at the first "|" only. For example, "alice|Al|ice" gives username "alice" and nick
     ' "Al|ice".
-    c = Split(Params, "|", 2)
-    iUsername = c(0)
+    parts = Split(Params, "|", 2)
+    iUsername = parts(0)
     ' The id is the CRC32 of the username, so the same username always gets the same id.
     iID = CRC32.AddCrc32(iUsername, -1)
-    If UBound(c) > 0 Then
-      iNick = c(1)
+    If UBound(parts) > 0 Then
+      iNick = parts(1)
     Else
       ' Without a "|", the nick defaults to the username.
       iNick = iUsername
