@@ -27,11 +27,9 @@ Friend Class IMAOLContact
     ''' </summary>
     Public Sub Authorize(Optional ByRef bAuthorize As Boolean = True) Implements _IMContactInterface.Authorize
         If bAuthorize = True Then
-            Dim AoL As MultiNetATLLib.IPublicNetworkConnection = mParent.AOL
-            AoL.Authorize(mUsername)
+            mParent.AOL.Authorize(mUsername)
         Else
-            Dim AoL As MultiNetATLLib.IPublicNetworkConnection = mParent.AOL
-            AoL.DenyAuthorization(mUsername)
+            mParent.AOL.DenyAuthorization(mUsername)
         End If
     End Sub
 
@@ -43,8 +41,7 @@ Friend Class IMAOLContact
     ''' Adds the username to another group without removing it from its current ones.
     ''' </summary>
     Public Sub CopyToGroup(ByRef GroupName As String) Implements _IMContactInterface.CopyToGroup
-        Dim AoL As MultiNetATLLib.IPublicNetworkConnection = mParent.AOL
-        AoL.AddContact(mUsername, GroupName)
+        mParent.AOL.AddContact(mUsername, GroupName)
     End Sub
 
     Public Property DisplayName() As String Implements _IMContactInterface.DisplayName
@@ -154,8 +151,7 @@ Friend Class IMAOLContact
         If GroupName = "" Then
             GroupName = "Contact List"
         End If
-        Dim AoL As MultiNetATLLib.IPublicNetworkConnection = mParent.AOL
-        AoL.MoveContact(mUsername, szFromGroup, GroupName)
+        mParent.AOL.MoveContact(mUsername, szFromGroup, GroupName)
     End Sub
 
     ''' <summary>
@@ -170,9 +166,8 @@ Friend Class IMAOLContact
             If mParent.MyApp.Unconnected = False Then
                 If mParent.MyApp.iConnectedPolicy.MultiPersonChat Then
                     strMultiChat = AudioVideoStuff.GenerarMultiChatUrl(mParent.MyApp, mParent.MyApp.Username, RoomID)
-                    Dim MyUrl As String = AudioVideoStuff.GenerarMultiChatUrl(mParent.MyApp, mUsername, RoomID)
-                    Dim AoL As MultiNetATLLib.IPublicNetworkConnection = mParent.AOL
-                    AoL.SendIMToUser(mUsername, MyUrl)
+                    Dim sSendUrl As String = AudioVideoStuff.GenerarMultiChatUrl(mParent.MyApp, mUsername, RoomID)
+                    mParent.AOL.SendIMToUser(mUsername, sSendUrl)
                     mParent.SaveToLog(150, id, mUsername, "MultiNetworkChat", "MultiNetwork Chat Request Sent", 1)
                 Else
                     Throw New NotAllowedException("MultiPerson Chat is not allowed in your network")
@@ -220,8 +215,7 @@ Friend Class IMAOLContact
         If GroupName = "" Then
             GroupName = "Contact List"
         End If
-        Dim AoL As MultiNetATLLib.IPublicNetworkConnection = mParent.AOL
-        AoL.RemoveContactFromFolder(mUsername, GroupName)
+        mParent.AOL.RemoveContactFromFolder(mUsername, GroupName)
     End Sub
 
     Public Sub RemoveFromHisContacts() Implements _IMContactInterface.RemoveFromHisContacts
@@ -241,16 +235,14 @@ Friend Class IMAOLContact
     ''' </summary>
     Public Sub SendIsTyping(ByVal IsTyping As Boolean) Implements _IMContactInterface.SendIsTyping
         If IsTyping = True Then
-            Dim AoL As MultiNetATLLib.IPublicNetworkConnection = mParent.AOL
-            AoL.SendTypingToUser(mUsername)
+            mParent.AOL.SendTypingToUser(mUsername)
         End If
     End Sub
 
     Public Sub SendMessage(ByVal Message As String) Implements _IMContactInterface.SendMessage
         ' The cleaned text, not the caller's original, is both sent and logged.
         Message = Types.LimpiarHTML2Send(Message)
-        Dim AoL As MultiNetATLLib.IPublicNetworkConnection = mParent.AOL
-        AoL.SendIMToUser(mUsername, Message)
+        mParent.AOL.SendIMToUser(mUsername, Message)
         mParent.SaveToLog(150, id, mUsername, "Message Sent", Message, 1)
     End Sub
 
@@ -303,8 +295,7 @@ Friend Class IMAOLContact
         Dim MyUrl As String = AudioVideoStuff.GenerarVideoChatUrl(mParent.MyApp, myChatId, hisChatId, mParent.MyApp.iUsername, mUsername, roomName, False)
         Dim HisUrl As String = AudioVideoStuff.GenerarVideoChatUrl(mParent.MyApp, hisChatId, myChatId, mParent.MyApp.iUsername, mUsername, roomName, False)
 
-        Dim AoL As MultiNetATLLib.IPublicNetworkConnection = mParent.AOL
-        AoL.SendIMToUser(mUsername, HisUrl)
+        mParent.AOL.SendIMToUser(mUsername, HisUrl)
         ' The log entry is written only after the send call returns.
         mParent.SaveToLog(150, id, mUsername, "VideoChat", "Video Chat Request Sent", 1)
         Return MyUrl
@@ -330,8 +321,7 @@ Friend Class IMAOLContact
         Dim MyUrl As String = AudioVideoStuff.GenerarVoiceChatUrl(mParent.MyApp, myChatId, hisChatId, mParent.MyApp.iUsername, mUsername, roomName, False)
         Dim HisUrl As String = AudioVideoStuff.GenerarVoiceChatUrl(mParent.MyApp, hisChatId, myChatId, mParent.MyApp.iUsername, mUsername, roomName, False)
 
-        Dim AoL As MultiNetATLLib.IPublicNetworkConnection = mParent.AOL
-        AoL.SendIMToUser(mUsername, HisUrl)
+        mParent.AOL.SendIMToUser(mUsername, HisUrl)
         mParent.SaveToLog(150, id, mUsername, "VoiceChat", "Voice Chat Request Sent", 1)
         Return MyUrl
     End Function
