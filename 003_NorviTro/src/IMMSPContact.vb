@@ -93,14 +93,14 @@ Friend Class IMMSPContact
 
     Public ReadOnly Property FirstName() As String Implements _IMContactInterface.FirstName
         Get
-            Dim vec() As String
+            Dim nameParts() As String
             Try
                 FirstName = ""
                 If realName = "" Then Exit Property
                 ' The split is on single spaces. "Ana Maria Lopez" gives "Ana". A leading space
                 ' gives "".
-                vec = Split(realName, " ")
-                FirstName = vec(0)
+                nameParts = Split(realName, " ")
+                FirstName = nameParts(0)
             Catch ex As Exception
                 NorviTroTraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} {1}", iParent.MyApp.cRef.ToString, ex)
             End Try
@@ -165,15 +165,15 @@ Friend Class IMMSPContact
 
     Public ReadOnly Property LastName() As String Implements _IMContactInterface.LastName
         Get
-            Dim vec() As String
+            Dim nameParts() As String
             Try
                 LastName = ""
                 If Len(realName) = 0 Then Exit Property
-                vec = Split(realName, " ")
+                nameParts = Split(realName, " ")
                 ' Everything after the first space is kept. "Ana Maria Lopez" has length 15, minus
                 ' 3 for "Ana" and 1 for the space, which leaves the 11 characters "Maria Lopez". A
                 ' name with no space gives "".
-                If UBound(vec) > 0 Then LastName = Right(realName, Len(realName) - Len(vec(0)) - 1)
+                If UBound(nameParts) > 0 Then LastName = Right(realName, Len(realName) - Len(nameParts(0)) - 1)
             Catch ex As Exception
                 NorviTroTraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} {1}", iParent.MyApp.cRef.ToString, ex)
             End Try
