@@ -27,11 +27,9 @@ Friend Class IMAOLContact
     ''' </summary>
     Public Sub Authorize(Optional ByRef bAuthorize As Boolean = True) Implements _IMContactInterface.Authorize
         If bAuthorize = True Then
-            Dim AoL As MultiNetATLLib.IPublicNetworkConnection = mParent.AOL
-            AoL.Authorize(mUsername)
+            mParent.AOL.Authorize(mUsername)
         Else
-            Dim AoL As MultiNetATLLib.IPublicNetworkConnection = mParent.AOL
-            AoL.DenyAuthorization(mUsername)
+            mParent.AOL.DenyAuthorization(mUsername)
         End If
     End Sub
 
@@ -43,8 +41,7 @@ Friend Class IMAOLContact
     ''' Adds the username to another group without removing it from its current ones.
     ''' </summary>
     Public Sub CopyToGroup(ByRef GroupName As String) Implements _IMContactInterface.CopyToGroup
-        Dim AoL As MultiNetATLLib.IPublicNetworkConnection = mParent.AOL
-        AoL.AddContact(mUsername, GroupName)
+        mParent.AOL.AddContact(mUsername, GroupName)
     End Sub
 
     Public Property DisplayName() As String Implements _IMContactInterface.DisplayName
@@ -154,8 +151,7 @@ Friend Class IMAOLContact
         If GroupName = "" Then
             GroupName = "Contact List"
         End If
-        Dim AoL As MultiNetATLLib.IPublicNetworkConnection = mParent.AOL
-        AoL.MoveContact(mUsername, szFromGroup, GroupName)
+        mParent.AOL.MoveContact(mUsername, szFromGroup, GroupName)
     End Sub
 
     ''' <summary>
@@ -170,9 +166,8 @@ Friend Class IMAOLContact
             If mParent.MyApp.Unconnected = False Then
                 If mParent.MyApp.iConnectedPolicy.MultiPersonChat Then
                     strMultiChat = AudioVideoStuff.GenerarMultiChatUrl(mParent.MyApp, mParent.MyApp.Username, RoomID)
-                    Dim MyUrl As String = AudioVideoStuff.GenerarMultiChatUrl(mParent.MyApp, mUsername, RoomID)
-                    Dim AoL As MultiNetATLLib.IPublicNetworkConnection = mParent.AOL
-                    AoL.SendIMToUser(mUsername, MyUrl)
+                    Dim sSendUrl As String = AudioVideoStuff.GenerarMultiChatUrl(mParent.MyApp, mUsername, RoomID)
+                    mParent.AOL.SendIMToUser(mUsername, sSendUrl)
                     mParent.SaveToLog(150, id, mUsername, "MultiNetworkChat", "MultiNetwork Chat Request Sent", 1)
                 Else
                     Throw New NotAllowedException("MultiPerson Chat is not allowed in your network")
@@ -220,8 +215,7 @@ Friend Class IMAOLContact
         If GroupName = "" Then
             GroupName = "Contact List"
         End If
-        Dim AoL As MultiNetATLLib.IPublicNetworkConnection = mParent.AOL
-        AoL.RemoveContactFromFolder(mUsername, GroupName)
+        mParent.AOL.RemoveContactFromFolder(mUsername, GroupName)
     End Sub
 
     Public Sub RemoveFromHisContacts() Implements _IMContactInterface.RemoveFromHisContacts
@@ -241,16 +235,14 @@ Friend Class IMAOLContact
     ''' </summary>
     Public Sub SendIsTyping(ByVal IsTyping As Boolean) Implements _IMContactInterface.SendIsTyping
         If IsTyping = True Then
-            Dim AoL As MultiNetATLLib.IPublicNetworkConnection = mParent.AOL
-            AoL.SendTypingToUser(mUsername)
+            mParent.AOL.SendTypingToUser(mUsername)
         End If
     End Sub
 
     Public Sub SendMessage(ByVal Message As String) Implements _IMContactInterface.SendMessage
         ' The cleaned text, not the caller's original, is both sent and logged.
         Message = Types.LimpiarHTML2Send(Message)
-        Dim AoL As MultiNetATLLib.IPublicNetworkConnection = mParent.AOL
-        AoL.SendIMToUser(mUsername, Message)
+        mParent.AOL.SendIMToUser(mUsername, Message)
         mParent.SaveToLog(150, id, mUsername, "Message Sent", Message, 1)
     End Sub
 
@@ -283,11 +275,10 @@ Friend Class IMAOLContact
 
     ''' <summary>
     ''' Guard order: unconnected, then policy. Err.Raise ends the call, so nothing is sent when
-    ''' either check fails. Both URLs come from one NuevoChat call with the two sdp values swapped.
+    ''' either check fails. Both URLs come from one NuevoChat call with the two chat ids swapped.
     ''' The peer's URL is sent and the local one is returned.
     ''' </summary>
     Public Function VideoChat() As String Implements _IMContactInterface.VideoChat
-        Dim sdpLocal As String = ""
         If mParent.MyApp.Unconnected Then
             mParent.MyApp.ErrorInvalidCall()
             Err.Raise(mParent.MyApp.LastError, , mParent.MyApp.LastErrorMsg)
@@ -297,26 +288,23 @@ Friend Class IMAOLContact
             Err.Raise(mParent.MyApp.LastError, , mParent.MyApp.LastErrorMsg)
         End If
 
-        Dim sdp As String = ""
-        Dim sdp2 As String = ""
-        Dim chatIdSender As String = ""
-        AudioVideoStuff.NuevoChat(mParent.MyApp.iUsername, mUsername, sdp, sdp2, chatIdSender)
-        Dim MyUrl As String = AudioVideoStuff.GenerarVideoChatUrl(mParent.MyApp, sdp, sdp2, mParent.MyApp.iUsername, mUsername, chatIdSender, False)
-        sdpLocal = MyUrl
-        Dim HisUrl As String = AudioVideoStuff.GenerarVideoChatUrl(mParent.MyApp, sdp2, sdp, mParent.MyApp.iUsername, mUsername, chatIdSender, False)
+        Dim myChatId As String = ""
+        Dim hisChatId As String = ""
+        Dim roomName As String = ""
+        AudioVideoStuff.NuevoChat(mParent.MyApp.iUsername, mUsername, myChatId, hisChatId, roomName)
+        Dim MyUrl As String = AudioVideoStuff.GenerarVideoChatUrl(mParent.MyApp, myChatId, hisChatId, mParent.MyApp.iUsername, mUsername, roomName, False)
+        Dim HisUrl As String = AudioVideoStuff.GenerarVideoChatUrl(mParent.MyApp, hisChatId, myChatId, mParent.MyApp.iUsername, mUsername, roomName, False)
 
-        Dim AoL As MultiNetATLLib.IPublicNetworkConnection = mParent.AOL
-        AoL.SendIMToUser(mUsername, HisUrl)
+        mParent.AOL.SendIMToUser(mUsername, HisUrl)
         ' The log entry is written only after the send call returns.
         mParent.SaveToLog(150, id, mUsername, "VideoChat", "Video Chat Request Sent", 1)
-        Return sdpLocal
+        Return MyUrl
     End Function
 
     ''' <summary>
     ''' Same flow as VideoChat, built with voice-chat URLs.
     ''' </summary>
     Public Function VoiceChat() As String Implements _IMContactInterface.VoiceChat
-        Dim sdpLocal As String = ""
         If mParent.MyApp.Unconnected Then
             mParent.MyApp.ErrorInvalidCall()
             Err.Raise(mParent.MyApp.LastError, , mParent.MyApp.LastErrorMsg)
@@ -326,18 +314,16 @@ Friend Class IMAOLContact
             Err.Raise(mParent.MyApp.LastError, , mParent.MyApp.LastErrorMsg)
         End If
 
-        Dim sdp As String = ""
-        Dim sdp2 As String = ""
-        Dim chatIdSender As String = ""
-        AudioVideoStuff.NuevoChat(mParent.MyApp.iUsername, mUsername, sdp, sdp2, chatIdSender)
-        Dim MyUrl As String = AudioVideoStuff.GenerarVoiceChatUrl(mParent.MyApp, sdp, sdp2, mParent.MyApp.iUsername, mUsername, chatIdSender, False)
-        sdpLocal = MyUrl
-        Dim HisUrl As String = AudioVideoStuff.GenerarVoiceChatUrl(mParent.MyApp, sdp2, sdp, mParent.MyApp.iUsername, mUsername, chatIdSender, False)
+        Dim myChatId As String = ""
+        Dim hisChatId As String = ""
+        Dim roomName As String = ""
+        AudioVideoStuff.NuevoChat(mParent.MyApp.iUsername, mUsername, myChatId, hisChatId, roomName)
+        Dim MyUrl As String = AudioVideoStuff.GenerarVoiceChatUrl(mParent.MyApp, myChatId, hisChatId, mParent.MyApp.iUsername, mUsername, roomName, False)
+        Dim HisUrl As String = AudioVideoStuff.GenerarVoiceChatUrl(mParent.MyApp, hisChatId, myChatId, mParent.MyApp.iUsername, mUsername, roomName, False)
 
-        Dim AoL As MultiNetATLLib.IPublicNetworkConnection = mParent.AOL
-        AoL.SendIMToUser(mUsername, HisUrl)
+        mParent.AOL.SendIMToUser(mUsername, HisUrl)
         mParent.SaveToLog(150, id, mUsername, "VoiceChat", "Voice Chat Request Sent", 1)
-        Return sdpLocal
+        Return MyUrl
     End Function
 
 #Region " Friend"

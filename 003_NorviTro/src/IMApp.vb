@@ -1452,7 +1452,7 @@ Public Class IMApp
                 iAllGroups.Remove(grp.id)
             End If
         End If
-        Dim FR As New FolderRemover2(Me)
+        Dim FR As New FolderRemover(Me)
         FR.group = grp
         FR.RemoveGroup(grp, iIntegrationManager)
         FR = Nothing

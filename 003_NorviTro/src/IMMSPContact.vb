@@ -93,14 +93,14 @@ Friend Class IMMSPContact
 
     Public ReadOnly Property FirstName() As String Implements _IMContactInterface.FirstName
         Get
-            Dim vec() As String
+            Dim nameParts() As String
             Try
                 FirstName = ""
                 If realName = "" Then Exit Property
                 ' The split is on single spaces. "Ana Maria Lopez" gives "Ana". A leading space
                 ' gives "".
-                vec = Split(realName, " ")
-                FirstName = vec(0)
+                nameParts = Split(realName, " ")
+                FirstName = nameParts(0)
             Catch ex As Exception
                 NorviTroTraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} {1}", iParent.MyApp.cRef.ToString, ex)
             End Try
@@ -165,15 +165,15 @@ Friend Class IMMSPContact
 
     Public ReadOnly Property LastName() As String Implements _IMContactInterface.LastName
         Get
-            Dim vec() As String
+            Dim nameParts() As String
             Try
                 LastName = ""
                 If Len(realName) = 0 Then Exit Property
-                vec = Split(realName, " ")
+                nameParts = Split(realName, " ")
                 ' Everything after the first space is kept. "Ana Maria Lopez" has length 15, minus
                 ' 3 for "Ana" and 1 for the space, which leaves the 11 characters "Maria Lopez". A
                 ' name with no space gives "".
-                If UBound(vec) > 0 Then LastName = Right(realName, Len(realName) - Len(vec(0)) - 1)
+                If UBound(nameParts) > 0 Then LastName = Right(realName, Len(realName) - Len(nameParts(0)) - 1)
             Catch ex As Exception
                 NorviTroTraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} {1}", iParent.MyApp.cRef.ToString, ex)
             End Try
@@ -414,7 +414,7 @@ End Function
     End Sub
 
     Private Function IMContactInterface_VideoChat() As String Implements _IMContactInterface.VideoChat
-        Dim cad As String, cad2 As String, cad3 As String
+        Dim myChatId As String, hisChatId As String, roomName As String
         Dim myUrl As String
         Dim yourUrl As String
         Try
@@ -444,19 +444,19 @@ End Function
             ' The contact is added to all contacts before the chat is created.
             IMContactInterface_AddToAllContacts()
 
-            cad2 = ""
-            cad = ""
-            cad3 = ""
-            NuevoChat(iParent.m_szYHOUserName, iUsername, cad, cad2, cad3)
+            hisChatId = ""
+            myChatId = ""
+            roomName = ""
+            NuevoChat(iParent.m_szYHOUserName, iUsername, myChatId, hisChatId, roomName)
 
-            myUrl = GenerarVideoChatUrl(iParent.MyApp, cad, cad2, iParent.m_szYHOUserName, iUsername, cad3)
+            myUrl = GenerarVideoChatUrl(iParent.MyApp, myChatId, hisChatId, iParent.m_szYHOUserName, iUsername, roomName)
 
             IMContactInterface_VideoChat = myUrl
 
-            ' The contact's URL uses the same inputs as myUrl with cad and cad2 swapped, so each
+            ' The contact's URL uses the same inputs as myUrl with the two chat ids swapped, so each
             ' side gets its own view of the session. Only myUrl is returned to the caller, and
             ' yourUrl goes to the contact as a message.
-            yourUrl = GenerarVideoChatUrl(iParent.MyApp, cad2, cad, iParent.m_szYHOUserName, iUsername, cad3)
+            yourUrl = GenerarVideoChatUrl(iParent.MyApp, hisChatId, myChatId, iParent.m_szYHOUserName, iUsername, roomName)
 
             Me.SendMessage(yourUrl)
 
@@ -468,7 +468,7 @@ End Function
     End Function
 
     Private Function IMContactInterface_VoiceChat() As String Implements _IMContactInterface.VoiceChat
-        Dim cad As String, cad2 As String, cad3 As String
+        Dim myChatId As String, hisChatId As String, roomName As String
         Dim myUrl As String
         Dim yourUrl As String
         Try
@@ -491,18 +491,18 @@ End Function
 
             IMContactInterface_AddToAllContacts()
 
-            cad2 = ""
-            cad = ""
-            cad3 = ""
+            hisChatId = ""
+            myChatId = ""
+            roomName = ""
 
-            NuevoChat(iParent.m_szYHOUserName, iUsername, cad, cad2, cad3)
+            NuevoChat(iParent.m_szYHOUserName, iUsername, myChatId, hisChatId, roomName)
 
-            myUrl = GenerarVoiceChatUrl(iParent.MyApp, cad, cad2, iParent.m_szYHOUserName, iUsername, cad3)
+            myUrl = GenerarVoiceChatUrl(iParent.MyApp, myChatId, hisChatId, iParent.m_szYHOUserName, iUsername, roomName)
 
             IMContactInterface_VoiceChat = myUrl
 
-            ' The same swap as in VideoChat: cad2 and cad change places for the contact's URL.
-            yourUrl = GenerarVoiceChatUrl(iParent.MyApp, cad2, cad, iParent.m_szYHOUserName, iUsername, cad3)
+            ' The same swap as in VideoChat: the two chat ids change places for the contact's URL.
+            yourUrl = GenerarVoiceChatUrl(iParent.MyApp, hisChatId, myChatId, iParent.m_szYHOUserName, iUsername, roomName)
 
             Me.SendMessage(yourUrl)
 
