@@ -14,18 +14,18 @@ namespace SolmeVik {
     /// </summary>
     class C2SConnection : IConnection {
         enum Estados { RecibiendoCabezal, RecibiendoDatos, RecibiendoPuertoUDP, Apagando, Reconectando }
-        private Connection.Connected a;
+        private Connection.Connected onConnected;
         /// <summary>
         /// Accessors are synchronized so handlers can be attached from any thread while callbacks
         /// run on pool threads.
         /// </summary>
-        public event Connection.Connected evConnected { [MethodImpl(MethodImplOptions.Synchronized)] add { a += value; } [MethodImpl(MethodImplOptions.Synchronized)] remove { a -= value; } }
-        private Connection.ConnectionFailed c;
-        public event Connection.ConnectionFailed evConnectionFailed { [MethodImpl(MethodImplOptions.Synchronized)] add { c += value; } [MethodImpl(MethodImplOptions.Synchronized)] remove { c -= value; } }
-        private Connection.ConnectionLost f;
-        public event Connection.ConnectionLost evConnectionLost { [MethodImpl(MethodImplOptions.Synchronized)] add { f += value; } [MethodImpl(MethodImplOptions.Synchronized)] remove { f -= value; } }
-        private Connection.PacketReceived g;
-        public event Connection.PacketReceived evPacketReceived { [MethodImpl(MethodImplOptions.Synchronized)] add { g += value; } [MethodImpl(MethodImplOptions.Synchronized)] remove { g -= value; } }
+        public event Connection.Connected evConnected { [MethodImpl(MethodImplOptions.Synchronized)] add { onConnected += value; } [MethodImpl(MethodImplOptions.Synchronized)] remove { onConnected -= value; } }
+        private Connection.ConnectionFailed onConnectionFailed;
+        public event Connection.ConnectionFailed evConnectionFailed { [MethodImpl(MethodImplOptions.Synchronized)] add { onConnectionFailed += value; } [MethodImpl(MethodImplOptions.Synchronized)] remove { onConnectionFailed -= value; } }
+        private Connection.ConnectionLost onConnectionLost;
+        public event Connection.ConnectionLost evConnectionLost { [MethodImpl(MethodImplOptions.Synchronized)] add { onConnectionLost += value; } [MethodImpl(MethodImplOptions.Synchronized)] remove { onConnectionLost -= value; } }
+        private Connection.PacketReceived onPacketReceived;
+        public event Connection.PacketReceived evPacketReceived { [MethodImpl(MethodImplOptions.Synchronized)] add { onPacketReceived += value; } [MethodImpl(MethodImplOptions.Synchronized)] remove { onPacketReceived -= value; } }
         private Socket s;
         private byte[] recBuf;
         private int forRead;
@@ -124,7 +124,7 @@ namespace SolmeVik {
                             // evConnectionLost.
                             tmrReconexion.Enabled = false;
                             // Throws if no handler is subscribed to evConnectionLost.
-                            f();
+                            onConnectionLost();
                         }
                     }
                 }
@@ -209,7 +209,7 @@ namespace SolmeVik {
                             // The 4-byte reply carries the UDP port in its bytes 2 and 3.
                             udpServerPort = (ushort)p.getInt(2);
                             // Throws if evConnected has no handler.
-                            a(udpServerPort);
+                            onConnected(udpServerPort);
                             timACK = new Timer(mandarKA, null, 30000, 30000);
 
                             estado = Estados.RecibiendoCabezal;
@@ -286,7 +286,7 @@ namespace SolmeVik {
                             // The handler may call disconnect, or shutDown(true) on a packet out of
                             // sequence; the state is rechecked afterwards so no new receive is
                             // issued on a closed socket.
-                            g(recBuf);
+                            onPacketReceived(recBuf);
 
                             if (estado != Estados.Apagando && estado != Estados.Reconectando) {
 
@@ -313,7 +313,7 @@ namespace SolmeVik {
                 s.EndConnect(ia);
             } catch (Exception e) {
                 AuxUtils.TENet2TraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} Error connecting to bellevan server {1}", cRef, e);
-                c();
+                onConnectionFailed();
                 shutDown(false);
                 return;
             }
@@ -332,7 +332,7 @@ namespace SolmeVik {
                     s.BeginSend(data, 0, 3, SocketFlags.None, new AsyncCallback(finSend), null);
                 } catch (Exception e) {
                     AuxUtils.TENet2TraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} Error sending first packet bellevan server {1}", cRef, e);
-                    c();
+                    onConnectionFailed();
                     shutDown(false);
                     return;
                 }
@@ -345,7 +345,7 @@ namespace SolmeVik {
                     s.BeginReceive(recBuf, 0, forRead, SocketFlags.None, new AsyncCallback(finReceive), null);
                 } catch (Exception e) {
                     AuxUtils.TENet2TraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} Error receiving data {1}", cRef, e);
-                    c();
+                    onConnectionFailed();
                     shutDown(false);
                     return;
                 }
@@ -399,7 +399,7 @@ namespace SolmeVik {
                 s.BeginConnect(address, port, new AsyncCallback(finConectar), null);
             } catch (Exception e) {
                 AuxUtils.TENet2TraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} Error connecting to bellevan server {1}", cRef, e);
-                c();
+                onConnectionFailed();
                 shutDown(false);
                 return;
             }
