@@ -26,7 +26,7 @@ namespace SolmeVik {
         public event Connection.ConnectionLost evConnectionLost { [MethodImpl(MethodImplOptions.Synchronized)] add { onConnectionLost += value; } [MethodImpl(MethodImplOptions.Synchronized)] remove { onConnectionLost -= value; } }
         private Connection.PacketReceived onPacketReceived;
         public event Connection.PacketReceived evPacketReceived { [MethodImpl(MethodImplOptions.Synchronized)] add { onPacketReceived += value; } [MethodImpl(MethodImplOptions.Synchronized)] remove { onPacketReceived -= value; } }
-        private Socket s;
+        private Socket socket;
         private byte[] recBuf;
         private int forRead;
         private object SyncEstado = new object();
@@ -93,14 +93,14 @@ namespace SolmeVik {
                     }
 
                     try {
-                        s.Shutdown(SocketShutdown.Both);
+                        socket.Shutdown(SocketShutdown.Both);
                     } catch (Exception e) {
                         AuxUtils.TENet2TraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} Exception in socket shutdown {1}", cRef, e);
                     }
 
 
                     try {
-                        s.Close();
+                        socket.Close();
                     } catch (Exception e) {
                         AuxUtils.TENet2TraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} Exception in socket close {1}", cRef, e);
                     }
@@ -140,7 +140,7 @@ namespace SolmeVik {
             data[1] = 0xff;
 
             try {
-                s.BeginSend(data, 0, 2, SocketFlags.None, new AsyncCallback(finSend), null);
+                socket.BeginSend(data, 0, 2, SocketFlags.None, new AsyncCallback(finSend), null);
             } catch (Exception e) {
                 AuxUtils.TENet2TraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} Error sending KA to bellevan server {1}", cRef, e);
                 shutDown(true);
@@ -161,7 +161,7 @@ namespace SolmeVik {
 
                 }
 
-                s.BeginSend(data, 0, data.Length, SocketFlags.None, new AsyncCallback(finSend), null);
+                socket.BeginSend(data, 0, data.Length, SocketFlags.None, new AsyncCallback(finSend), null);
             }
         }
 
@@ -172,7 +172,7 @@ namespace SolmeVik {
                 // After shutDown the socket is closed, so a pending callback must not call
                 // EndReceive on it: in Apagando, or in Reconectando while the reconnect waits.
                 if (estado != Estados.Apagando && !(estado == Estados.Reconectando && tmrReconexion.Enabled))
-                    length = s.EndReceive(ia);
+                    length = socket.EndReceive(ia);
                 else
                     return;
             } catch (Exception e) {
@@ -194,7 +194,7 @@ namespace SolmeVik {
                 if (forRead > 0) {
 
                     try {
-                        s.BeginReceive(recBuf, recBuf.Length - forRead, forRead, SocketFlags.None,
+                        socket.BeginReceive(recBuf, recBuf.Length - forRead, forRead, SocketFlags.None,
                                        new AsyncCallback(finReceive), null);
                     } catch (Exception e) {
                         AuxUtils.TENet2TraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} Error receiving data {1}", cRef, e);
@@ -216,7 +216,7 @@ namespace SolmeVik {
                             forRead = 2;
                             recBuf = new byte[forRead];
                             try {
-                                s.BeginReceive(recBuf, 0, forRead, SocketFlags.None,
+                                socket.BeginReceive(recBuf, 0, forRead, SocketFlags.None,
                                                new AsyncCallback(finReceive), null);
                             } catch (Exception e) {
                                 AuxUtils.TENet2TraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} Error receiving data {1}", cRef, e);
@@ -250,7 +250,7 @@ namespace SolmeVik {
                             timACK = new Timer(mandarKA, null, 30000, 30000);
 
                             try {
-                                s.BeginReceive(recBuf, 0, forRead, SocketFlags.None,
+                                socket.BeginReceive(recBuf, 0, forRead, SocketFlags.None,
                                                new AsyncCallback(finReceive), null);
                             } catch (Exception e) {
                                 AuxUtils.TENet2TraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} Error receiving data {1}", cRef, e);
@@ -274,7 +274,7 @@ namespace SolmeVik {
                             estado = Estados.RecibiendoDatos;
                             recBuf = new byte[forRead];
                             try {
-                                s.BeginReceive(recBuf, 0, forRead, SocketFlags.None,
+                                socket.BeginReceive(recBuf, 0, forRead, SocketFlags.None,
                                                new AsyncCallback(finReceive), null);
                             } catch (Exception e) {
                                 AuxUtils.TENet2TraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} Error receiving data {1}", cRef, e);
@@ -294,7 +294,7 @@ namespace SolmeVik {
                                 forRead = 2;
                                 recBuf = new byte[forRead];
                                 try {
-                                    s.BeginReceive(recBuf, 0, forRead, SocketFlags.None,
+                                    socket.BeginReceive(recBuf, 0, forRead, SocketFlags.None,
                                                    new AsyncCallback(finReceive), null);
                                 } catch (Exception e) {
                                     AuxUtils.TENet2TraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} Error receiving data {1}", cRef, e);
@@ -310,7 +310,7 @@ namespace SolmeVik {
 
         private void finConectar(IAsyncResult ia) {
             try {
-                s.EndConnect(ia);
+                socket.EndConnect(ia);
             } catch (Exception e) {
                 AuxUtils.TENet2TraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} Error connecting to bellevan server {1}", cRef, e);
                 onConnectionFailed();
@@ -329,7 +329,7 @@ namespace SolmeVik {
                 p.addInt(1);
                 p.addByte(0);
                 try {
-                    s.BeginSend(data, 0, 3, SocketFlags.None, new AsyncCallback(finSend), null);
+                    socket.BeginSend(data, 0, 3, SocketFlags.None, new AsyncCallback(finSend), null);
                 } catch (Exception e) {
                     AuxUtils.TENet2TraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} Error sending first packet bellevan server {1}", cRef, e);
                     onConnectionFailed();
@@ -342,7 +342,7 @@ namespace SolmeVik {
                 estado = Estados.RecibiendoPuertoUDP;
 
                 try {
-                    s.BeginReceive(recBuf, 0, forRead, SocketFlags.None, new AsyncCallback(finReceive), null);
+                    socket.BeginReceive(recBuf, 0, forRead, SocketFlags.None, new AsyncCallback(finReceive), null);
                 } catch (Exception e) {
                     AuxUtils.TENet2TraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} Error receiving data {1}", cRef, e);
                     onConnectionFailed();
@@ -367,7 +367,7 @@ namespace SolmeVik {
 
 
                 try {
-                    s.BeginSend(reconnectData, 0, reconnectData.Length, SocketFlags.None, new AsyncCallback(finSend), null);
+                    socket.BeginSend(reconnectData, 0, reconnectData.Length, SocketFlags.None, new AsyncCallback(finSend), null);
                 } catch (Exception e) {
                     AuxUtils.TENet2TraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} Error sending reconnection packet {1}", cRef, e);
                     shutDown(true);
@@ -376,7 +376,7 @@ namespace SolmeVik {
                 try {
                     recBuf = new byte[3];
                     forRead = 3;
-                    s.BeginReceive(recBuf, 0, 3, SocketFlags.None, new AsyncCallback(finReceive), null);
+                    socket.BeginReceive(recBuf, 0, 3, SocketFlags.None, new AsyncCallback(finReceive), null);
                 } catch (Exception e) {
                     AuxUtils.TENet2TraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} Error trying to reconnect {1}", cRef, e);
                     shutDown(true);
@@ -393,10 +393,10 @@ namespace SolmeVik {
             ThePort = port;
             TheAddress = address;
             
-            s = new Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp);
+            socket = new Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp);
             try {
                 serverAddress = AuxUtils.ResolveIP(address);
-                s.BeginConnect(address, port, new AsyncCallback(finConectar), null);
+                socket.BeginConnect(address, port, new AsyncCallback(finConectar), null);
             } catch (Exception e) {
                 AuxUtils.TENet2TraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} Error connecting to bellevan server {1}", cRef, e);
                 onConnectionFailed();
@@ -413,7 +413,7 @@ namespace SolmeVik {
 
         private void finSend(IAsyncResult ia) {
             try {
-                s.EndSend(ia);
+                socket.EndSend(ia);
             } catch (Exception) {
                 shutDown(true);
                 return;
@@ -438,7 +438,7 @@ namespace SolmeVik {
                     try {
                         // Sent at once: under Mono a BeginSend still queued when disconnect closes the
                         // socket is dropped, and the logout's last packet was lost that way.
-                        s.Send(sendData, 0, sendData.Length, SocketFlags.None);
+                        socket.Send(sendData, 0, sendData.Length, SocketFlags.None);
                     } catch (Exception e) {
                         AuxUtils.TENet2TraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} Error sending data to bellevan server {1}", cRef, e);
                         shutDown(true);
