@@ -318,9 +318,9 @@ namespace SolmeVik
 		private void conexion_evConnected( ushort udpPort )
 		{
 			int packetLen;
-			byte[] packet, cmd;
-			PacketUtil pu, pucmd;
-			byte[] encrPass;
+			byte[] credenciales, cmd;
+			PacketUtil pu, pucred;
+			byte[] paddedRegData;
 			if ( !( estado == Estados.Connecting || estado == Estados.RegisteringAndConnecting ) )
 			{
 				AuxUtils.TENet2TraceSource.TraceEvent( System.Diagnostics.TraceEventType.Error, 0,
@@ -349,26 +349,26 @@ namespace SolmeVik
 			packetLen = 2 + user.Length + 1 + password.Length + 1;
 			if ( packetLen % 8 > 0 ) packetLen = ( packetLen / 8 + 1 ) * 8;
 			cmd = new byte[10241];
-			packet = new byte[packetLen];
+			credenciales = new byte[packetLen];
 			pu = new PacketUtil( cmd );
-			pucmd = new PacketUtil( packet );
+			pucred = new PacketUtil( credenciales );
 
-			pucmd.addInt( ( short ) udpPort );
-			pucmd.addString( user );
-			pucmd.addString( password );
+			pucred.addInt( ( short ) udpPort );
+			pucred.addString( user );
+			pucred.addString( password );
 
 			pu.addLong( appVersion );
 			pu.addBA( clavePublica );
-			pu.addBA( encriptar( packet ) );
+			pu.addBA( encriptar( credenciales ) );
 			pu.addLong( appID );
 			pu.addLong( appLang );
 			pu.addString( appHD );
 
 			packetLen = regData.Length;
 			if ( packetLen % 8 > 0 ) packetLen = ( packetLen / 8 + 1 ) * 8;
-			encrPass = new byte[packetLen];
-			regData.CopyTo( encrPass, 0 );
-			pu.addBA( encriptar( encrPass ) );
+			paddedRegData = new byte[packetLen];
+			regData.CopyTo( paddedRegData, 0 );
+			pu.addBA( encriptar( paddedRegData ) );
 
 			Array.Resize<byte>( ref cmd, pu.getCursor( ) );
 			estado = Estados.Login;
