@@ -98,9 +98,8 @@ namespace SolmeVik
 
         private void DatosRecibidos(string datos)
         {
-            Array arrayPaquete = new byte[datos.Length];
-            arrayPaquete = Convert.FromBase64String(datos);
-            PacketUtil pu = new PacketUtil((byte[])arrayPaquete);
+            byte[] arrayPaquete = Convert.FromBase64String(datos);
+            PacketUtil pu = new PacketUtil(arrayPaquete);
 
             switch (this.estado)
             {
@@ -142,18 +141,18 @@ namespace SolmeVik
                         break;
                     case 100:
                         byte cant = pu.getByte( );
-                        short len = (short)pu.getInt( );
+                        short len = pu.getInt( );
                         this.timerSendHttp.Interval = 20000;
                         for( int i = 0; i < len; i++ )
 				        {
-					        short cl = ( short )pu.getInt();
+					        short cl = pu.getInt();
 					        if ( cl < 0 || pu.getCursor( ) + cl > arrayPaquete.Length )
 					        {
 					            AuxUtils.TENet2TraceSource.TraceEvent(System.Diagnostics.TraceEventType.Error, 0,
 					                "Ref: {0} Invalid packet length {1}", cref, cl);
 					            break;
 					        }
-					        onPacketReceived(pu.getBA((int)cl));
+					        onPacketReceived(pu.getBA(cl));
 				        }
                         break;
                 }
@@ -282,7 +281,7 @@ namespace SolmeVik
 
                 // Create HttpWebRequest
                 System.Net.HttpWebRequest myRequest = InicializarRequest(url);
-                myRequest.ContentLength = (int)data.Length;
+                myRequest.ContentLength = data.Length;
 
                 // Add the encoded content to the stream
                 System.IO.Stream newStream = myRequest.GetRequestStream();
