@@ -352,11 +352,11 @@ namespace SolmeVik {
             } else {
 
                 byte[] myUDP = new byte[2];
-                PacketUtil uu = new PacketUtil(myUDP);
+                PacketUtil pUdp = new PacketUtil(myUDP);
 
                 // The UDP port learned at first connect is sent back so the server can resume the
                 // same session.
-                uu.addInt((short)udpServerPort);
+                pUdp.addInt((short)udpServerPort);
 
                 // Length 3, command 0x19, then the two port bytes: 5 bytes in total.
                 byte[] reconnectData = new byte[5];

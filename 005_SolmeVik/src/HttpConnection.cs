@@ -245,8 +245,8 @@ namespace SolmeVik
             {
                 System.Net.WebResponse response = request.EndGetResponse(asynchronousResult);
                 //Get the Stream object from the response.
-                System.IO.Stream tmp = response.GetResponseStream();
-                System.IO.StreamReader reader = new System.IO.StreamReader(tmp);
+                System.IO.Stream responseStream = response.GetResponseStream();
+                System.IO.StreamReader reader = new System.IO.StreamReader(responseStream);
                 datos = reader.ReadToEnd();
                 // Closed before DatosRecibidos, which may post the next request: an open response
                 // holds one of the two connections allowed per server, and the third post then hangs.
