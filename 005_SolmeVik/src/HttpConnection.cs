@@ -28,7 +28,7 @@ namespace SolmeVik
 
         private System.Timers.Timer timerSendHttp;
 
-        private byte didIt;
+        private byte tipoRespuesta;
         private int idSesion;
         private short udpPort;
 
@@ -105,11 +105,11 @@ namespace SolmeVik
             {
             case Estados.Login:
                 
-                didIt = pu.getByte();
+                tipoRespuesta = pu.getByte();
                 idSesion = pu.getLong();
                 udpPort = pu.getInt();
 
-                if (didIt == 1)
+                if (tipoRespuesta == 1)
                 {
                     this.estado = Estados.HandShaking;
                     onConnected((ushort)udpPort);
@@ -121,7 +121,7 @@ namespace SolmeVik
                 break;
             case Estados.HandShaking:
 
-                didIt = pu.getByte();
+                tipoRespuesta = pu.getByte();
                 byte[] comando = new byte[4];
                 pu = new PacketUtil(comando);
                 pu.addLong(this.idSesion);
@@ -129,8 +129,8 @@ namespace SolmeVik
                 EnviarPaquete(2, comando);
                 break;
             case Estados.Conectado:
-                didIt = pu.getByte();
-                switch ( didIt )
+                tipoRespuesta = pu.getByte();
+                switch ( tipoRespuesta )
                 {
                     case 0:
                         disconnect( );
