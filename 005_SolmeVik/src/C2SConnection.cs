@@ -14,19 +14,19 @@ namespace SolmeVik {
     /// </summary>
     class C2SConnection : IConnection {
         enum Estados { RecibiendoCabezal, RecibiendoDatos, RecibiendoPuertoUDP, Apagando, Reconectando }
-        private Connection.Connected a;
+        private Connection.Connected onConnected;
         /// <summary>
         /// Accessors are synchronized so handlers can be attached from any thread while callbacks
         /// run on pool threads.
         /// </summary>
-        public event Connection.Connected evConnected { [MethodImpl(MethodImplOptions.Synchronized)] add { a += value; } [MethodImpl(MethodImplOptions.Synchronized)] remove { a -= value; } }
-        private Connection.ConnectionFailed c;
-        public event Connection.ConnectionFailed evConnectionFailed { [MethodImpl(MethodImplOptions.Synchronized)] add { c += value; } [MethodImpl(MethodImplOptions.Synchronized)] remove { c -= value; } }
-        private Connection.ConnectionLost f;
-        public event Connection.ConnectionLost evConnectionLost { [MethodImpl(MethodImplOptions.Synchronized)] add { f += value; } [MethodImpl(MethodImplOptions.Synchronized)] remove { f -= value; } }
-        private Connection.PacketReceived g;
-        public event Connection.PacketReceived evPacketReceived { [MethodImpl(MethodImplOptions.Synchronized)] add { g += value; } [MethodImpl(MethodImplOptions.Synchronized)] remove { g -= value; } }
-        private Socket s;
+        public event Connection.Connected evConnected { [MethodImpl(MethodImplOptions.Synchronized)] add { onConnected += value; } [MethodImpl(MethodImplOptions.Synchronized)] remove { onConnected -= value; } }
+        private Connection.ConnectionFailed onConnectionFailed;
+        public event Connection.ConnectionFailed evConnectionFailed { [MethodImpl(MethodImplOptions.Synchronized)] add { onConnectionFailed += value; } [MethodImpl(MethodImplOptions.Synchronized)] remove { onConnectionFailed -= value; } }
+        private Connection.ConnectionLost onConnectionLost;
+        public event Connection.ConnectionLost evConnectionLost { [MethodImpl(MethodImplOptions.Synchronized)] add { onConnectionLost += value; } [MethodImpl(MethodImplOptions.Synchronized)] remove { onConnectionLost -= value; } }
+        private Connection.PacketReceived onPacketReceived;
+        public event Connection.PacketReceived evPacketReceived { [MethodImpl(MethodImplOptions.Synchronized)] add { onPacketReceived += value; } [MethodImpl(MethodImplOptions.Synchronized)] remove { onPacketReceived -= value; } }
+        private Socket socket;
         private byte[] recBuf;
         private int forRead;
         private object SyncEstado = new object();
@@ -93,14 +93,14 @@ namespace SolmeVik {
                     }
 
                     try {
-                        s.Shutdown(SocketShutdown.Both);
+                        socket.Shutdown(SocketShutdown.Both);
                     } catch (Exception e) {
                         AuxUtils.TENet2TraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} Exception in socket shutdown {1}", cRef, e);
                     }
 
 
                     try {
-                        s.Close();
+                        socket.Close();
                     } catch (Exception e) {
                         AuxUtils.TENet2TraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} Exception in socket close {1}", cRef, e);
                     }
@@ -124,7 +124,7 @@ namespace SolmeVik {
                             // evConnectionLost.
                             tmrReconexion.Enabled = false;
                             // Throws if no handler is subscribed to evConnectionLost.
-                            f();
+                            onConnectionLost();
                         }
                     }
                 }
@@ -140,7 +140,7 @@ namespace SolmeVik {
             data[1] = 0xff;
 
             try {
-                s.BeginSend(data, 0, 2, SocketFlags.None, new AsyncCallback(finSend), null);
+                socket.BeginSend(data, 0, 2, SocketFlags.None, new AsyncCallback(finSend), null);
             } catch (Exception e) {
                 AuxUtils.TENet2TraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} Error sending KA to bellevan server {1}", cRef, e);
                 shutDown(true);
@@ -161,7 +161,7 @@ namespace SolmeVik {
 
                 }
 
-                s.BeginSend(data, 0, data.Length, SocketFlags.None, new AsyncCallback(finSend), null);
+                socket.BeginSend(data, 0, data.Length, SocketFlags.None, new AsyncCallback(finSend), null);
             }
         }
 
@@ -172,7 +172,7 @@ namespace SolmeVik {
                 // After shutDown the socket is closed, so a pending callback must not call
                 // EndReceive on it: in Apagando, or in Reconectando while the reconnect waits.
                 if (estado != Estados.Apagando && !(estado == Estados.Reconectando && tmrReconexion.Enabled))
-                    length = s.EndReceive(ia);
+                    length = socket.EndReceive(ia);
                 else
                     return;
             } catch (Exception e) {
@@ -194,7 +194,7 @@ namespace SolmeVik {
                 if (forRead > 0) {
 
                     try {
-                        s.BeginReceive(recBuf, recBuf.Length - forRead, forRead, SocketFlags.None,
+                        socket.BeginReceive(recBuf, recBuf.Length - forRead, forRead, SocketFlags.None,
                                        new AsyncCallback(finReceive), null);
                     } catch (Exception e) {
                         AuxUtils.TENet2TraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} Error receiving data {1}", cRef, e);
@@ -209,14 +209,14 @@ namespace SolmeVik {
                             // The 4-byte reply carries the UDP port in its bytes 2 and 3.
                             udpServerPort = (ushort)p.getInt(2);
                             // Throws if evConnected has no handler.
-                            a(udpServerPort);
+                            onConnected(udpServerPort);
                             timACK = new Timer(mandarKA, null, 30000, 30000);
 
                             estado = Estados.RecibiendoCabezal;
                             forRead = 2;
                             recBuf = new byte[forRead];
                             try {
-                                s.BeginReceive(recBuf, 0, forRead, SocketFlags.None,
+                                socket.BeginReceive(recBuf, 0, forRead, SocketFlags.None,
                                                new AsyncCallback(finReceive), null);
                             } catch (Exception e) {
                                 AuxUtils.TENet2TraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} Error receiving data {1}", cRef, e);
@@ -250,7 +250,7 @@ namespace SolmeVik {
                             timACK = new Timer(mandarKA, null, 30000, 30000);
 
                             try {
-                                s.BeginReceive(recBuf, 0, forRead, SocketFlags.None,
+                                socket.BeginReceive(recBuf, 0, forRead, SocketFlags.None,
                                                new AsyncCallback(finReceive), null);
                             } catch (Exception e) {
                                 AuxUtils.TENet2TraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} Error receiving data {1}", cRef, e);
@@ -274,7 +274,7 @@ namespace SolmeVik {
                             estado = Estados.RecibiendoDatos;
                             recBuf = new byte[forRead];
                             try {
-                                s.BeginReceive(recBuf, 0, forRead, SocketFlags.None,
+                                socket.BeginReceive(recBuf, 0, forRead, SocketFlags.None,
                                                new AsyncCallback(finReceive), null);
                             } catch (Exception e) {
                                 AuxUtils.TENet2TraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} Error receiving data {1}", cRef, e);
@@ -286,7 +286,7 @@ namespace SolmeVik {
                             // The handler may call disconnect, or shutDown(true) on a packet out of
                             // sequence; the state is rechecked afterwards so no new receive is
                             // issued on a closed socket.
-                            g(recBuf);
+                            onPacketReceived(recBuf);
 
                             if (estado != Estados.Apagando && estado != Estados.Reconectando) {
 
@@ -294,7 +294,7 @@ namespace SolmeVik {
                                 forRead = 2;
                                 recBuf = new byte[forRead];
                                 try {
-                                    s.BeginReceive(recBuf, 0, forRead, SocketFlags.None,
+                                    socket.BeginReceive(recBuf, 0, forRead, SocketFlags.None,
                                                    new AsyncCallback(finReceive), null);
                                 } catch (Exception e) {
                                     AuxUtils.TENet2TraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} Error receiving data {1}", cRef, e);
@@ -310,10 +310,10 @@ namespace SolmeVik {
 
         private void finConectar(IAsyncResult ia) {
             try {
-                s.EndConnect(ia);
+                socket.EndConnect(ia);
             } catch (Exception e) {
                 AuxUtils.TENet2TraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} Error connecting to bellevan server {1}", cRef, e);
-                c();
+                onConnectionFailed();
                 shutDown(false);
                 return;
             }
@@ -329,10 +329,10 @@ namespace SolmeVik {
                 p.addInt(1);
                 p.addByte(0);
                 try {
-                    s.BeginSend(data, 0, 3, SocketFlags.None, new AsyncCallback(finSend), null);
+                    socket.BeginSend(data, 0, 3, SocketFlags.None, new AsyncCallback(finSend), null);
                 } catch (Exception e) {
                     AuxUtils.TENet2TraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} Error sending first packet bellevan server {1}", cRef, e);
-                    c();
+                    onConnectionFailed();
                     shutDown(false);
                     return;
                 }
@@ -342,21 +342,21 @@ namespace SolmeVik {
                 estado = Estados.RecibiendoPuertoUDP;
 
                 try {
-                    s.BeginReceive(recBuf, 0, forRead, SocketFlags.None, new AsyncCallback(finReceive), null);
+                    socket.BeginReceive(recBuf, 0, forRead, SocketFlags.None, new AsyncCallback(finReceive), null);
                 } catch (Exception e) {
                     AuxUtils.TENet2TraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} Error receiving data {1}", cRef, e);
-                    c();
+                    onConnectionFailed();
                     shutDown(false);
                     return;
                 }
             } else {
 
                 byte[] myUDP = new byte[2];
-                PacketUtil uu = new PacketUtil(myUDP);
+                PacketUtil pUdp = new PacketUtil(myUDP);
 
                 // The UDP port learned at first connect is sent back so the server can resume the
                 // same session.
-                uu.addInt((short)udpServerPort);
+                pUdp.addInt((short)udpServerPort);
 
                 // Length 3, command 0x19, then the two port bytes: 5 bytes in total.
                 byte[] reconnectData = new byte[5];
@@ -367,7 +367,7 @@ namespace SolmeVik {
 
 
                 try {
-                    s.BeginSend(reconnectData, 0, reconnectData.Length, SocketFlags.None, new AsyncCallback(finSend), null);
+                    socket.BeginSend(reconnectData, 0, reconnectData.Length, SocketFlags.None, new AsyncCallback(finSend), null);
                 } catch (Exception e) {
                     AuxUtils.TENet2TraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} Error sending reconnection packet {1}", cRef, e);
                     shutDown(true);
@@ -376,7 +376,7 @@ namespace SolmeVik {
                 try {
                     recBuf = new byte[3];
                     forRead = 3;
-                    s.BeginReceive(recBuf, 0, 3, SocketFlags.None, new AsyncCallback(finReceive), null);
+                    socket.BeginReceive(recBuf, 0, 3, SocketFlags.None, new AsyncCallback(finReceive), null);
                 } catch (Exception e) {
                     AuxUtils.TENet2TraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} Error trying to reconnect {1}", cRef, e);
                     shutDown(true);
@@ -393,13 +393,13 @@ namespace SolmeVik {
             ThePort = port;
             TheAddress = address;
             
-            s = new Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp);
+            socket = new Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp);
             try {
                 serverAddress = AuxUtils.ResolveIP(address);
-                s.BeginConnect(address, port, new AsyncCallback(finConectar), null);
+                socket.BeginConnect(address, port, new AsyncCallback(finConectar), null);
             } catch (Exception e) {
                 AuxUtils.TENet2TraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} Error connecting to bellevan server {1}", cRef, e);
-                c();
+                onConnectionFailed();
                 shutDown(false);
                 return;
             }
@@ -413,7 +413,7 @@ namespace SolmeVik {
 
         private void finSend(IAsyncResult ia) {
             try {
-                s.EndSend(ia);
+                socket.EndSend(ia);
             } catch (Exception) {
                 shutDown(true);
                 return;
@@ -438,7 +438,7 @@ namespace SolmeVik {
                     try {
                         // Sent at once: under Mono a BeginSend still queued when disconnect closes the
                         // socket is dropped, and the logout's last packet was lost that way.
-                        s.Send(sendData, 0, sendData.Length, SocketFlags.None);
+                        socket.Send(sendData, 0, sendData.Length, SocketFlags.None);
                     } catch (Exception e) {
                         AuxUtils.TENet2TraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} Error sending data to bellevan server {1}", cRef, e);
                         shutDown(true);

@@ -28,7 +28,7 @@ namespace SolmeVik
 
         private System.Timers.Timer timerSendHttp;
 
-        private byte didIt;
+        private byte tipoRespuesta;
         private int idSesion;
         private short udpPort;
 
@@ -98,19 +98,18 @@ namespace SolmeVik
 
         private void DatosRecibidos(string datos)
         {
-            Array arrayPaquete = new byte[datos.Length];
-            arrayPaquete = Convert.FromBase64String(datos);
-            PacketUtil pu = new PacketUtil((byte[])arrayPaquete);
+            byte[] arrayPaquete = Convert.FromBase64String(datos);
+            PacketUtil pu = new PacketUtil(arrayPaquete);
 
             switch (this.estado)
             {
             case Estados.Login:
                 
-                didIt = pu.getByte();
+                tipoRespuesta = pu.getByte();
                 idSesion = pu.getLong();
                 udpPort = pu.getInt();
 
-                if (didIt == 1)
+                if (tipoRespuesta == 1)
                 {
                     this.estado = Estados.HandShaking;
                     onConnected((ushort)udpPort);
@@ -122,7 +121,7 @@ namespace SolmeVik
                 break;
             case Estados.HandShaking:
 
-                didIt = pu.getByte();
+                tipoRespuesta = pu.getByte();
                 byte[] comando = new byte[4];
                 pu = new PacketUtil(comando);
                 pu.addLong(this.idSesion);
@@ -130,8 +129,8 @@ namespace SolmeVik
                 EnviarPaquete(2, comando);
                 break;
             case Estados.Conectado:
-                didIt = pu.getByte();
-                switch ( didIt )
+                tipoRespuesta = pu.getByte();
+                switch ( tipoRespuesta )
                 {
                     case 0:
                         disconnect( );
@@ -142,18 +141,18 @@ namespace SolmeVik
                         break;
                     case 100:
                         byte cant = pu.getByte( );
-                        short len = (short)pu.getInt( );
+                        short len = pu.getInt( );
                         this.timerSendHttp.Interval = 20000;
                         for( int i = 0; i < len; i++ )
 				        {
-					        short cl = ( short )pu.getInt();
+					        short cl = pu.getInt();
 					        if ( cl < 0 || pu.getCursor( ) + cl > arrayPaquete.Length )
 					        {
 					            AuxUtils.TENet2TraceSource.TraceEvent(System.Diagnostics.TraceEventType.Error, 0,
 					                "Ref: {0} Invalid packet length {1}", cref, cl);
 					            break;
 					        }
-					        onPacketReceived(pu.getBA((int)cl));
+					        onPacketReceived(pu.getBA(cl));
 				        }
                         break;
                 }
@@ -246,8 +245,8 @@ namespace SolmeVik
             {
                 System.Net.WebResponse response = request.EndGetResponse(asynchronousResult);
                 //Get the Stream object from the response.
-                System.IO.Stream tmp = response.GetResponseStream();
-                System.IO.StreamReader reader = new System.IO.StreamReader(tmp);
+                System.IO.Stream responseStream = response.GetResponseStream();
+                System.IO.StreamReader reader = new System.IO.StreamReader(responseStream);
                 datos = reader.ReadToEnd();
                 // Closed before DatosRecibidos, which may post the next request: an open response
                 // holds one of the two connections allowed per server, and the third post then hangs.
@@ -282,7 +281,7 @@ namespace SolmeVik
 
                 // Create HttpWebRequest
                 System.Net.HttpWebRequest myRequest = InicializarRequest(url);
-                myRequest.ContentLength = (int)data.Length;
+                myRequest.ContentLength = data.Length;
 
                 // Add the encoded content to the stream
                 System.IO.Stream newStream = myRequest.GetRequestStream();
