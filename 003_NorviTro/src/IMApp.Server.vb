@@ -54,9 +54,9 @@ Partial Class IMApp
                 Case MSGBASIC, MSGSTORE
                     ReceiveMessage(fromId, cmd = MSGSTORE, pp, Packet)
                 Case MSGADVSERVERACK, MSGADV, MSGADVACK, MSGADVEXP
-                    RaiseEvent MessageAckReceived(iAllContacts.Item2(fromId))
+                    RaiseEvent MessageAckReceived(iAllContacts.FindItem(fromId))
                 Case INVITRES
-                    Dim imc As IMContact = iAllContacts.Item2(fromId)
+                    Dim imc As IMContact = iAllContacts.FindItem(fromId)
                     If pp.getByte = 0 Then
                         iMyContacts.Add(imc.GetIMCI)
                         If gruposContactosAgregados.ContainsKey(imc.Username) Then AddContactToGroupLocal(imc, gruposContactosAgregados(imc.Username))
@@ -75,16 +75,16 @@ Partial Class IMApp
                 Case USERAUTHREQ
                     Dim unam As String = pp.getString
                     addPendingContact(fromId, unam, pp.getString)
-                    Dim imc As IMContact = iAllContacts.Item2(fromId)
+                    Dim imc As IMContact = iAllContacts.FindItem(fromId)
                     If Not PendientesAutorizacion.Contains(unam.ToLower) Then PendientesAutorizacion.Add(unam.ToLower)
                     RaiseContactReceivedToHisContacts(imc)
                     RaiseAuthReceived(imc.GetIMCI)
                 Case USERINFOR
                     ReceiveUserInfo(fromId, pp.getString, pp.getString, pp.getInt)
                 Case REMOVEUSER
-                    RaiseEvent ContactRemovedFromHisContacts(iAllContacts.Item2(fromId))
+                    RaiseEvent ContactRemovedFromHisContacts(iAllContacts.FindItem(fromId))
                 Case FLAGCHANGE
-                    Dim imc As IMContact = iAllContacts.Item2(fromId)
+                    Dim imc As IMContact = iAllContacts.FindItem(fromId)
                     CType(imc.GetIMCI, IMITContact).Flags = pp.getInt
                     RaiseStatusChanged(imc)
                 Case MANAGERAUTHR
@@ -151,7 +151,7 @@ Partial Class IMApp
             Case TEUSER, 153, 155
                 Dim imc As IMContact
                 If objType = TEUSER Then
-                    imc = iAllContacts.Item2(id)
+                    imc = iAllContacts.FindItem(id)
                     If imc Is Nothing Then
                         Dim it As New IMITContact(False)
                         it.Parent = Me
@@ -174,13 +174,13 @@ Partial Class IMApp
                         fed.InitContact(id, params)
                         made = fed
                     End If
-                    imc = iAllContacts.Item2(made.id, network)
+                    imc = iAllContacts.FindItem(made.id, network)
                     If imc Is Nothing Then
                         iAllContacts.Add(made, network)
                         imc = made.GetIMC
                     End If
                 End If
-                If iMyContacts.Item2(imc.Username, imc.NetworkType) Is Nothing Then
+                If iMyContacts.FindItem(imc.Username, imc.NetworkType) Is Nothing Then
                     iMyContacts.Add(imc.GetIMCI, imc.NetworkType)
                     RaiseContactReceivedToMyContacts(imc)
                 End If
@@ -210,12 +210,12 @@ Partial Class IMApp
         Dim network As IMNetworkType = IMNetworkType.IMNetworkTypePrivate
         If objType = 153 Then network = IMNetworkType.IMNetworkTypeSMS
         If objType = 155 Then network = IMNetworkType.IMNetworkTypeFederate
-        Dim imc As IMContact = iAllContacts.Item2(id, network)
+        Dim imc As IMContact = iAllContacts.FindItem(id, network)
         If imc Is Nothing Then Exit Sub
         Dim groupName As String = Nothing
         If iAllGroups.ContainsKey(folder) Then groupName = iAllGroups(folder).GroupName
         If groupName IsNot Nothing Then RemoveContactFromGroupLocal(imc, groupName)
-        If imc.ParentGroups.Count = 0 And Not iMyContacts.Item2(id, network) Is Nothing Then
+        If imc.ParentGroups.Count = 0 And Not iMyContacts.FindItem(id, network) Is Nothing Then
             iMyContacts.Remove(imc)
             RaiseContactRemovedFromMyContacts(imc)
         ElseIf imc.ParentGroups.Count = 0 Then
@@ -228,7 +228,7 @@ Partial Class IMApp
     ''' pSetStatus sends them.
     ''' </summary>
     Private Sub ReceiveStatus(ByVal id As Integer, ByVal pp As PacketUtil)
-        Dim imc As IMContact = iAllContacts.Item2(id)
+        Dim imc As IMContact = iAllContacts.FindItem(id)
         If imc Is Nothing Then Exit Sub
         Dim it As IMITContact = CType(imc.GetIMCI, IMITContact)
         it.iStatus = CType(pp.getInt, IMContactStatus)
@@ -256,7 +256,7 @@ Partial Class IMApp
         Dim plug As String = pp.getString
         Dim kind As Short = pp.getInt
         Dim data As Object = pp.getVariant
-        Dim imc As IMContact = iAllContacts.Item2(fromId)
+        Dim imc As IMContact = iAllContacts.FindItem(fromId)
         If imc Is Nothing Then
             If Not iUnContacts.ContainsKey(fromId) Then
                 Dim unknown As New IMUnknownContact
@@ -365,8 +365,8 @@ Partial Class IMApp
         ElseIf SearchUsers.ContainsKey(unam.ToLower) Or iUnContacts.ContainsKey(id) Then
             continueUserInfoReceived(id, unam, info)
             iUnContacts.Remove(id)
-        ElseIf Not iAllContacts.Item2(id) Is Nothing Then
-            Dim imc As IMContact = iAllContacts.Item2(id)
+        ElseIf Not iAllContacts.FindItem(id) Is Nothing Then
+            Dim imc As IMContact = iAllContacts.FindItem(id)
             CType(imc.GetIMCI, IMITContact).DoInitContact(id, info)
             RaiseContactInformationUpdated(imc)
         End If

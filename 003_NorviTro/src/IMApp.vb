@@ -1269,10 +1269,10 @@ Public Class IMApp
     End Sub
     Private Sub addPendingContact(ByVal id As Integer, ByVal unam As String, ByVal Param As String)
         Dim imc As IMITContact
-        If iAllContacts.Item2(id, IMNetworkType.IMNetworkTypePrivate) Is Nothing Then
+        If iAllContacts.FindItem(id, IMNetworkType.IMNetworkTypePrivate) Is Nothing Then
             imc = Nothing
         Else
-            imc = iAllContacts.Item2(id, IMNetworkType.IMNetworkTypePrivate).GetIMCI
+            imc = iAllContacts.FindItem(id, IMNetworkType.IMNetworkTypePrivate).GetIMCI
         End If
         If imc Is Nothing Then
             imc = New IMITContact(True)
@@ -1314,10 +1314,10 @@ Public Class IMApp
         ' Lowercased to match the keys that AddContact puts into SearchUsers.
         unam = unam.ToLower
         Dim imc As IMITContact
-        If iAllContacts.Item2(id, IMNetworkType.IMNetworkTypePrivate) Is Nothing Then
+        If iAllContacts.FindItem(id, IMNetworkType.IMNetworkTypePrivate) Is Nothing Then
             imc = Nothing
         Else
-            imc = iAllContacts.Item2(id, IMNetworkType.IMNetworkTypePrivate).GetIMCI
+            imc = iAllContacts.FindItem(id, IMNetworkType.IMNetworkTypePrivate).GetIMCI
         End If
         If imc Is Nothing Then
             imc = New IMITContact(False)
@@ -2049,7 +2049,7 @@ Public Class IMApp
     End Function
 
     Friend Function IsUserInMyContacts(ByRef Username As String, ByRef network As IMNetworkType) As Boolean
-        Dim c As IMContact = iMyContacts.Item2(Username, network)
+        Dim c As IMContact = iMyContacts.FindItem(Username, network)
         If c Is Nothing Then
             Return False
         End If
@@ -2515,15 +2515,15 @@ Public Class IMApp
 
     Friend Function cAllContacts(ByVal userOrId As Object, ByRef ntw As IMNetworkType) As _IMContactInterface
         cAllContacts = Nothing
-        If Not AllContacts.Item2(userOrId, ntw) Is Nothing Then
-            cAllContacts = AllContacts.Item2(userOrId, ntw).GetIMCI
+        If Not AllContacts.FindItem(userOrId, ntw) Is Nothing Then
+            cAllContacts = AllContacts.FindItem(userOrId, ntw).GetIMCI
         End If
     End Function
 
     Friend Function cMyContacts(ByVal userOrId As Object, ByVal ntw As IMNetworkType) As _IMContactInterface
         cMyContacts = Nothing
-        If Not MyContacts.Item2(userOrId, ntw) Is Nothing Then
-            cMyContacts = MyContacts.Item2(userOrId, ntw).GetIMCI
+        If Not MyContacts.FindItem(userOrId, ntw) Is Nothing Then
+            cMyContacts = MyContacts.FindItem(userOrId, ntw).GetIMCI
         End If
     End Function
 

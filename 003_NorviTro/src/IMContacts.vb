@@ -65,13 +65,13 @@ Public Class IMContacts
             iParent.ErrorInvalidCall()
             Err.Raise(iParent.LastError, , iParent.LastErrorMsg)
         Else
-            Item = Item2(UsernameOrID, netType)
+            Item = FindItem(UsernameOrID, netType)
         End If
     End Function
     Friend Function ItemIMCI(ByVal UsernameOrID As Object, Optional ByVal netType As IMNetworkType = IMNetworkType.IMNetworkTypePrivate) As _IMContactInterface
         ItemIMCI = Nothing
         Dim FilteredContact As IMContact
-        FilteredContact = Item2(UsernameOrID, netType)
+        FilteredContact = FindItem(UsernameOrID, netType)
         If Not FilteredContact Is Nothing Then
             ItemIMCI = FilteredContact.GetIMCI
         End If
@@ -88,8 +88,8 @@ Public Class IMContacts
     Friend Function Exists(ByVal id As Integer, ByVal network As IMNetworkType) As Boolean
         Return iContactsById.ContainsKey(network & ":" & id.ToString)
     End Function
-    Friend Function Item2(ByVal UsernameOrID As Object, Optional ByRef netType As IMNetworkType = IMNetworkType.IMNetworkTypePrivate) As IMContact
-        Item2 = Nothing
+    Friend Function FindItem(ByVal UsernameOrID As Object, Optional ByRef netType As IMNetworkType = IMNetworkType.IMNetworkTypePrivate) As IMContact
+        FindItem = Nothing
         Dim v As String = netType & ":" & CStr(UsernameOrID)
         ' Only a boxed Integer is looked up by id. Short, Long and other types fall to Case Else
         ' and return Nothing. A string is looked up first by its lower-cased key, then by the
@@ -97,13 +97,13 @@ Public Class IMContacts
         Select Case VarType(UsernameOrID)
             Case vbInteger
                 If iContactsById.ContainsKey(v) Then
-                    Item2 = iContactsById(v)
+                    FindItem = iContactsById(v)
                 End If
             Case vbString
                 If iContacts.ContainsKey(v.ToLower) Then
-                    Item2 = iContacts(v.ToLower)
+                    FindItem = iContacts(v.ToLower)
                 ElseIf iContacts.ContainsKey(v) Then
-                    Item2 = iContacts(v)
+                    FindItem = iContacts(v)
                 End If
             Case Else
         End Select
@@ -140,7 +140,7 @@ Public Class IMContacts
         iContactsById.Remove(imc.NetworkType & ":" & imc.id)
     End Sub
     ''' <summary>
-    ''' Unlike Item2, these lookups throw KeyNotFoundException when the key is absent. Call Exists
+    ''' Unlike FindItem, these lookups throw KeyNotFoundException when the key is absent. Call Exists
     ''' first.
     ''' </summary>
     Friend Function GetContact(ByVal username As String, ByVal network As IMNetworkType) As IMContact

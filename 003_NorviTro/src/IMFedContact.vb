@@ -237,7 +237,7 @@ Friend Class IMFedContact
         Get
             ' Checks under the Federate type, which is the same type AddToAllContacts uses to add
             ' the contact.
-            Return (iParent.AllContacts.Item2(iUsername, IMNetworkType.IMNetworkTypeFederate) IsNot Nothing)
+            Return (iParent.AllContacts.FindItem(iUsername, IMNetworkType.IMNetworkTypeFederate) IsNot Nothing)
         End Get
     End Property
 
@@ -258,7 +258,7 @@ Friend Class IMFedContact
                 Err.Raise(iParent.LastError, , iParent.LastErrorMsg)
                 Exit Property
             End If
-            If iParent.MyContacts.Item2(iUsername, NetworkType) Is Nothing Then
+            If iParent.MyContacts.FindItem(iUsername, NetworkType) Is Nothing Then
                 Return False
             Else
                 Return True

@@ -345,7 +345,7 @@ Friend Class IMITContact
                 End If
                 ' This checks the server-side list and needs a connection. InAllContacts checks
                 ' only the local collection and works offline.
-                If iParent.MyContacts.Item2(iUsername, NetworkType) Is Nothing Then
+                If iParent.MyContacts.FindItem(iUsername, NetworkType) Is Nothing Then
                     InMyContacts = False
                 Else
                     InMyContacts = True
@@ -359,7 +359,7 @@ Friend Class IMITContact
     Public ReadOnly Property InAllContacts() As Boolean Implements _IMContactInterface.InAllContacts
         Get
             Try
-                InAllContacts = Not (iParent.AllContacts.Item2(iUsername, IMNetworkType.IMNetworkTypePrivate) Is Nothing)
+                InAllContacts = Not (iParent.AllContacts.FindItem(iUsername, IMNetworkType.IMNetworkTypePrivate) Is Nothing)
             Catch ae As System.Exception
                 NorviTroTraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} {1}", iParent.cRef.ToString, ae)
             End Try

@@ -123,9 +123,9 @@ Friend Class IMMSPContact
     Public ReadOnly Property InAllContacts() As Boolean Implements _IMContactInterface.InAllContacts
         Get
             Try
-                ' Item2 returns Nothing when no entry matches this username on this network. On an
+                ' FindItem returns Nothing when no entry matches this username on this network. On an
                 ' exception the result stays False.
-                InAllContacts = (iParent.MyApp.AllContacts.Item2(iUsername, NetworkType) IsNot Nothing)
+                InAllContacts = (iParent.MyApp.AllContacts.FindItem(iUsername, NetworkType) IsNot Nothing)
             Catch ex As Exception
                 NorviTroTraceSource.TraceEvent(TraceEventType.Error, 0, "Ref: {0} {1}", iParent.MyApp.cRef.ToString, ex)
             End Try
@@ -146,7 +146,7 @@ Friend Class IMMSPContact
         Get
             Try
                 ' The lookup is by username and network, the same way as in InAllContacts.
-                If iParent.MyApp.MyContacts.Item2(iUsername, NetworkType) Is Nothing Then
+                If iParent.MyApp.MyContacts.FindItem(iUsername, NetworkType) Is Nothing Then
                     InMyContacts = False
                 Else
                     InMyContacts = True

@@ -189,7 +189,7 @@ Friend Class IMSMSContact
         iParent.ErrorNotConnected()
         Err.Raise(iParent.LastError, , iParent.LastErrorMsg)
       Else
-        If iParent.MyContacts.Item2(iUsername, Me.NetworkType) Is Nothing Then
+        If iParent.MyContacts.FindItem(iUsername, Me.NetworkType) Is Nothing Then
           Return False
         Else
           Return True
@@ -201,7 +201,7 @@ Friend Class IMSMSContact
   Public ReadOnly Property InAllContacts() As Boolean Implements _IMContactInterface.InAllContacts
     Get
       ' Unlike InMyContacts, this needs no connection.
-      Return (iParent.AllContacts.Item2(iUsername, IMNetworkType.IMNetworkTypeSMS) IsNot Nothing)
+      Return (iParent.AllContacts.FindItem(iUsername, IMNetworkType.IMNetworkTypeSMS) IsNot Nothing)
     End Get
   End Property
 
