@@ -28,7 +28,8 @@ Public Class SessionTests
             Assert.Equal(IMErrorCode.IMErrorCode_ServerRefused, refused.WaitFor("ConnectionFailed")(0))
             Assert.Empty(refused.Seen("Connected"))
             Assert.Empty(refused.Seen("ContactListCompleted"))
-            Assert.Equal(IMUserStatus.IMUserStatusOffline, refused.App.GetStatus)
+            ' ConnectionFailed is raised before the refusal disconnects, so the status turns Offline just after it.
+            Chat.Until(Function() refused.App.GetStatus = IMUserStatus.IMUserStatusOffline, "Offline after the refusal")
         End Using
     End Sub
 
